@@ -1,0 +1,302 @@
+Partial Class Editor
+    Inherits DebItem
+
+    Protected Overloads Sub Dispose( _
+    ByVal disposing As Boolean)
+        If disposing Then
+            If Not (components Is Nothing) Then
+                components.Dispose()
+            End If
+        End If
+        MyBase.Dispose(disposing)
+    End Sub
+
+    Private components As System.ComponentModel.IContainer
+
+    Private Sub InitializeComponent()
+        Me.components = New System.ComponentModel.Container()
+        Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(Editor))
+        Me.NewToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
+        Me.SaveToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
+        Me.CloseToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
+        Me.ContextMenuStrip1 = New System.Windows.Forms.ContextMenuStrip(Me.components)
+        Me.editorToolStrip = New System.Windows.Forms.ToolStrip()
+        Me.runB = New System.Windows.Forms.ToolStripButton()
+        Me.ToolStripSeparator3 = New System.Windows.Forms.ToolStripSeparator()
+        Me.loadB = New System.Windows.Forms.ToolStripButton()
+        Me.ToolStripSeparator1 = New System.Windows.Forms.ToolStripSeparator()
+        Me.debugB = New System.Windows.Forms.ToolStripButton()
+        Me.playB = New System.Windows.Forms.ToolStripButton()
+        Me.pauseB = New System.Windows.Forms.ToolStripButton()
+        Me.stop2B = New System.Windows.Forms.ToolStripButton()
+        Me.stepIntoB = New System.Windows.Forms.ToolStripButton()
+        Me.stepOverB = New System.Windows.Forms.ToolStripButton()
+        Me.stepOutB = New System.Windows.Forms.ToolStripButton()
+        Me.ToolStripSeparator5 = New System.Windows.Forms.ToolStripSeparator()
+        Me.saveb = New System.Windows.Forms.ToolStripButton()
+        Me.ToolStripSeparator2 = New System.Windows.Forms.ToolStripSeparator()
+        Me.toggleB = New System.Windows.Forms.ToolStripButton()
+        Me.prevB = New System.Windows.Forms.ToolStripButton()
+        Me.nextB = New System.Windows.Forms.ToolStripButton()
+        Me.saveenc = New System.Windows.Forms.ToolStripButton()
+        Me.close1b = New System.Windows.Forms.ToolStripButton()
+        Me.ContextMenuStrip1.SuspendLayout()
+        Me.editorToolStrip.SuspendLayout()
+        Me.SuspendLayout()
+        '
+        'NewToolStripMenuItem
+        '
+        Me.NewToolStripMenuItem.Name = "NewToolStripMenuItem"
+        Me.NewToolStripMenuItem.Size = New System.Drawing.Size(103, 22)
+        Me.NewToolStripMenuItem.Text = ag.co(-1827542693)
+        '
+        'SaveToolStripMenuItem
+        '
+        Me.SaveToolStripMenuItem.Name = "SaveToolStripMenuItem"
+        Me.SaveToolStripMenuItem.Size = New System.Drawing.Size(103, 22)
+        Me.SaveToolStripMenuItem.Text = ag.co(-1827542340)
+        '
+        'CloseToolStripMenuItem
+        '
+        Me.CloseToolStripMenuItem.Name = "CloseToolStripMenuItem"
+        Me.CloseToolStripMenuItem.Size = New System.Drawing.Size(103, 22)
+        Me.CloseToolStripMenuItem.Text = ag.co(-1827542779)
+        '
+        'ContextMenuStrip1
+        '
+        Me.ContextMenuStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.NewToolStripMenuItem, Me.SaveToolStripMenuItem, Me.CloseToolStripMenuItem})
+        Me.ContextMenuStrip1.Name = "ContextMenuStrip1"
+        Me.ContextMenuStrip1.Size = New System.Drawing.Size(104, 70)
+        '
+        'editorToolStrip
+        '
+        Me.editorToolStrip.BackColor = System.Drawing.Color.White
+        Me.editorToolStrip.GripStyle = System.Windows.Forms.ToolStripGripStyle.Hidden
+        Me.editorToolStrip.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.runB, Me.ToolStripSeparator3, Me.loadB, Me.ToolStripSeparator1, Me.debugB, Me.playB, Me.pauseB, Me.stop2B, Me.stepIntoB, Me.stepOverB, Me.stepOutB, Me.ToolStripSeparator5, Me.saveb, Me.ToolStripSeparator2, Me.toggleB, Me.prevB, Me.nextB, Me.saveenc, Me.close1b})
+        Me.editorToolStrip.Location = New System.Drawing.Point(0, 0)
+        Me.editorToolStrip.Name = "ToolStrip1"
+        Me.editorToolStrip.Size = New System.Drawing.Size(534, 25)
+        Me.editorToolStrip.TabIndex = 1
+        Me.editorToolStrip.Text = "ToolStrip1"
+        '
+        'runB
+        '
+        Me.runB.BackgroundImageLayout = System.Windows.Forms.ImageLayout.Stretch
+        Me.runB.DisplayStyle = System.Windows.Forms.ToolStripItemDisplayStyle.Text
+        Me.runB.Image = CType(resources.GetObject("runB.Image"), System.Drawing.Image)
+        Me.runB.ImageTransparentColor = System.Drawing.Color.Magenta
+        Me.runB.Name = "runB"
+        Me.runB.Size = New System.Drawing.Size(32, 22)
+        Me.runB.Text = ag.co(-1827537663)
+        Me.runB.TextImageRelation = System.Windows.Forms.TextImageRelation.Overlay
+        Me.runB.ToolTipText = "Debug File (F5)"
+        '
+        'ToolStripSeparator3
+        '
+        Me.ToolStripSeparator3.Name = "ToolStripSeparator3"
+        Me.ToolStripSeparator3.Size = New System.Drawing.Size(6, 25)
+        '
+        'loadB
+        '
+        Me.loadB.BackgroundImageLayout = System.Windows.Forms.ImageLayout.Stretch
+        Me.loadB.DisplayStyle = System.Windows.Forms.ToolStripItemDisplayStyle.Text
+        Me.loadB.Image = CType(resources.GetObject("loadB.Image"), System.Drawing.Image)
+        Me.loadB.ImageTransparentColor = System.Drawing.Color.Magenta
+        Me.loadB.Name = "loadB"
+        Me.loadB.Size = New System.Drawing.Size(37, 22)
+        Me.loadB.Text = ag.co(-1827537250)
+        Me.loadB.TextImageRelation = System.Windows.Forms.TextImageRelation.Overlay
+        Me.loadB.ToolTipText = "Load VP File (Ctrl+O)"
+        '
+        'ToolStripSeparator1
+        '
+        Me.ToolStripSeparator1.Name = "ToolStripSeparator1"
+        Me.ToolStripSeparator1.Size = New System.Drawing.Size(6, 25)
+        '
+        'debugB
+        '
+        Me.debugB.BackgroundImageLayout = System.Windows.Forms.ImageLayout.Stretch
+        Me.debugB.DisplayStyle = System.Windows.Forms.ToolStripItemDisplayStyle.Text
+        Me.debugB.Image = CType(resources.GetObject("debugB.Image"), System.Drawing.Image)
+        Me.debugB.ImageTransparentColor = System.Drawing.Color.Magenta
+        Me.debugB.Name = "debugB"
+        Me.debugB.Size = New System.Drawing.Size(46, 22)
+        Me.debugB.Text = " Debug"
+        Me.debugB.TextImageRelation = System.Windows.Forms.TextImageRelation.Overlay
+        Me.debugB.ToolTipText = "Debug current(F8)"
+        '
+        'playB
+        '
+        Me.playB.DisplayStyle = System.Windows.Forms.ToolStripItemDisplayStyle.Image
+        Me.playB.Image = CType(resources.GetObject("playB.Image"), System.Drawing.Image)
+        Me.playB.ImageTransparentColor = System.Drawing.Color.Magenta
+        Me.playB.Name = "playB"
+        Me.playB.Size = New System.Drawing.Size(23, 22)
+        Me.playB.Text = "Start"
+        Me.playB.ToolTipText = "Run to break point"
+        '
+        'pauseB
+        '
+        Me.pauseB.DisplayStyle = System.Windows.Forms.ToolStripItemDisplayStyle.Image
+        Me.pauseB.Enabled = False
+        Me.pauseB.Image = CType(resources.GetObject("pauseB.Image"), System.Drawing.Image)
+        Me.pauseB.ImageTransparentColor = System.Drawing.Color.Magenta
+        Me.pauseB.Name = "pauseB"
+        Me.pauseB.Size = New System.Drawing.Size(23, 22)
+        Me.pauseB.Text = "Pause"
+        Me.pauseB.ToolTipText = "pause"
+        '
+        'stop2B
+        '
+        Me.stop2B.DisplayStyle = System.Windows.Forms.ToolStripItemDisplayStyle.Image
+        Me.stop2B.Image = CType(resources.GetObject("stop2B.Image"), System.Drawing.Image)
+        Me.stop2B.ImageTransparentColor = System.Drawing.Color.Magenta
+        Me.stop2B.Name = "stop2B"
+        Me.stop2B.Size = New System.Drawing.Size(23, 22)
+        Me.stop2B.Text = "Stop"
+        Me.stop2B.ToolTipText = "Stop"
+        '
+        'stepIntoB
+        '
+        Me.stepIntoB.DisplayStyle = System.Windows.Forms.ToolStripItemDisplayStyle.Image
+        Me.stepIntoB.Enabled = False
+        Me.stepIntoB.Image = CType(resources.GetObject("stepIntoB.Image"), System.Drawing.Image)
+        Me.stepIntoB.ImageTransparentColor = System.Drawing.Color.Magenta
+        Me.stepIntoB.Name = "stepIntoB"
+        Me.stepIntoB.Size = New System.Drawing.Size(23, 22)
+        Me.stepIntoB.Text = "Step Into"
+        Me.stepIntoB.ToolTipText = "Step Into(F11)"
+        '
+        'stepOverB
+        '
+        Me.stepOverB.DisplayStyle = System.Windows.Forms.ToolStripItemDisplayStyle.Image
+        Me.stepOverB.Enabled = False
+        Me.stepOverB.Image = CType(resources.GetObject("stepOverB.Image"), System.Drawing.Image)
+        Me.stepOverB.ImageTransparentColor = System.Drawing.Color.Magenta
+        Me.stepOverB.Name = "stepOverB"
+        Me.stepOverB.Size = New System.Drawing.Size(23, 22)
+        Me.stepOverB.Text = "Step Over"
+        Me.stepOverB.ToolTipText = "Step Over (F10)"
+        '
+        'stepOutB
+        '
+        Me.stepOutB.DisplayStyle = System.Windows.Forms.ToolStripItemDisplayStyle.Image
+        Me.stepOutB.Enabled = False
+        Me.stepOutB.Image = CType(resources.GetObject("stepOutB.Image"), System.Drawing.Image)
+        Me.stepOutB.ImageTransparentColor = System.Drawing.Color.Magenta
+        Me.stepOutB.Name = "stepOutB"
+        Me.stepOutB.Size = New System.Drawing.Size(23, 22)
+        Me.stepOutB.Text = "ToolStripButton1"
+        Me.stepOutB.ToolTipText = "Step Out"
+        '
+        'ToolStripSeparator5
+        '
+        Me.ToolStripSeparator5.Name = "ToolStripSeparator5"
+        Me.ToolStripSeparator5.Size = New System.Drawing.Size(6, 25)
+        '
+        'saveb
+        '
+        Me.saveb.DisplayStyle = System.Windows.Forms.ToolStripItemDisplayStyle.Image
+        Me.saveb.Image = CType(resources.GetObject("saveb.Image"), System.Drawing.Image)
+        Me.saveb.ImageTransparentColor = System.Drawing.Color.Magenta
+        Me.saveb.Name = "saveb"
+        Me.saveb.Size = New System.Drawing.Size(23, 22)
+        Me.saveb.Text = " "
+        Me.saveb.ToolTipText = "Save File w/o encryption"
+        '
+        'ToolStripSeparator2
+        '
+        Me.ToolStripSeparator2.Name = "ToolStripSeparator2"
+        Me.ToolStripSeparator2.Size = New System.Drawing.Size(6, 25)
+        '
+        'toggleB
+        '
+        Me.toggleB.DisplayStyle = System.Windows.Forms.ToolStripItemDisplayStyle.Image
+        Me.toggleB.Image = CType(resources.GetObject("toggleB.Image"), System.Drawing.Image)
+        Me.toggleB.ImageTransparentColor = System.Drawing.Color.Magenta
+        Me.toggleB.Name = "toggleB"
+        Me.toggleB.Size = New System.Drawing.Size(23, 22)
+        Me.toggleB.Text = " "
+        Me.toggleB.ToolTipText = "toggle bookmark(Ctrl+Y)"
+        '
+        'prevB
+        '
+        Me.prevB.DisplayStyle = System.Windows.Forms.ToolStripItemDisplayStyle.Image
+        Me.prevB.Image = CType(resources.GetObject("prevB.Image"), System.Drawing.Image)
+        Me.prevB.ImageTransparentColor = System.Drawing.Color.Magenta
+        Me.prevB.Name = "prevB"
+        Me.prevB.Size = New System.Drawing.Size(23, 22)
+        Me.prevB.Text = "prevB"
+        Me.prevB.ToolTipText = "previous bookmark"
+        '
+        'nextB
+        '
+        Me.nextB.DisplayStyle = System.Windows.Forms.ToolStripItemDisplayStyle.Image
+        Me.nextB.Image = CType(resources.GetObject("nextB.Image"), System.Drawing.Image)
+        Me.nextB.ImageTransparentColor = System.Drawing.Color.Magenta
+        Me.nextB.Name = "nextB"
+        Me.nextB.Size = New System.Drawing.Size(23, 22)
+        Me.nextB.Text = "nextB"
+        Me.nextB.ToolTipText = "next bookmark"
+        '
+        'saveenc
+        '
+        Me.saveenc.DisplayStyle = System.Windows.Forms.ToolStripItemDisplayStyle.Image
+        Me.saveenc.Image = CType(resources.GetObject("saveenc.Image"), System.Drawing.Image)
+        Me.saveenc.ImageTransparentColor = System.Drawing.Color.Magenta
+        Me.saveenc.Name = "saveenc"
+        Me.saveenc.Size = New System.Drawing.Size(23, 22)
+        Me.saveenc.Text = " "
+        Me.saveenc.ToolTipText = "Save and Encrypt File(s)"
+        Me.saveenc.Visible = False
+        '
+        'close1b
+        '
+        Me.close1b.Alignment = System.Windows.Forms.ToolStripItemAlignment.Right
+        Me.close1b.DisplayStyle = System.Windows.Forms.ToolStripItemDisplayStyle.Text
+        Me.close1b.Font = New System.Drawing.Font("Times New Roman", 8.25!, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.close1b.Image = CType(resources.GetObject("close1b.Image"), System.Drawing.Image)
+        Me.close1b.ImageTransparentColor = System.Drawing.Color.Magenta
+        Me.close1b.Margin = New System.Windows.Forms.Padding(0, 1, 3, 2)
+        Me.close1b.Name = "close1b"
+        Me.close1b.Size = New System.Drawing.Size(23, 22)
+        Me.close1b.Text = ag.co(-1827540635)
+        Me.close1b.ToolTipText = ag.co(-1827542779)
+        '
+        'Editor
+        '
+        Me.Controls.Add(Me.editorToolStrip)
+        Me.Name = "Editor"
+        Me.Size = New System.Drawing.Size(534, 301)
+        Me.ContextMenuStrip1.ResumeLayout(False)
+        Me.editorToolStrip.ResumeLayout(False)
+        Me.editorToolStrip.PerformLayout()
+        Me.ResumeLayout(False)
+        Me.PerformLayout()
+
+    End Sub
+    Friend WithEvents NewToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents SaveToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents CloseToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ContextMenuStrip1 As System.Windows.Forms.ContextMenuStrip
+    Friend WithEvents editorToolStrip As System.Windows.Forms.ToolStrip
+    Friend WithEvents toggleB As System.Windows.Forms.ToolStripButton
+    Friend WithEvents prevB As System.Windows.Forms.ToolStripButton
+    Friend WithEvents nextB As System.Windows.Forms.ToolStripButton
+    Friend WithEvents ToolStripSeparator1 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents saveb As System.Windows.Forms.ToolStripButton
+    Friend WithEvents ToolStripSeparator3 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents close1b As System.Windows.Forms.ToolStripButton
+    Friend WithEvents saveenc As System.Windows.Forms.ToolStripButton
+    Friend WithEvents loadB As System.Windows.Forms.ToolStripButton
+    Friend WithEvents playB As System.Windows.Forms.ToolStripButton
+    Friend WithEvents pauseB As System.Windows.Forms.ToolStripButton
+    Friend WithEvents stop2B As System.Windows.Forms.ToolStripButton
+    Friend WithEvents stepIntoB As System.Windows.Forms.ToolStripButton
+    Friend WithEvents stepOverB As System.Windows.Forms.ToolStripButton
+    Friend WithEvents stepOutB As System.Windows.Forms.ToolStripButton
+    Friend WithEvents ToolStripSeparator2 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents runB As System.Windows.Forms.ToolStripButton
+    Friend WithEvents debugB As System.Windows.Forms.ToolStripButton
+    Friend WithEvents ToolStripSeparator5 As System.Windows.Forms.ToolStripSeparator
+End Class
