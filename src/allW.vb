@@ -332,7 +332,7 @@ Implements ExtData.doer
     Public Sub doplay2(ByVal sender As Object, ByVal e As EventArgs) Handles debugb.Click, playb.Click
         dorun()
     End Sub
-    Public Sub dorun() Implements ExtData.doer.dorun
+    Public Sub dorun()
 
         Tracer("doing dbg run", 0)
 
@@ -649,7 +649,7 @@ Implements ExtData.doer
         adb.DoStop()
     End Sub
 
-    Public Sub selectFile(ByVal fn As String, ByVal side As String) Implements ExtData.doer.selectFile
+    Public Sub selectFile(ByVal fn As String, ByVal side As String)
         ' An empty name with tabs open does nothing. With no tabs it falls through and opens an
         ' unnamed tab.
         If fn = String.Empty And editTabs.TabCount > 0 Then
@@ -668,12 +668,12 @@ Implements ExtData.doer
         Me.newtab(fn, side).Select()
     End Sub
 
-    Public Sub enterTab() Implements ExtData.doer.enterTab
+    Public Sub enterTab()
         mobjects.upd()
         mEditor.np.Focus()
     End Sub
 
-    Public Function licensed() As Boolean Implements ExtData.doer.licensed
+    Public Function licensed() As Boolean
         Return True
     End Function
 
@@ -701,7 +701,7 @@ Implements ExtData.doer
         Next
     End Sub
 
-    Public Function newtab(ByVal fn As String, ByVal side As String) As vpwidget.ExtData.TPage Implements vpwidget.ExtData.doer.newtab
+    Public Function newtab(ByVal fn As String, ByVal side As String) As vpwidget.ExtData.TPage
         Dim tp As New ExtData.TPage
 
         tp.ToolTipText = fn

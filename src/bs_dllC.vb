@@ -116,8 +116,8 @@ Public Class bs_dllC
                 ' The abort flag is checked before every packet. Whatever reply bytes arrived
                 ' during the 50 ms pause after each write are collected.
                 For idx = 0 To rec.PacketCount
-                    If globals.extd.stresult > 0 Then
-                        globals.d.lresult.logm($"load aborted {idx + 1} of {rec.PacketCount}")
+                    If vpwidget.globals.extd.stresult > 0 Then
+                        vpwidget.globals.d.lresult.logm($"load aborted {idx + 1} of {rec.PacketCount}")
                         Return False
                     End If
 
@@ -131,7 +131,7 @@ Public Class bs_dllC
                 progress += "SENT :" & buffer2Str(so, pidx - 1)
 
 
-                globals.d.lresult.logm(String.Format("SUCCESS!!! - " & b))
+                vpwidget.globals.d.lresult.logm(String.Format("SUCCESS!!! - " & b))
 
                 Return True
 
@@ -142,8 +142,8 @@ Public Class bs_dllC
                 Else
                     progress = $"SENDING:{idx + 1} of {rec.PacketCount}"
                 End If
-                globals.d.lresult.logm(progress)
-                globals.d.lresult.load = progress & " on " & .com._port.portname
+                vpwidget.globals.d.lresult.logm(progress)
+                vpwidget.globals.d.lresult.load = progress & " on " & .com._port.portname
                 Return False
             End Try
         End With
@@ -185,12 +185,12 @@ Public Class bs_dllC
             ' AndAlso stops at the first byte whose expected reply does not arrive, so later bytes
             ' are never sent.
             If writeb(66, &HBE, True) AndAlso writeb(83, &HAD, True) AndAlso writeb(50, &HCE, True) AndAlso writeb(0, 0, False) Then
-                id = id & globals.d.name & "," & 1 & " on " & port
-                globals.d.lresult.logm("Connected to " & id & " on " & port)
+                id = id & vpwidget.globals.d.name & "," & 1 & " on " & port
+                vpwidget.globals.d.lresult.logm("Connected to " & id & " on " & port)
                 Return True
             End If
 
-            id = globals.joinc(traceLines, "; ")
+            id = vpwidget.globals.joinc(traceLines, "; ")
 
             Return False
 
@@ -213,7 +213,7 @@ Public Class bs_dllC
             Dim s As String = "resp " & a
             For i2 As Integer = 0 To 10
                 s = s & " " & i2
-                If globals.extd.stresult > 0 Then
+                If vpwidget.globals.extd.stresult > 0 Then
                     Return False
                 End If
 
@@ -257,28 +257,28 @@ Public Class bs_dllC
                 ' both throw, the compile is abandoned.
                 TestRecAlignment(rec)
             Catch e As Exception
-                globals.extd.dbg("Error: " & e.Message)
+                vpwidget.globals.extd.dbg("Error: " & e.Message)
                 Try
                     TestRecAlignmentSo(rec)
                 Catch e2 As Exception
                     rec.Succeeded = 0
-                    globals.d.lresult.Compile.Error = "Compile failed, View *.dyncom file in \.Parallax for more information."
+                    vpwidget.globals.d.lresult.Compile.Error = "Compile failed, View *.dyncom file in \.Parallax for more information."
 
                     Return False
                 End Try
             End Try
 
             rec.SourceSize = code.Length
-            globals.extd.dbg("Starting Compiler:")
+            vpwidget.globals.extd.dbg("Starting Compiler:")
 
             Try
                 CompileDll(rec, ptrChar, False, True, srcRef)
             Catch e As Exception
-                globals.extd.dbg("Error: " & e.Message)
+                vpwidget.globals.extd.dbg("Error: " & e.Message)
                 Try
                     CompileSo(rec, ptrChar, False, True, srcRef)
                 Catch e2 As Exception
-                    globals.extd.dbg("Error second try: " & e2.Message)
+                    vpwidget.globals.extd.dbg("Error second try: " & e2.Message)
                 End Try
             End Try
 
@@ -295,7 +295,7 @@ Public Class bs_dllC
                 Return True
             End If
 
-            With (globals.d.lresult)
+            With (vpwidget.globals.d.lresult)
                 .Compile.Error = Marshal.PtrToStringAnsi(rec.ErrorMsg)
                 errorcode = String.Empty
                 errorrow = 0
@@ -328,7 +328,7 @@ Public Class bs_dllC
                 For n = rec.ErrorStart To rec.ErrorStart + rec.ErrorLength
 
 
-                    errorcode = errorcode & globals.chr(Marshal.ReadByte(ptrChar, n))
+                    errorcode = errorcode & vpwidget.globals.chr(Marshal.ReadByte(ptrChar, n))
 
                 Next
                 .Compile.Error = .Compile.Error & errorcode
@@ -339,7 +339,7 @@ Public Class bs_dllC
                 ' Catch replaces Compile.Error.
                 If .Compile.line > 1 Then
                     Dim ln As String()
-                    ln = globals.split(code, vbCrLf)
+                    ln = vpwidget.globals.split(code, vbCrLf)
 
                     .Compile.l1 = ln(.Compile.line - 1)
                     .Compile.l2 = ln(.Compile.line)
@@ -353,7 +353,7 @@ Public Class bs_dllC
 
         Catch e As Exception
             rec.Succeeded = 0
-            globals.d.lresult.Compile.Error = "Compile failed, " & e.Message
+            vpwidget.globals.d.lresult.Compile.Error = "Compile failed, " & e.Message
         End Try
         Return False
 

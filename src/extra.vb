@@ -1,9 +1,9 @@
 Imports vpwidget
 
 Public Class extra
-	Inherits vpwidget.ExtData.doer
+	Implements vpwidget.ExtData.doer
 	Public overview As New List(Of Integer)
-	Public Function dothis(ByVal x As Integer, Optional ByVal y As Object = Nothing) As Integer
+	Public Function dothis(ByVal x As Integer, Optional ByVal y As Object = Nothing) As Integer Implements ExtData.doer.dothis
 		Select Case x
 			Case 0
 			Case 1

@@ -138,7 +138,7 @@ Public Class statsV
         Next
 
         ' Each name must be a statt member name. Enum.Parse throws on any other name.
-        For Each b As String In globals.split(name, ", ")
+        For Each b As String In vpwidget.globals.split(name, ", ")
             k = [Enum].Parse(GetType(statt), b)
             If k <> -1 Then blk(k) = True Else Throw New Exception("no such block: " + b)
         Next

@@ -78,9 +78,9 @@ Public Class videoV
     ''' </summary>
     Public Sub New()
         MyBase.New("Analyze Video", "Video", "video", False, False)
-        det = globals.val(ae.cb.brightness)
-        dec = globals.val(ae.cb.contrast)
-        dgamma = globals.val(ae.cb.gamma)
+        det = vpwidget.globals.val(ae.cb.brightness)
+        dec = vpwidget.globals.val(ae.cb.contrast)
+        dgamma = vpwidget.globals.val(ae.cb.gamma)
         Me.dogamma()
     End Sub
     Public Overrides Sub _del()
@@ -114,11 +114,11 @@ Public Class videoV
         For Each a As Collections.Generic.KeyValuePair(Of String, String) In s
             Select Case a.Key
                 Case "brightness"
-                    det = globals.val(a.Value)
+                    det = vpwidget.globals.val(a.Value)
                 Case "contrast"
-                    dec = globals.val(a.Value)
+                    dec = vpwidget.globals.val(a.Value)
                 Case "gamma"
-                    dgamma = globals.val(a.Value)
+                    dgamma = vpwidget.globals.val(a.Value)
                 Case "mode"
                     ' Names are lowered before parsing, so "Edge" matches edge; a name not in
                     ' videoe throws.
@@ -172,9 +172,9 @@ Public Class videoV
         Dim ov As OpenCVBgnd = CType(extd.obj("background"), OpenCVBgnd)
         name = "Analyze Video"
         Dim cd As New Dictionary(Of String, String)
-        If det <> globals.val(ae.cb.brightness) Then cd("brightness") = det.ToString
-        If dec <> globals.val(ae.cb.contrast) Then cd("contrast") = dec.ToString
-        If dgamma <> globals.val(ae.cb.gamma) Then cd("gamma") = dgamma.ToString
+        If det <> vpwidget.globals.val(ae.cb.brightness) Then cd("brightness") = det.ToString
+        If dec <> vpwidget.globals.val(ae.cb.contrast) Then cd("contrast") = dec.ToString
+        If dgamma <> vpwidget.globals.val(ae.cb.gamma) Then cd("gamma") = dgamma.ToString
         If ov.cvmode <> 0 Then cd("mode") = CType(ov.cvmode, videoV.videoe).ToString
         If (ov.source <> String.Empty) AndAlso (ov.source <> "Live") Then cd("source") = ov.source
         Dim aa As New List(Of String)

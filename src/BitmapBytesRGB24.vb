@@ -1,0 +1,2 @@
+Public Class BitmapBytesRGB24
+End Class

@@ -1,0 +1,3 @@
+Public Class ChEdit
+    Inherits Form
+End Class

@@ -1,0 +1,2 @@
+Public Class CheckCircle
+End Class

@@ -1,0 +1,3 @@
+Public Class FullScreen
+    Inherits Form
+End Class

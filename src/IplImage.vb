@@ -1,0 +1,2 @@
+Public Structure IplImage
+End Structure

@@ -1,0 +1,3 @@
+Public Class LMsg
+    Inherits Form
+End Class

@@ -1,0 +1,2 @@
+Public Class MessageBox2
+End Class

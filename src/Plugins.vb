@@ -1,0 +1,2 @@
+Public Class Plugins
+End Class

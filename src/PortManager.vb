@@ -1,0 +1,2 @@
+Public Class PortManager
+End Class

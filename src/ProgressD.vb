@@ -1,0 +1,3 @@
+Public Class ProgressD
+    Inherits Form
+End Class

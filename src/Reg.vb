@@ -1,0 +1,3 @@
+Public Class Reg
+    Inherits Form
+End Class

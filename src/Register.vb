@@ -1,0 +1,2 @@
+Public Class Register
+End Class

@@ -1,0 +1,2 @@
+Public Class StreamC
+End Class

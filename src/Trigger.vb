@@ -1,0 +1,3 @@
+Public Class Trigger
+    Public Shared extval As Integer
+End Class

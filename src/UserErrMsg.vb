@@ -1,0 +1,3 @@
+Public Class UserErrMsg
+    Inherits Form
+End Class

@@ -1,0 +1,3 @@
+Public Class WidgetBgnd
+    Inherits UserControl
+End Class

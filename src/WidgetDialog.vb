@@ -1,0 +1,3 @@
+Public Class WidgetDialog
+    Inherits Form
+End Class

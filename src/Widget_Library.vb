@@ -1,0 +1,2 @@
+Public Class Widget_Library
+End Class

@@ -1,0 +1,3 @@
+Public Class ardC
+    Inherits ComlinkC
+End Class

@@ -1,0 +1,4 @@
+Public Class asebaC
+    Inherits compilerC
+    Public Shared text As String = "asebaC"
+End Class

@@ -1,0 +1,2 @@
+Public Class aviseC
+End Class

@@ -1,0 +1,3 @@
+Public Class conAsebaC
+    Inherits ComlinkC
+End Class

@@ -1,0 +1,2 @@
+Public Class eeprom
+End Class

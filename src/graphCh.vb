@@ -1,0 +1,2 @@
+Public Class graphCh
+End Class

@@ -1,0 +1,3 @@
+Public Class hfile
+    Inherits Form
+End Class

@@ -1,0 +1,3 @@
+Public Class m1
+    Inherits Form
+End Class

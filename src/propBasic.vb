@@ -1,0 +1,4 @@
+Public Class propBasic
+    Inherits compilerC
+    Public Shared text As String = "propBasic"
+End Class

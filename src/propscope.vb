@@ -1,0 +1,2 @@
+Public Class propscope
+End Class

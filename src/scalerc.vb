@@ -1,0 +1,2 @@
+Public Class scalerc
+End Class

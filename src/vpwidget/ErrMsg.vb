@@ -1,0 +1,5 @@
+Namespace Global.vpwidget
+    Public Class ErrMsg
+        Inherits Form
+    End Class
+End Namespace
