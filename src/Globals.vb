@@ -409,13 +409,13 @@ Public Module Globals
         sb.AppendFormat("My.Version is {0}, Email {1}", My.Application.Info.Version, My.Settings.emailReg)
         If vpwidget.globals.traceWrap Then
             ' traceStr is used as a ring. After a wrap, the older part from traceIdx to 100 is
-            ' written first and then 0 to traceIdx, so output runs oldest first. The buffer must
+            ' written first and then 0 up to traceIdx, so output runs oldest first. The buffer must
             ' hold at least 101 entries. Reading the trace resets it.
             For j As Integer = vpwidget.globals.traceIdx To 100
                 sb.AppendLine(vpwidget.globals.traceStr(j))
             Next
         End If
-        For j As Integer = 0 To vpwidget.globals.traceIdx
+        For j As Integer = 0 To vpwidget.globals.traceIdx - 1
             sb.AppendLine(vpwidget.globals.traceStr(j))
         Next
         vpwidget.globals.traceWrap = False

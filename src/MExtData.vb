@@ -624,7 +624,7 @@ Public Class MExtData
             End If
             If sl > 0 Then
                 rt.Select(sr, sl)
-                rt.SelectionColor = Drawing.Color.Red
+                rt.SelectionColor = Color.Red
             End If
             rt.DeselectAll()
 
@@ -705,11 +705,11 @@ Public Class MExtData
     End Function
 
     ''' <summary>
-    ''' The previous result and file name are cleared before each link attempt.
+    ''' The previous result is cleared and the file to run is taken before each link attempt.
     ''' </summary>
     Private Function doLink() As Boolean
         d.rslt = String.Empty
-        d.fn = String.Empty
+        d.fn = startupopt.fn
         Return linkG.link()
     End Function
 
@@ -805,15 +805,15 @@ Public Class MExtData
         ' then restarts, and Kill ends this instance.
         Try
             b = My.Settings.iupgraded
-        Catch ex As Configuration.ConfigurationException
+        Catch ex As System.Configuration.ConfigurationException
 
-            If Not ex.InnerException Is Nothing AndAlso TypeOf ex.InnerException Is Configuration.ConfigurationException Then
-                Dim en As Configuration.ConfigurationException = CType(ex.InnerException, Configuration.ConfigurationException)
+            If Not ex.InnerException Is Nothing AndAlso TypeOf ex.InnerException Is System.Configuration.ConfigurationException Then
+                Dim en As System.Configuration.ConfigurationException = CType(ex.InnerException, System.Configuration.ConfigurationException)
                 Dim s As String = en.Filename
-                Dim m1 As Text.RegularExpressions.Match
+                Dim m1 As System.Text.RegularExpressions.Match
 
                 If s = String.Empty Then
-                    m1 = Text.RegularExpressions.Regex.Match(ex.InnerException.Message, "Configuration file:(.*)")
+                    m1 = System.Text.RegularExpressions.Regex.Match(ex.InnerException.Message, "Configuration file:(.*)")
                     If m1.Success Then
                         s = m1.Groups(1).Value
                     End If

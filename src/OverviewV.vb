@@ -39,7 +39,7 @@ Public Class OverviewV : Inherits vpwidget.wc
     If Not scrR.Contains(p) Then Return Nothing
     ' Skips the header row. For example, scrR.Y 100, fonth 14 and p.Y 130 give (130-100-14)\14 =
     ' 1.
-    Dim i As Integer = (p.Y - scrR.Y - fonth) \ fonth
+    Dim i As Integer = Math.Floor((p.Y - scrR.Y - fonth) / fonth)
     If i < 0 Or i >= eedata.overview.Count Then Return Nothing
     ' Turns the table row into an index into vp.d.dat.ch.
     i = eedata.overview(i)
@@ -117,9 +117,9 @@ Public Class OverviewV : Inherits vpwidget.wc
           ii = mygraph.lookupint(.name)
           ' Min, max and average are only shown for channels on the graph whose type is not 2.
           If ii > -1 AndAlso .type <> 2 Then
-            tgfx.DrawString(vp.extd.sciString(mygraph.ch(ii).min, "0.00", 3), fontP, Brushes.Black, scrP(3).X, si)
-            tgfx.DrawString(vp.extd.sciString(mygraph.ch(ii).max, "0.00", 3), fontP, Brushes.Black, scrP(4).X, si)
-            tgfx.DrawString(vp.extd.sciString(mygraph.ch(ii).avg, "0.00", 3), fontP, Brushes.Black, scrP(5).X, si)
+            tgfx.DrawString(vp.extd.sciString(mygraph.ch(ii).min, "{0:0.00}{1}", 3), fontP, Brushes.Black, scrP(3).X, si)
+            tgfx.DrawString(vp.extd.sciString(mygraph.ch(ii).max, "{0:0.00}{1}", 3), fontP, Brushes.Black, scrP(4).X, si)
+            tgfx.DrawString(vp.extd.sciString(mygraph.ch(ii).avg, "{0:0.00}{1}", 3), fontP, Brushes.Black, scrP(5).X, si)
           End If
         End With
         i += 1

@@ -5,7 +5,7 @@ Imports vpwidget
 ''' </summary>
 Public Module a
     Public mdbg As allW
-    Public mEditor As Editor
+    Public mEditor As New Editor
     Public mcall As callP
     Public mwatch As watchP
     Public mpins As pinsP
@@ -15,7 +15,7 @@ Public Module a
     Public mmem As MemP
     Public mfiles As New filesP
     Public mobjects As New objectsP
-    Public adb As Debugger2
+    Public adb As Debugger2 = New debuglogic
     Public wl As New DebuggerVars
     Public stackt As New List(Of String)
     ''' <summary>

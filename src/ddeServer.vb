@@ -104,7 +104,7 @@ Partial Public Class ddeServerC
     End Sub
 
     Private Sub OnAdviseClient(item As String, text As String, indicated As Boolean)
-        Dim o As Match = Regex.Match(text, "clientdde\[(.*?)\]:(.*?):(.*)")
+        Dim o As Match = Regex.Match(text, "clientdde(?:\[\])?\[(.*?)\]:(.*?):(.*)")
         If Not o.Success Then
             Tracer("Error parsing clientDDE " + text, 0)
             Return
@@ -165,19 +165,19 @@ Partial Public Class ddeServerC
                 extd.mainform.poke(command, String.Empty)
             Case Else 'normal push keys
                 If command.StartsWith("openfile") Then extd.mainform.poke("openfile3", command.Substring(8))
-                If command.StartsWith("loadprop") Then extd.mainform.poke("loadprops", command.Substring(6))
-                If command.StartsWith("saveprop") Then extd.mainform.poke("saveprops", command.Substring(7))
+                If command.StartsWith("loadprop") Then extd.mainform.poke("loadprops", command.Substring(8))
+                If command.StartsWith("saveprop") Then extd.mainform.poke("saveprops", command.Substring(8))
                 Dim o As Match = Regex.Match(command, "macro\[(.*?)\]")
                 If o.Success Then
                     mf.Invoke(New doUIThread(AddressOf loadprop), o.Groups(1).Value)
                 Else
-                    o = Regex.Match(command, "clientdde\[(.*?)\]:(.*?):(.*)")
+                    o = Regex.Match(command, "clientdde\[([^\]]*)\]:(.*?):(.*)")
                     If o.Success Then
-                        OnAdviseClient(o.Groups(1).Value, o.Groups(2).Value, False)
+                        OnAdviseClient(o.Groups(3).Value, command, False)
                     Else
                         o = Regex.Match(command, "clientdde\[\]\[(.*?)\]:(.*?):(.*)")
                         'register pokee
-                        If o.Success Then OnAdviseClient(o.Groups(1).Value, o.Groups(2).Value, True) Else Tracer("Unknown command :" + command, 0)
+                        If o.Success Then OnAdviseClient(o.Groups(3).Value, command, True) Else Tracer("Unknown command :" + command, 0)
                     End If
                 End If
         End Select

@@ -148,6 +148,13 @@ Public Class editorV
 		scrR.Height = scrR.Y - ploc.Y
 		scrR.Location = ploc
 	End Sub
+	''' <summary>
+	''' Placing the editor lays out its rows.
+	''' </summary>
+	Public Overrides Function _updateRect(ByVal clip As Rectangle, Optional ByVal recurse As Boolean = True) As Boolean
+		aab(clip)
+		Return True
+	End Function
 	Public Function lookupint(ByVal s As String) As Integer
 		For i As Integer = 0 To ch.Count - 1
 			If ch(i).ext.name = s Then Return i

@@ -13,7 +13,7 @@ Public Class extra
 				' mode test passes; otherwise it holds every channel.
 				overview.Clear()
 				If (d.cfg.hasEntry(ag.co(-1827588015))) And (extd.mode > 0 Or extd.mode2 = 1) Then
-					Dim s As String = d.cfg.get_cfgstring(ag.co(-1827588015))
+					Dim s As String = d.cfg.cfgstring(ag.co(-1827588015))
 					Dim ms As String = String.Empty
 					Dim mss As Dictionary(Of String, String) = d.cfg.parsenamedetail(s, ms)
 					For Each a As String In d.cfg.splitparens(mss(ag.co(-1827541592)))

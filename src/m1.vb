@@ -1,3 +1,173 @@
+Imports vpwidget
+
+''' <summary>
+''' The main window: a tool strip, and the Status tab control whose first page shows the status
+''' line, followed by the IDE's "commands" tab and one tab per view. Sub Main starts the program.
+''' </summary>
 Public Class m1
     Inherits Form
+    Public tools As New ToolStrip
+    Public WithEvents Status As New TabControl With {.Dock = DockStyle.Fill}
+    Public sStatus1 As New Label With {.Dock = DockStyle.Fill, .TextAlign = ContentAlignment.MiddleCenter}
+    Private WithEvents connectb, disconnectb, pauseb, saveb, openb, infob As ToolStripButton
+
+    Public Shared Sub Main()
+        Application.EnableVisualStyles()
+        Application.Run(start(Environment.GetCommandLineArgs))
+    End Sub
+    ''' <summary>
+    ''' Sets up the shared state, registers the widget types, reads the command line (args(0) is
+    ''' the program) and makes the main window.
+    ''' </summary>
+    Public Shared Function start(ByVal args() As String) As m1
+        Globals.init()
+        extd.mode = 0
+        extd.initfirm(IO.Path.GetDirectoryName(GetType(m1).Assembly.Location), "vplib")
+        extd.obj("extra1") = New extra
+        Globals.gettypes()
+        fileio.parseCommandLine(args)
+        Return New m1
+    End Function
+
+    Public Sub New()
+        Text = "vplib"
+        Size = New Size(900, 650)
+        Dim st As New ExtData.TPage With {.Text = "Status", .Tag = "Status", .Name = "Status"}
+        st.Controls.Add(sStatus1)
+        Status.TabPages.Add(st)
+        connectb = New ToolStripButton("Connect")
+        disconnectb = New ToolStripButton("Disconnect")
+        pauseb = New ToolStripButton("Pause")
+        saveb = New ToolStripButton("Save data")
+        openb = New ToolStripButton("Open data")
+        infob = New ToolStripButton("Connection info")
+        tools.Items.AddRange(New ToolStripItem() {connectb, disconnectb, pauseb, saveb, openb, infob})
+        Controls.Add(Status)
+        Controls.Add(tools)
+    End Sub
+
+    Private Sub m1_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
+        mf = Me : mfvp = Me : md = Me
+        gtabs = Status
+        extd.mainform = Me
+        vlib = New Widget_Library
+        linkG = New linkerc
+        nxt = New NKH.MindSqualls.BlockAdapter
+        changed = New Dictionary(Of String, Object)
+        clientl = New Dictionary(Of String, ddeClientC)
+        avisel = New Dictionary(Of String, aviseC)
+        globalgfx = CreateGraphics()
+        extd.switchdevice(PropellerC.text)
+        d.portd = If(extd.portlist.find(My.Settings.port), extd.autobot)
+        If My.Settings.port = "AUTO" Then d.portd = extd.autobot
+        extd.obj(obg) = New OpenCVBgnd(extd.allow(0))
+        botdata2.init(tools, Nothing)
+        botdata2.updateport()
+        Globals.getmy(Me)
+        extd.running = True
+        Globals.restartclean()
+    End Sub
+
+    Private Sub m1_Shown(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Shown
+        If Not extd.allow(0) Then
+            Using n As New Ng
+                n.ShowDialog(Me)
+            End Using
+        End If
+        If startupopt.edit AndAlso mdbg IsNot Nothing Then mdbg.open(startupopt.fn)
+        If startupopt.run Then extd.connectProp()
+    End Sub
+
+    ''' <summary>
+    ''' Leaving a tab tears its view down; the selected tab's view is built.
+    ''' </summary>
+    Private Sub tabchange(ByVal sender As Object, ByVal e As EventArgs) Handles Status.SelectedIndexChanged
+        Globals.leaveview()
+        Dim t As TabPage = Status.SelectedTab
+        If t Is Nothing OrElse Status.SelectedIndex = 0 Then Return
+        extd.lastview = CStr(t.Tag)
+        Globals.newview(t, CStr(t.Tag), t.Name)
+    End Sub
+
+    Private Sub m1_Closing(ByVal sender As Object, ByVal e As FormClosingEventArgs) Handles Me.FormClosing
+        Globals.leaveview()
+        extd.disconnectProp()
+        Globals.sendactivate(0)
+        Globals.setMy(My.Settings.custom, If(WindowState = FormWindowState.Normal, Size, My.Settings.winsize), If(WindowState = FormWindowState.Normal, Location, My.Settings.winloc), d.portd.cfg, My.Settings.hwfile, My.Settings.spinFname, My.Settings.level, My.Settings.runmode)
+        extd.running = False
+        extd.enddevices()
+    End Sub
+
+    ''' <summary>
+    ''' Shows a dialog that reports back by itself (the file chooser), without blocking.
+    ''' </summary>
+    Public Sub showdialog2(ByVal f As Form)
+        f.Show(Me)
+    End Sub
+
+    ''' <summary>
+    ''' Commands from other programs: exit or quit, newfile (start afresh), openfile3 (open a
+    ''' data file), loadprops and saveprops (read and write a configuration file).
+    ''' </summary>
+    Public Sub poke(ByVal cmd As String, ByVal arg As String)
+        If InvokeRequired Then Invoke(Sub() poke(cmd, arg)) : Return
+        Select Case cmd
+            Case "exit", "quit" : Close()
+            Case "newfile" : Globals.restartclean()
+            Case "openfile3"
+                Select Case IO.Path.GetExtension(arg).ToLower
+                    Case ".csv" : fileio.opencsv(arg, ","c)
+                    Case ".tsv" : fileio.opencsv(arg, ControlChars.Tab)
+                    Case ".mat" : fileio.openmat(arg)
+                End Select
+            Case "loadprops" : fileio.readcfg(arg)
+            Case "saveprops" : fileio.savecfg(arg)
+        End Select
+    End Sub
+
+    ''' <summary>
+    ''' Answers for other programs: the graph window's data, the last result, the first three
+    ''' channels' values, the device.
+    ''' </summary>
+    Public Function request(ByVal item As String) As String
+        Select Case item
+            Case "data" : Return fileio.getdata()
+            Case "exec2" : Return d.rslt
+            Case "analog0", "analog1", "analog2"
+                Dim n As Integer = vali(item.Substring(6))
+                Return If(n < d.dat.numCh, d.dat.ch(n).inbase(False), String.Empty)
+            Case "dev" : Return d.name
+        End Select
+        Return String.Empty
+    End Function
+
+    ''' <summary>
+    ''' 1000 brings the IDE's "commands" tab to the front.
+    ''' </summary>
+    Public Function dothis(ByVal x As Integer) As Integer
+        If x = 1000 AndAlso Status.TabPages.ContainsKey("commands") Then Status.SelectedTab = Status.TabPages("commands")
+        Return 0
+    End Function
+
+    Private Sub connect(ByVal sender As Object, ByVal e As EventArgs) Handles connectb.Click
+        extd.connectProp()
+    End Sub
+    Private Sub disconnect(ByVal sender As Object, ByVal e As EventArgs) Handles disconnectb.Click
+        extd.disconnectProp()
+        updatestatbar("Disconnected")
+    End Sub
+    Private Sub dopause(ByVal sender As Object, ByVal e As EventArgs) Handles pauseb.Click
+        extd.pause()
+        pauseb.Checked = extd.paused <> 0
+    End Sub
+    Private Sub savedata(ByVal sender As Object, ByVal e As EventArgs) Handles saveb.Click
+        fileio.doSavedial()
+    End Sub
+    Private Sub opendata(ByVal sender As Object, ByVal e As EventArgs) Handles openb.Click
+        fileio.doOpen()
+    End Sub
+    Private Sub info(ByVal sender As Object, ByVal e As EventArgs) Handles infob.Click
+        Dim c As New ConnectionInfo
+        c.Show(Me)
+    End Sub
 End Class

@@ -27,7 +27,21 @@ Public Class imageV
     Public Sub New()
         MyBase.New(co(-1827590516), co(-1827593200), String.Empty, True, False)
     End Sub
-
+    Private img As Image
+    ''' <summary>
+    ''' The picture is the file the name gives, in the view folder; without a size it takes the
+    ''' picture's.
+    ''' </summary>
+    Public Overrides Sub _fromXML(ByVal elem As xmlelement2)
+        MyBase._fromXML(elem)
+        Dim f As String = IO.Path.Combine(extd.visdir, name)
+        If Not extd.picCache.TryGetValue(f, img) Then img = Image.FromFile(f) : extd.picCache(f) = img
+        If relR.Size.IsEmpty Then relR.Size = img.Size
+    End Sub
+    Public Overrides Sub _Paint(ByVal tgfx As Graphics)
+        tgfx.DrawImage(img, scrR)
+        MyBase._Paint(tgfx)
+    End Sub
 End Class
 
 Public Class labelV

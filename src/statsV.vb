@@ -105,7 +105,7 @@ Public Class statsV
     Public Overrides Function _doMove(ByVal p As System.Drawing.Point) As moveres
         Dim m As moveres = MyBase._doMove(p)
         If m IsNot Nothing Then Return m
-        If scrP.Length < 20 Then Return Nothing
+        If scrP.Length < 22 Then Return Nothing
         ' The hit area is two font heights wide and one high, starting at slot 20 or 21.
         If New Rectangle(scrP(20), New Size(fontP.Height * 2, fontP.Height)).Contains(p) Then Return New moveres(Cursors.Hand, Me, 1)
         If New Rectangle(scrP(21), New Size(fontP.Height * 2, fontP.Height)).Contains(p) Then Return New moveres(Cursors.Hand, Me, 1)

@@ -209,22 +209,22 @@ Namespace Global.vpwidget
             If String.IsNullOrEmpty(s) Then Clipboard.Clear() Else Clipboard.SetText(s)
         End Sub
         ''' <summary>
-        ''' Chooses the device whose compiler takes files of the extension ext (with or without
-        ''' the dot); an unknown extension keeps the device.
+        ''' Chooses the device that takes source files of extension ext (with or without the dot);
+        ''' an extension no device takes keeps the device.
         ''' </summary>
         Public Sub setdevice(ByVal ext As String)
-            If String.IsNullOrEmpty(ext) Then Return
-            ext = ext.TrimStart("."c).ToLower
-            For Each t As Type In GetType(compilerC).Assembly.GetTypes
-                If Not t.IsSubclassOf(GetType(compilerC)) OrElse t.IsAbstract Then Continue For
-                Dim f As Reflection.FieldInfo = t.GetField("text", Reflection.BindingFlags.Public Or Reflection.BindingFlags.Static)
-                If f Is Nothing Then Continue For
-                Dim c As compilerC = CType(Activator.CreateInstance(t), compilerC)
-                If c.ext IsNot Nothing AndAlso c.ext.TrimStart("."c).ToLower = ext Then
-                    switchdevice(CStr(f.GetValue(Nothing)), If(d Is Nothing, Nothing, d.nick))
-                    Return
-                End If
-            Next
+            Dim f As String
+            Select Case If(ext, String.Empty).TrimStart("."c).ToLower
+                Case "spin", "binary", "c", "vpgdb", "vpprj", "vpcats" : f = vplib.PropellerC.text
+                Case "bs2" : f = vplib.bsC.text
+                Case "bas" : f = vplib.picaxeC.text
+                Case "ino", "pde" : f = vplib.arduinoC.text
+                Case "java" : f = vplib.nxtC.text
+                Case "aesl" : f = vplib.asebaC.text
+                Case "pbas" : f = vplib.propBasic.text
+                Case Else : Return
+            End Select
+            switchdevice(f, If(d Is Nothing, Nothing, d.nick))
         End Sub
 
         ' Services the program supplies in MExtData.

@@ -118,7 +118,11 @@ Namespace Global.vpwidget
         Public ftitle As String = String.Empty
         Public hw As String = String.Empty
         Public whenshown, livedit, initvar As String
-        Public doconfig, canconnect, hidemenu, noconnect As Boolean
+        Public doconfig, hidemenu, noconnect As Boolean
+        ''' <summary>
+        ''' A device connects after loading unless its kind says otherwise.
+        ''' </summary>
+        Public canconnect As Boolean = True
         Public haslivevalues, livevalues As Boolean
         Public connected As Boolean
         Public toEEPROM, dostop, noVP, wDBg, dontShowCompileError As Boolean

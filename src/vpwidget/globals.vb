@@ -74,6 +74,32 @@ Namespace Global.vpwidget
             Return w
         End Function
 
+        ''' <summary>
+        ''' The view file being shown, for error reports.
+        ''' </summary>
+        Public viewfile As String = String.Empty
+
+        ''' <summary>
+        ''' The file name of the program itself, which is never loaded as a plugin.
+        ''' </summary>
+        Public Function loader1Name() As String
+            Return IO.Path.GetFileName(Reflection.Assembly.GetExecutingAssembly.Location).ToLower
+        End Function
+        ''' <summary>
+        ''' The lines of the view file around line (1-based) for an error report: st moves to where
+        ''' that line starts in the report and errline is its length.
+        ''' </summary>
+        Public Function getxmlfromline(ByVal line As Integer, ByRef st As Integer, ByRef errline As Integer) As String
+            If Not IO.File.Exists(viewfile) Then Return String.Empty
+            Dim l() As String = IO.File.ReadAllLines(viewfile)
+            Dim sb As New Text.StringBuilder
+            For i As Integer = Math.Max(1, line - 2) To Math.Min(l.Length, line + 2)
+                If i = line Then st += sb.Length : errline = l(i - 1).Length
+                sb.AppendLine(l(i - 1))
+            Next
+            Return sb.ToString
+        End Function
+
         Public Sub Tracer(ByVal s As String, ByVal level As Integer)
             SyncLock traceStr
                 traceStr(traceIdx) = s
@@ -90,6 +116,9 @@ Namespace Global.vpwidget
         ''' The program's settings, under the name the framework's callers use.
         ''' </summary>
         Friend Function cb() As vplib.My.MySettings
+            Return vplib.My.Settings
+        End Function
+        Friend Function activeControl() As vplib.My.MySettings
             Return vplib.My.Settings
         End Function
 
@@ -196,6 +225,14 @@ Namespace Global.vpwidget
         Public ReadOnly Property s28 As String
             Get
                 Return "s28"
+            End Get
+        End Property
+        ''' <summary>
+        ''' The program's folder (extd.appdir).
+        ''' </summary>
+        Public ReadOnly Property appdir As String
+            Get
+                Return extd.appdir
             End Get
         End Property
     End Module

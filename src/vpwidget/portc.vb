@@ -5,9 +5,7 @@ Imports System.Threading
 Namespace Global.vpwidget
     ''' <summary>
     ''' A serial port. A reader thread collects what arrives: read and readbyte take it from the
-    ''' queue, and after OpenStream it is handed on to the link's receive handler instead. A port
-    ''' named by a file path (a pseudo-terminal such as the simulated board's) is read and written
-    ''' as a plain stream, since a pseudo-terminal has no modem lines to open it as a serial port.
+    ''' queue, and after OpenStream it is handed on to the link's receive handler instead.
     ''' </summary>
     Public Class portc
         ''' <summary>
@@ -18,7 +16,6 @@ Namespace Global.vpwidget
 
         Public portname As String
         Private sp As SerialPort
-        Private fs As FileStream
         Private s As Stream
         Private q As New Queue(Of Byte)
         Private reader As Thread
@@ -33,15 +30,17 @@ Namespace Global.vpwidget
         Public Sub New(ByVal name As String, ByVal baud As Integer)
             portname = name
             _baud = If(baud > 0, baud, 115200)
-            If name.StartsWith("/") AndAlso Not name.StartsWith("/dev/tty") Then
-                fs = New FileStream(name, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite, 1, False)
-                s = fs
-            Else
+            Try
                 sp = New SerialPort(name, _baud, Parity.None, 8, StopBits.One)
-                sp.ReadTimeout = SerialPort.InfiniteTimeout
                 sp.Open()
                 s = sp.BaseStream
-            End If
+            Catch ex As Exception
+                ' A pseudo-terminal cannot be opened as a serial port: its path is read and written
+                ' as a plain stream.
+                sp = Nothing
+                If Not File.Exists(name) Then Throw
+                s = New FileStream(name, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite, 1, False)
+            End Try
             reader = New Thread(AddressOf readloop) With {.IsBackground = True, .Name = "port " & name}
             reader.Start()
         End Sub

@@ -63,7 +63,8 @@ Namespace Global.vpwidget
         Public xmlline As Integer
 
         Public Sub New(ByVal t As String, ByVal n As String, ByVal ic As String, ByVal img As Boolean, ByVal fixed As Boolean)
-            type = t
+            ' A widget class that gives no type is known by its class name without the last letter.
+            type = If(t = String.Empty, Me.GetType.Name.Substring(0, Me.GetType.Name.Length - 1), t)
             name = n
             icon = ic
             isimage = img
@@ -105,13 +106,14 @@ Namespace Global.vpwidget
         End Sub
 
         ''' <summary>
-        ''' Loads the widget from its element: the common attributes through _fromXML, then its
-        ''' children. An error names the widget.
+        ''' Loads the widget from its element: the common attributes, then _fromXML (whose base
+        ''' makes the child widgets). An error names the widget.
         ''' </summary>
         Public Sub fromXML(ByVal x As XmlElement, ByVal p As wc, ByVal doc As XmlDocument, ByVal fresh As Boolean)
             If p IsNot Nothing Then parent = p
             If TypeOf x Is xmlelement2 Then xmlline = CType(x, xmlelement2).line
             Try
+                readattr(x)
                 _fromXML(CType(x, xmlelement2))
             Catch ex As wdgtex
                 Throw
@@ -119,11 +121,7 @@ Namespace Global.vpwidget
                 Throw New wdgtex(ex.Message, Me, ex)
             End Try
         End Sub
-        ''' <summary>
-        ''' Reads the common attributes and makes the child widgets.
-        ''' </summary>
-        Public Overridable Sub _fromXML(ByVal elem As xmlelement2)
-            Dim e As XmlElement = elem
+        Private Sub readattr(ByVal e As XmlElement)
             If e.HasAttribute("name") Then name = e.GetAttribute("name")
             If e.HasAttribute("p") Then
                 Dim l As New List(Of Point)
@@ -133,16 +131,15 @@ Namespace Global.vpwidget
                 Next
                 relP = l.ToArray
             End If
-            If relP.Length > 1 Then
-                relR = Rectangle.FromLTRB(relP(0).X, relP(0).Y, relP(1).X, relP(1).Y)
-            ElseIf relP.Length = 1 Then
-                relR.Location = relP(0)
+            ' The widget spans its points; a single point only places it.
+            If relP.Length > 0 Then
+                relR = Rectangle.FromLTRB(relP.Min(Function(q) q.X), relP.Min(Function(q) q.Y), relP.Max(Function(q) q.X), relP.Max(Function(q) q.Y))
             End If
             If e.HasAttribute("labels") Then labels = e.GetAttribute("labels").Split(","c)
             If e.HasAttribute("cfg") Then cfg = e.GetAttribute("cfg").Split(","c)
             If e.HasAttribute("font") Then fontr = str2font(e.GetAttribute("font")) : fontP = fontr
             If e.HasAttribute("color") Then
-                color = Color.FromName(e.GetAttribute("color"))
+                color = conv.str2color(e.GetAttribute("color"))
                 br = New SolidBrush(color)
             End If
             Select Case e.GetAttribute("align")
@@ -156,11 +153,13 @@ Namespace Global.vpwidget
                 varp = If(d Is Nothing, -1, d.dat.lookupInt(varname))
                 vvarp = varp
             End If
-            For Each n As XmlNode In e.ChildNodes
-                If TypeOf n Is XmlElement Then
-                    Dim c As wc = newvisc(Me, n.Name)
-                    c.fromXML(CType(n, XmlElement), Me, Nothing, False)
-                End If
+        End Sub
+        ''' <summary>
+        ''' The widget's own part of loading; the base makes the child widgets.
+        ''' </summary>
+        Public Overridable Sub _fromXML(ByVal elem As xmlelement2)
+            For Each n As XmlNode In elem.ChildNodes
+                If TypeOf n Is XmlElement Then newvisc(Me, n.Name).fromXML(CType(n, XmlElement), Me, Nothing, False)
             Next
         End Sub
 
@@ -188,7 +187,7 @@ Namespace Global.vpwidget
             If labels.Length > 0 Then e.SetAttribute("labels", joinc(labels, ","))
             If cfg IsNot Nothing Then e.SetAttribute("cfg", joinc(cfg, ","))
             If fontr IsNot SystemFonts.DefaultFont Then e.SetAttribute("font", font2str(fontr))
-            If color <> Color.Black Then e.SetAttribute("color", color.Name)
+            If color <> Color.Black Then e.SetAttribute("color", conv.color2str(color))
             If varname > String.Empty Then e.SetAttribute("var", varname)
         End Sub
         ''' <summary>
@@ -296,7 +295,23 @@ Namespace Global.vpwidget
         ''' Takes the widget's saved settings; the base gives each child its own.
         ''' </summary>
         Public Overridable Sub _frcfg(ByVal s As Dictionary(Of String, String))
+            For Each c As wc In gChild
+                c._frcfg(cfgdict(c.name))
+            Next
         End Sub
+        ''' <summary>
+        ''' The configuration entry named n as key=value pairs; an item without "=" has an empty
+        ''' value, and a missing entry gives none.
+        ''' </summary>
+        Public Shared Function cfgdict(ByVal n As String) As Dictionary(Of String, String)
+            Dim r As New Dictionary(Of String, String)
+            If d Is Nothing OrElse Not d.cfg.hasEntry(n) Then Return r
+            For Each s As String In d.cfg.get_cfglist(n)
+                Dim v As String = Nothing
+                r(d.cfg.parsenamevalue(s, v)) = v
+            Next
+            Return r
+        End Function
         ''' <summary>
         ''' Writes the widget's settings into the configuration; the base asks the children.
         ''' </summary>

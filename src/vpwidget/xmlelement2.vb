@@ -23,6 +23,13 @@ Namespace Global.vpwidget
         Public Overrides Function CreateElement(ByVal prefix As String, ByVal localName As String, ByVal namespaceURI As String) As XmlElement
             Return New xmlelement2(prefix, localName, namespaceURI, Me, If(rd Is Nothing, 0, rd.LineNumber))
         End Function
+        ''' <summary>
+        ''' Attribute names that are not valid XML names are written encoded in view files, as the
+        ''' element names are; they are read back decoded.
+        ''' </summary>
+        Public Overrides Function CreateAttribute(ByVal prefix As String, ByVal localName As String, ByVal namespaceURI As String) As XmlAttribute
+            Return MyBase.CreateAttribute(prefix, If(rd Is Nothing, localName, XmlConvert.DecodeName(localName)), namespaceURI)
+        End Function
         Public Overrides Sub Load(ByVal filename As String)
             Using r As New XmlTextReader(filename)
                 rd = r

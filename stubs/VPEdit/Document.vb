@@ -60,19 +60,6 @@ Namespace VPEdit.TextEditor.Document
         Friend Sub Toggle(line As Integer)
             If Marks.RemoveAll(Function(b) b.LineNumber = line) = 0 Then Marks.Add(New Bookmark(line))
         End Sub
-        ' An edit at line that removed and added line breaks: marks below move with their text,
-        ' marks on removed lines fall back to line.
-        Friend Sub Shift(line As Integer, removed As Integer, added As Integer)
-            For Each b As Bookmark In Marks
-                If b.LineNumber > line + removed Then
-                    b.LineNumber += added - removed
-                ElseIf b.LineNumber > line Then
-                    b.LineNumber = line
-                End If
-            Next
-            Dim seen As New HashSet(Of Integer)
-            Marks.RemoveAll(Function(b) Not seen.Add(b.LineNumber))
-        End Sub
     End Class
 
     ' One line: Offset of its first character and Length without the line break.
@@ -203,13 +190,6 @@ Namespace VPEdit.TextEditor.Document
             End Get
         End Property
 
-        ' The text as the control shows it, with a bare LF per line break.
-        Friend ReadOnly Property ViewText As String
-            Get
-                Return content.Replace(vbCrLf, vbLf)
-            End Get
-        End Property
-
         Friend Shared Function Normalize(s As String) As String
             If s Is Nothing Then Return String.Empty
             Return s.Replace(vbCrLf, vbLf).Replace(vbCr, vbLf).Replace(vbLf, vbCrLf)
@@ -225,17 +205,15 @@ Namespace VPEdit.TextEditor.Document
             If View IsNot Nothing Then View.DocumentChanged(Nothing, False)
         End Sub
 
-        ' The one place edits happen. kind 0 is a new edit, 1 applies an undo, 2 a redo.
+        ' The one place edits happen. kind 0 is a new edit, 1 applies an undo, 2 a redo;
         ' fromView is set when the control already shows the change.
         Friend Sub Replace(offset As Integer, length As Integer, ins As String, Optional kind As Integer = 0, Optional fromView As Boolean = False)
             offset = Math.Max(0, Math.Min(offset, content.Length))
             length = Math.Max(0, Math.Min(length, content.Length - offset))
             Dim ed As New Edit With {.Offset = offset, .Removed = content.Substring(offset, length), .Inserted = Normalize(ins)}
             If ed.Removed = ed.Inserted Then Return
-            Dim line As Integer = LineAt(offset, False)
             content = content.Remove(offset, length).Insert(offset, ed.Inserted)
             SplitLines()
-            BookmarkManager.Shift(line, Breaks(ed.Removed), Breaks(ed.Inserted))
             Select Case kind
                 Case 0
                     redos.Clear()
@@ -312,10 +290,6 @@ Namespace VPEdit.TextEditor.Document
 
         Private Function Column(line As Integer, col As Integer) As Integer
             Return Math.Max(0, Math.Min(col, lines(line).Length))
-        End Function
-
-        Private Shared Function Breaks(s As String) As Integer
-            Return (s.Length - s.Replace(vbCrLf, String.Empty).Length) \ 2
         End Function
 
         Private Sub SplitLines()

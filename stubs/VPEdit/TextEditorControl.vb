@@ -1,7 +1,7 @@
 ' Plain stand-in for the outside VPEdit.TextEditor component (its control side), written from the
-' program's calls. The control is a RichTextBox showing one document at a time, with an icon bar
-' on the left for breakpoints, bookmarks and the current-line arrow. Documents are swapped in and
-' out with changeDoc; the document holds the text, the box only shows it.
+' program's calls. A RichTextBox shows one document at a time, with an icon bar on the left for
+' breakpoints, bookmarks and the current-line arrow. The document holds the text (changeDoc swaps
+' it); the box only shows it, with one character per line break.
 Imports System.Drawing.Printing
 Imports VPEdit.TextEditor.Document
 
@@ -26,14 +26,12 @@ Namespace VPEdit.TextEditor
         Inherits TextEditorControlBase
 
         Friend ReadOnly Box As New EditBox
-        Friend ReadOnly IconBar As New Panel
-        Private ReadOnly area As TextAreaControl
-        Private doc As TextDocument
-        Private syncing As Boolean
+        Friend ReadOnly IconBar As New Panel With {.Dock = DockStyle.Left, .Width = 20, .AllowDrop = True, .Visible = False}
+        Friend Doc As TextDocument
+        Private syncing As Boolean, pending As Boolean, iconBarOn As Boolean
         Private updating As Integer
-        Private pending As Boolean
-        Private iconBarOn As Boolean
 
+        Public ReadOnly Property ActiveTextAreaControl As TextAreaControl
         Public Property FileName As String
         Public Property ConvertTabsToSpaces As Boolean
         ' Header and footer lines of the printout.
@@ -41,7 +39,7 @@ Namespace VPEdit.TextEditor
         Public Property bot As String = String.Empty
 
         Public Sub New()
-            area = New TextAreaControl(Me) With {.Dock = DockStyle.Fill}
+            ActiveTextAreaControl = New TextAreaControl(Me) With {.Dock = DockStyle.Fill}
             With Box
                 .Owner = Me
                 .Dock = DockStyle.Fill
@@ -50,32 +48,26 @@ Namespace VPEdit.TextEditor
                 .AcceptsTab = True
                 .HideSelection = False
                 .DetectUrls = False
-                .ScrollBars = RichTextBoxScrollBars.Both
                 .AllowDrop = True
             End With
-            IconBar.Dock = DockStyle.Left
-            IconBar.Width = 20
-            IconBar.BackColor = SystemColors.Control
-            IconBar.AllowDrop = True
-            IconBar.Visible = False
-            area.Controls.Add(Box)
-            area.Controls.Add(IconBar)
-            Controls.Add(area)
+            ActiveTextAreaControl.Controls.Add(Box)
+            ActiveTextAreaControl.Controls.Add(IconBar)
+            Controls.Add(ActiveTextAreaControl)
             AddHandler Box.TextChanged, AddressOf BoxTextChanged
             AddHandler Box.VScroll, Sub() IconBar.Invalidate()
             AddHandler Box.Resize, Sub() IconBar.Invalidate()
             AddHandler IconBar.Paint, AddressOf PaintIconBar
             AddHandler IconBar.MouseDown, AddressOf IconBarMouseDown
             For Each c As Control In New Control() {Box, IconBar}
-                AddHandler c.DragEnter, AddressOf OnFileDrag
-                AddHandler c.DragDrop, AddressOf OnFileDrop
+                AddHandler c.DragEnter, Sub(s As Object, e As DragEventArgs) If e.Data.GetDataPresent(DataFormats.FileDrop) Then e.Effect = DragDropEffects.Copy
+                AddHandler c.DragDrop, Sub(s As Object, e As DragEventArgs) If e.Data.GetDataPresent(DataFormats.FileDrop) Then Doc.DropFile(e)
             Next
             changeDoc(Nothing)
         End Sub
 
         Public Overrides Property Document As IDocument
             Get
-                Return doc
+                Return Doc
             End Get
             Set(value As IDocument)
                 changeDoc(value)
@@ -85,27 +77,21 @@ Namespace VPEdit.TextEditor
         ' Shows d (a fresh empty document for Nothing) in place of the current one.
         Public Sub changeDoc(d As IDocument)
             If d Is Nothing Then d = New TextDocument
-            If d Is doc Then Return
-            If doc IsNot Nothing Then doc.View = Nothing
-            doc = CType(d, TextDocument)
-            doc.View = Me
+            If d Is Doc Then Return
+            If Doc IsNot Nothing Then Doc.View = Nothing
+            Doc = CType(d, TextDocument)
+            Doc.View = Me
             syncing = True
-            Box.Text = doc.ViewText
+            Box.Text = Doc.Text.Replace(vbCrLf, vbLf)
             Box.Select(0, 0)
             syncing = False
-            doc.MarkerStrategy.Changed = True
+            Doc.MarkerStrategy.Changed = True
             Refresh()
         End Sub
 
-        Public ReadOnly Property ActiveTextAreaControl As TextAreaControl
-            Get
-                Return area
-            End Get
-        End Property
-
         Public ReadOnly Property TextEditorProperties As TextEditorProperties
             Get
-                Return doc.TextEditorProperties
+                Return Doc.TextEditorProperties
             End Get
         End Property
 
@@ -121,10 +107,10 @@ Namespace VPEdit.TextEditor
 
         Public Overrides Property Text As String
             Get
-                Return If(doc Is Nothing, String.Empty, doc.Text)
+                Return If(Doc Is Nothing, String.Empty, Doc.Text)
             End Get
             Set(value As String)
-                If doc IsNot Nothing Then doc.SetContent(value)
+                If Doc IsNot Nothing Then Doc.SetContent(value)
             End Set
         End Property
 
@@ -146,7 +132,7 @@ Namespace VPEdit.TextEditor
                 pending = True
                 Return
             End If
-            If doc.MarkerStrategy.Changed Then ApplyMarkers()
+            If Doc.MarkerStrategy.Changed Then ApplyMarkers()
             MyBase.Refresh()
         End Sub
 
@@ -159,17 +145,16 @@ Namespace VPEdit.TextEditor
                 AddHandler pd.PrintPage,
                     Sub(sender As Object, e As PrintPageEventArgs)
                         Dim g As Graphics = e.Graphics, r As Rectangle = e.MarginBounds
-                        Dim h As Single = Font.GetHeight(g)
+                        Dim h As Single = Font.GetHeight(g), y As Single = r.Top
                         g.DrawString(hdr, Font, Brushes.Black, r.Left, r.Top - 2 * h)
                         g.DrawString(bot, Font, Brushes.Black, r.Left, r.Bottom + h)
-                        Dim y As Single = r.Top
-                        While line < doc.TotalNumberOfLines AndAlso y + h <= r.Bottom
-                            Dim ls As LineSegment = doc.GetLineSegment(line)
-                            g.DrawString(doc.GetText(ls.Offset, ls.Length), Font, Brushes.Black, r.Left, y)
+                        While line < Doc.TotalNumberOfLines AndAlso y + h <= r.Bottom
+                            Dim ls As LineSegment = Doc.GetLineSegment(line)
+                            g.DrawString(Doc.GetText(ls.Offset, ls.Length), Font, Brushes.Black, r.Left, y)
                             y += h
                             line += 1
                         End While
-                        e.HasMorePages = line < doc.TotalNumberOfLines
+                        e.HasMorePages = line < Doc.TotalNumberOfLines
                     End Sub
                 Return pd
             End Get
@@ -177,9 +162,9 @@ Namespace VPEdit.TextEditor
 
         Protected Overrides Sub OnFontChanged(e As EventArgs)
             MyBase.OnFontChanged(e)
-            If doc Is Nothing Then Return
+            If Doc Is Nothing Then Return
             Box.Font = Font
-            doc.MarkerStrategy.Changed = True
+            Doc.MarkerStrategy.Changed = True
             Refresh()
         End Sub
 
@@ -194,9 +179,9 @@ Namespace VPEdit.TextEditor
             If Not fromView Then
                 syncing = True
                 If ed Is Nothing Then
-                    Box.Text = doc.ViewText
+                    Box.Text = Doc.Text.Replace(vbCrLf, vbLf)
                 Else
-                    Box.Select(doc.ToView(ed.Offset), ed.Removed.Replace(vbCrLf, vbLf).Length)
+                    Box.Select(Doc.ToView(ed.Offset), ed.Removed.Replace(vbCrLf, vbLf).Length)
                     Box.SelectedText = ed.Inserted.Replace(vbCrLf, vbLf)
                 End If
                 syncing = False
@@ -208,10 +193,8 @@ Namespace VPEdit.TextEditor
         ' Typing, cutting and pasting in the box: the changed span goes to the document.
         Private Sub BoxTextChanged(sender As Object, e As EventArgs)
             If syncing Then Return
-            Dim old As String = doc.Text
-            Dim now As String = TextDocument.Normalize(Box.Text)
-            Dim n As Integer = Math.Min(old.Length, now.Length)
-            Dim p As Integer = 0, q As Integer = 0
+            Dim old As String = Doc.Text, now As String = TextDocument.Normalize(Box.Text)
+            Dim n As Integer = Math.Min(old.Length, now.Length), p As Integer = 0, q As Integer = 0
             While p < n AndAlso old(p) = now(p)
                 p += 1
             End While
@@ -219,12 +202,13 @@ Namespace VPEdit.TextEditor
                 q += 1
             End While
             If p = old.Length AndAlso p = now.Length Then Return
-            doc.Replace(p, old.Length - p - q, now.Substring(p, now.Length - p - q), 0, True)
+            Doc.Replace(p, old.Length - p - q, now.Substring(p, now.Length - p - q), 0, True)
         End Sub
 
         ' Keys the box would otherwise handle itself go through the document and the clipboard.
         Friend Function HandleKey(k As Keys) As Boolean
-            Dim act As Actions.IEditAction = Nothing
+            Dim act As Actions.IEditAction
+            Dim ta As TextArea = ActiveTextAreaControl.TextArea
             Select Case k
                 Case Keys.Control Or Keys.Z : act = New Actions.Undo
                 Case Keys.Control Or Keys.Y : act = New Actions.Redo
@@ -233,13 +217,13 @@ Namespace VPEdit.TextEditor
                 Case Keys.Control Or Keys.V, Keys.Shift Or Keys.Insert : act = New Actions.Paste
                 Case Keys.Tab
                     If Not ConvertTabsToSpaces Then Return False
-                    Dim n As Integer = Math.Max(1, doc.TextEditorProperties.IndentationSize)
-                    area.TextArea.ReplaceSelection(New String(" "c, n - area.TextArea.Caret.Position.X Mod n))
+                    Dim n As Integer = Math.Max(1, Doc.TextEditorProperties.IndentationSize)
+                    ta.ReplaceSelection(New String(" "c, n - ta.Caret.Position.X Mod n))
                     Return True
                 Case Else : Return False
             End Select
-            act.Execute(area.TextArea)
-            area.TextArea.Caret.UpdateCaretPosition()
+            act.Execute(ta)
+            ta.Caret.UpdateCaretPosition()
             Return True
         End Function
 
@@ -253,10 +237,10 @@ Namespace VPEdit.TextEditor
             Box.SelectionFont = Box.Font
             Box.SelectionColor = Box.ForeColor
             Box.SelectionBackColor = Box.BackColor
-            Dim ms As List(Of TextMarker) = doc.MarkerStrategy.Markers
+            Dim ms As List(Of TextMarker) = Doc.MarkerStrategy.Markers
             For i As Integer = ms.Count - 1 To 0 Step -1
-                Dim a As Integer = doc.ToView(ms(i).Offset)
-                Box.Select(a, doc.ToView(ms(i).Offset + ms(i).Length) - a)
+                Dim a As Integer = Doc.ToView(ms(i).Offset)
+                Box.Select(a, Doc.ToView(ms(i).Offset + ms(i).Length) - a)
                 If ms(i).TextMarkerType = TextMarkerType.ColouredText Then
                     Box.SelectionColor = ms(i).Color
                 Else
@@ -266,7 +250,7 @@ Namespace VPEdit.TextEditor
             Next
             ShowAt(top, s, l)
             syncing = False
-            doc.MarkerStrategy.Changed = False
+            Doc.MarkerStrategy.Changed = False
         End Sub
 
         Friend Function FirstLine() As Integer
@@ -275,8 +259,8 @@ Namespace VPEdit.TextEditor
 
         ' Height of a line in the box, measured between the first two lines when there are two.
         Friend Function LineHeight() As Integer
-            If doc.TotalNumberOfLines > 1 Then
-                Dim h As Integer = Box.GetPositionFromCharIndex(doc.ToView(doc.GetLineSegment(1).Offset)).Y - Box.GetPositionFromCharIndex(0).Y
+            If Doc.TotalNumberOfLines > 1 Then
+                Dim h As Integer = Box.GetPositionFromCharIndex(ViewLineStart(1)).Y - Box.GetPositionFromCharIndex(0).Y
                 If h > 0 Then Return h
             End If
             Return Box.Font.Height
@@ -292,13 +276,13 @@ Namespace VPEdit.TextEditor
         End Function
 
         Friend Function ViewLineStart(line As Integer) As Integer
-            Return doc.ToView(doc.GetLineSegment(line).Offset)
+            Return Doc.ToView(Doc.GetLineSegment(line).Offset)
         End Function
 
         ' Shows line top as the first line and selects l characters from index s. The box keeps
         ' its caret in view, so a selection outside that view gives way to a caret on line top.
         Friend Sub ShowAt(top As Integer, s As Integer, l As Integer)
-            top = Math.Max(0, Math.Min(top, doc.TotalNumberOfLines - 1))
+            top = Math.Max(0, Math.Min(top, Doc.TotalNumberOfLines - 1))
             Dim caretLine As Integer = Box.GetLineFromCharIndex(s)
             If FirstLine() <> top Then
                 Box.Select(Box.TextLength, 0)
@@ -313,20 +297,16 @@ Namespace VPEdit.TextEditor
             End If
         End Sub
 
-        ' Lines shown in the icon bar start at the first visible line's top and are LineHeight apart.
-        Private Function LineTop(first As Integer) As Integer
-            Return Box.Top + Box.GetPositionFromCharIndex(doc.ToView(doc.GetLineSegment(first).Offset)).Y
-        End Function
-
+        ' Icon bar rows start at the first shown line's top and are LineHeight apart.
         Private Sub PaintIconBar(sender As Object, e As PaintEventArgs)
             Dim g As Graphics = e.Graphics, h As Integer = LineHeight(), first As Integer = FirstLine()
-            Dim arrow As Integer = If(doc.arrowy >= 0, doc.arrowy \ h, -1)
-            Dim y As Integer = LineTop(first), w As Integer = IconBar.Width
-            For line As Integer = first To doc.TotalNumberOfLines - 1
+            Dim arrow As Integer = If(Doc.arrowy >= 0, Doc.arrowy \ h, -1)
+            Dim y As Integer = Box.GetPositionFromCharIndex(ViewLineStart(first)).Y, w As Integer = IconBar.Width
+            For line As Integer = first To Doc.TotalNumberOfLines - 1
                 If y > IconBar.Height Then Exit For
                 Dim r As New Rectangle(3, y + 1, w - 6, h - 2)
-                If doc.breakpoints.Contains(line) Then g.FillEllipse(Brushes.Firebrick, r)
-                If doc.BookmarkManager.IsMarked(line) Then g.DrawRectangle(Pens.RoyalBlue, r)
+                If Doc.breakpoints.Contains(line) Then g.FillEllipse(Brushes.Firebrick, r)
+                If Doc.BookmarkManager.IsMarked(line) Then g.DrawRectangle(Pens.RoyalBlue, r)
                 If line = arrow Then
                     Dim pts As Point() = {New Point(2, y + 2), New Point(w - 3, y + h \ 2), New Point(2, y + h - 2)}
                     g.FillPolygon(Brushes.Gold, pts)
@@ -338,21 +318,12 @@ Namespace VPEdit.TextEditor
 
         ' A left click on the icon bar toggles the breakpoint of the line beside it.
         Private Sub IconBarMouseDown(sender As Object, e As MouseEventArgs)
-            If e.Button <> MouseButtons.Left Then Return
-            Dim first As Integer = FirstLine(), top As Integer = LineTop(first)
-            If e.Y < top Then Return
+            Dim first As Integer = FirstLine(), top As Integer = Box.GetPositionFromCharIndex(ViewLineStart(first)).Y
+            If e.Button <> MouseButtons.Left OrElse e.Y < top Then Return
             Dim line As Integer = first + (e.Y - top) \ LineHeight()
-            If line >= doc.TotalNumberOfLines Then Return
-            doc.ToggleBreakpoint(line)
+            If line >= Doc.TotalNumberOfLines Then Return
+            Doc.ToggleBreakpoint(line)
             IconBar.Invalidate()
-        End Sub
-
-        Private Sub OnFileDrag(sender As Object, e As DragEventArgs)
-            If e.Data.GetDataPresent(DataFormats.FileDrop) Then e.Effect = DragDropEffects.Copy
-        End Sub
-
-        Private Sub OnFileDrop(sender As Object, e As DragEventArgs)
-            If e.Data.GetDataPresent(DataFormats.FileDrop) Then doc.DropFile(e)
         End Sub
     End Class
 
@@ -361,42 +332,34 @@ Namespace VPEdit.TextEditor
         Inherits RichTextBox
         Friend Owner As TextEditorControl
         Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
-            If Owner IsNot Nothing AndAlso Owner.HandleKey(keyData) Then Return True
-            Return MyBase.ProcessCmdKey(msg, keyData)
+            Return (Owner IsNot Nothing AndAlso Owner.HandleKey(keyData)) OrElse MyBase.ProcessCmdKey(msg, keyData)
         End Function
     End Class
 
     Public Class TextAreaControl
         Inherits Panel
         Public ReadOnly Property TextArea As TextArea
+        Public ReadOnly Property SelectionManager As SelectionManager
+        Public ReadOnly Property Caret As Caret
+        Private ReadOnly ed As TextEditorControl
 
         Friend Sub New(ed As TextEditorControl)
-            TextArea = New TextArea(ed)
+            Me.ed = ed
+            TextArea = New TextArea(ed, Me)
+            SelectionManager = TextArea.SelectionManager
+            Caret = TextArea.Caret
         End Sub
-
-        Public ReadOnly Property SelectionManager As SelectionManager
-            Get
-                Return TextArea.SelectionManager
-            End Get
-        End Property
-
-        Public ReadOnly Property Caret As Caret
-            Get
-                Return TextArea.Caret
-            End Get
-        End Property
 
         ' Puts line in the middle of the view unless it is shown already with at least
         ' threshold lines above and below it. A caret that would leave the view goes to line.
         Public Sub CenterViewOn(line As Integer, threshold As Integer)
-            Dim ed As TextEditorControl = TextArea.Editor
             Dim first As Integer = ed.FirstLine(), shown As Integer = ed.VisibleLines()
             If line - first >= threshold AndAlso first + shown - 1 - line >= threshold Then Return
             Dim top As Integer = Math.Max(0, line - shown \ 2)
             Dim s As Integer = ed.Box.SelectionStart, l As Integer = ed.SelLength()
             Dim caretLine As Integer = ed.Box.GetLineFromCharIndex(s)
             If caretLine < top OrElse caretLine >= top + shown Then
-                s = ed.ViewLineStart(Math.Min(line, ed.Document.TotalNumberOfLines - 1))
+                s = ed.ViewLineStart(Math.Min(line, ed.Doc.TotalNumberOfLines - 1))
                 l = 0
             End If
             ed.ShowAt(top, s, l)
@@ -404,20 +367,21 @@ Namespace VPEdit.TextEditor
 
         ' Scrolls to y pixels from the top of the text, as TextArea.VirtualTop.Y reports it.
         Public Sub SetVScroll(y As Integer)
-            Dim ed As TextEditorControl = TextArea.Editor
             ed.ShowAt(y \ ed.LineHeight(), ed.Box.SelectionStart, ed.SelLength())
         End Sub
     End Class
 
     Public Class TextArea
         Friend ReadOnly Editor As TextEditorControl
+        Public ReadOnly Property MotherTextAreaControl As TextAreaControl
         Public ReadOnly Property SelectionManager As SelectionManager
         Public ReadOnly Property Caret As Caret
         Public ReadOnly Property TextView As TextView
         Public Property AutoClearSelection As Boolean = True
 
-        Friend Sub New(ed As TextEditorControl)
+        Friend Sub New(ed As TextEditorControl, mother As TextAreaControl)
             Editor = ed
+            MotherTextAreaControl = mother
             SelectionManager = New SelectionManager(ed)
             Caret = New Caret(ed)
             TextView = New TextView(ed)
@@ -425,23 +389,15 @@ Namespace VPEdit.TextEditor
 
         Public ReadOnly Property Document As IDocument
             Get
-                Return Editor.Document
+                Return Editor.Doc
             End Get
         End Property
 
-        Public ReadOnly Property MotherTextAreaControl As TextAreaControl
-            Get
-                Return Editor.ActiveTextAreaControl
-            End Get
-        End Property
-
-        ' Scroll position: Y in pixels from the top of the text (first shown line * line height),
-        ' X in pixels from the left edge.
+        ' Scroll position in pixels: Y is the first shown line * line height.
         Public ReadOnly Property VirtualTop As Point
             Get
                 Dim first As Integer = Editor.FirstLine()
-                Dim p As Point = Editor.Box.GetPositionFromCharIndex(Editor.Box.GetFirstCharIndexFromLine(first))
-                Return New Point(Math.Max(0, -p.X), first * Editor.LineHeight())
+                Return New Point(Math.Max(0, -Editor.Box.GetPositionFromCharIndex(Editor.ViewLineStart(first)).X), first * Editor.LineHeight())
             End Get
         End Property
 
@@ -466,8 +422,8 @@ Namespace VPEdit.TextEditor
             End Get
         End Property
 
-        ' Where the text is drawn inside the text area. An empty rectangle lays it out again to
-        ' fill the area beside the icon bar.
+        ' Where the text is drawn in the text area. An empty rectangle lays it out again to fill
+        ' the area beside the icon bar.
         Public Property DrawingPosition As Rectangle
             Get
                 Return ed.Box.Bounds
@@ -486,24 +442,18 @@ Namespace VPEdit.TextEditor
             Me.ed = ed
         End Sub
 
-        Private ReadOnly Property Doc As TextDocument
-            Get
-                Return CType(ed.Document, TextDocument)
-            End Get
-        End Property
-
         Public ReadOnly Property Offset As Integer
             Get
-                Return Doc.FromView(ed.Box.SelectionStart)
+                Return ed.Doc.FromView(ed.Box.SelectionStart)
             End Get
         End Property
 
         Public Property Position As TextLocation
             Get
-                Return Doc.OffsetToPosition(Offset)
+                Return ed.Doc.OffsetToPosition(Offset)
             End Get
             Set(value As TextLocation)
-                ed.Box.Select(Doc.ToView(Doc.PositionToOffset(value)), 0)
+                ed.Box.Select(ed.Doc.ToView(ed.Doc.PositionToOffset(value)), 0)
                 ed.Box.ScrollToCaret()
             End Set
         End Property
@@ -530,12 +480,6 @@ Namespace VPEdit.TextEditor
             Me.ed = ed
         End Sub
 
-        Private ReadOnly Property Doc As TextDocument
-            Get
-                Return CType(ed.Document, TextDocument)
-            End Get
-        End Property
-
         Public ReadOnly Property HasSomethingSelected As Boolean
             Get
                 Return ed.Box.SelectionLength > 0
@@ -547,8 +491,8 @@ Namespace VPEdit.TextEditor
             Get
                 Dim l As New List(Of Selection)
                 If HasSomethingSelected Then
-                    Dim a As Integer = Doc.FromView(ed.Box.SelectionStart)
-                    l.Add(New Selection(a, Doc.FromView(ed.Box.SelectionStart + ed.SelLength()) - a))
+                    Dim a As Integer = ed.Doc.FromView(ed.Box.SelectionStart)
+                    l.Add(New Selection(a, ed.Doc.FromView(ed.Box.SelectionStart + ed.SelLength()) - a))
                 End If
                 Return l
             End Get
@@ -558,7 +502,7 @@ Namespace VPEdit.TextEditor
             Get
                 If Not HasSomethingSelected Then Return String.Empty
                 Dim s As Selection = SelectionCollection(0)
-                Return Doc.GetText(s.Offset, s.Length)
+                Return ed.Doc.GetText(s.Offset, s.Length)
             End Get
         End Property
 
@@ -567,7 +511,7 @@ Namespace VPEdit.TextEditor
         End Sub
 
         Public Sub SetSelection(a As TextLocation, b As TextLocation)
-            Dim s As Integer = Doc.ToView(Doc.PositionToOffset(a)), e As Integer = Doc.ToView(Doc.PositionToOffset(b))
+            Dim s As Integer = ed.Doc.ToView(ed.Doc.PositionToOffset(a)), e As Integer = ed.Doc.ToView(ed.Doc.PositionToOffset(b))
             ed.Box.Select(Math.Min(s, e), Math.Abs(e - s))
         End Sub
     End Class

@@ -1,0 +1,22 @@
+''' <summary>
+''' Starts the program once for the tests, the way Sub Main does.
+''' </summary>
+Public Module Program
+    Public main As m1
+
+    Public Sub init()
+        If main IsNot Nothing Then Return
+        main = m1.start({"vplib.exe"})
+    End Sub
+    ''' <summary>
+    ''' Shows the main window behind the licence check (the test's own setting of permi), which
+    ''' builds the view tabs and the commands tab.
+    ''' </summary>
+    Public Sub show()
+        init()
+        If main.Visible Then Return
+        Globals.permi = 1
+        main.Show()
+        Application.DoEvents()
+    End Sub
+End Module
