@@ -57,7 +57,7 @@ Public Class m1
         clientl = New Dictionary(Of String, ddeClientC)
         avisel = New Dictionary(Of String, aviseC)
         globalgfx = CreateGraphics()
-        extd.switchdevice(PropellerC.text)
+        extd.switchdevice(PropellerC.text, "main")
         d.portd = If(extd.portlist.find(My.Settings.port), extd.autobot)
         If My.Settings.port = "AUTO" Then d.portd = extd.autobot
         extd.obj(obg) = New OpenCVBgnd(extd.allow(0))

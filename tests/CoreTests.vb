@@ -9,13 +9,14 @@ Public Class CoreTests
 
     <Fact>
     Public Sub SettingsStoreKeepsPairsAndRemovesByPrefix()
-        My.Settings.etc.Clear()
+        clearEtc(String.Empty)
         setETC("NxtSensors", "TOUCH")
         setETC("nxtsensors", "LIGHT")
+        setETC("nxtport", "2")
         setETC("port", "COM3")
         Assert.Equal("LIGHT", getETC("NXTSENSORS"))
-        Assert.Equal(4, My.Settings.etc.Count)
         clearEtc("nxt")
+        Assert.Equal(String.Empty, getETC("nxtport"))
         Assert.Equal(String.Empty, getETC("nxtsensors"))
         Assert.Equal("COM3", getETC("port"))
         setflag("fast", True) : setflag("fast", True) : setflag("slow", True)

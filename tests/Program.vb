@@ -15,7 +15,7 @@ Public Module Program
     Public Sub show()
         init()
         If main.Visible Then Return
-        Globals.permi = 1
+        vplib.Globals.permi = 1
         main.Show()
         Application.DoEvents()
     End Sub
