@@ -501,8 +501,8 @@ Implements ExtData.doer
         Return 1
     End Function
     ''' <summary>
-    ''' Returns the closeT result for the close items; every other item returns False. Focus goes
-    ''' back to the editor afterwards.
+    ''' Returns the closeT result for the close items and the save result for "&Save file"; every
+    ''' other item returns False. Focus goes back to the editor afterwards.
     ''' </summary>
     Public Function doMenu(ByVal x As String) As Boolean
         Try
@@ -520,7 +520,7 @@ Implements ExtData.doer
                 Case "&Save file as..."
                     mEditor.save(True)
                 Case "&Save file"
-                    mEditor.save(False)
+                    doMenu = mEditor.save(False)
                 Case "Print..."
                     mEditor.print()
                 Case "New Template from file..."
@@ -535,8 +535,9 @@ Implements ExtData.doer
     Public oldtab As TabPage
 
     ''' <summary>
-    ''' Cancel in the save prompt keeps the tab open and returns False. With force set, closing the
-    ''' last tab first opens an empty one so the control never ends up without tabs.
+    ''' Cancel in the save prompt, or a save that does not succeed, keeps the tab open and returns
+    ''' False. With force set, closing the last tab first opens an empty one so the control never
+    ''' ends up without tabs.
     ''' </summary>
     Public Function closeT(ByVal t As Boolean) As Boolean
         Dim selpage As TabPage = editTabs.SelectedTab
@@ -546,7 +547,7 @@ Implements ExtData.doer
             If Not td.unchanged Then
                 Select Case MessageBox.Show(Me, String.Format("{0} is changed, do you want to save?", td.nick), "Save file changes", MessageBoxButtons.YesNoCancel)
                     Case System.Windows.Forms.DialogResult.Yes
-                        doMenu("&Save file")
+                        If Not doMenu("&Save file") Then Return False
                     Case System.Windows.Forms.DialogResult.No
                     Case System.Windows.Forms.DialogResult.Cancel
                         Return False
@@ -918,7 +919,7 @@ Implements ExtData.doer
                 With editTabs
                     Dim mi As MenuItem
                     Dim ctxm As New ContextMenu
-                    For Each itemtext As String In "Save file,Close tab".Split(CChar(","))
+                    For Each itemtext As String In "&Save file,Close tab (force),New file,Save all,Close all,Cut,Copy,Paste".Split(CChar(","))
                         mi = New MenuItem
                         mi.Text = itemtext
                         AddHandler mi.Click, AddressOf doctxtmenu
@@ -1021,7 +1022,7 @@ Implements ExtData.doer
     Public Function closeall(ByVal b As Char) As Boolean
         For Each tp As TabPage In editTabs.TabPages
             editTabs.SelectTab(tp)
-            If Not doMenu("Close tab (force)" & b) Then
+            If Not doMenu("Close tab (force)") Then
                 Return False
             End If
         Next

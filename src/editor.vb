@@ -439,14 +439,14 @@ Partial Public Class Editor
         Dim ss As String = ".sql,.htm,.html,.xml,.bat,.vbs,.vpy,.vba,.vb,.cpp,.c,.cs,.drc,.cbl,.lua,.sb,.js,.zzlo,.pro,.log,.mv,.tac,.dts,.0,.z,.bdy,.cty,.ldt,.c1,.bsq,.used,.equ,.xdt,.ms,.int,.txt,.mdt,.sdd,.mak,.mdb,.rck,.gdb,.unl,.vp"
         Dim lss() As String = ss.Split(",")
         Dim sc As String = "SQL files,Hypertext,XML files,Batch files,VBScript files,VPIDE Native Script files,VBScript files,VBA files,Visual Basic files,C++ files,C files,C# files,DRC files,CBL files,Lua files,SB files,Jscript files,zzlo files,Prolog files,Log files,mv files,tac files,dts files,z files,z files,bdy files,cty files,ldt files,c1 files,bsq files,used files,equ files,xdt files,ms files,int files,txt files,mdt files,sdd files,makefiles,mdb files,rck files,gdb files,unl files,vp files"
-        Dim lsc() As String = sc.Split(":")
+        Dim lsc() As String = sc.Split(",")
         Dim o As New List(Of String)
         Dim n As Integer = Math.Max(0, Array.IndexOf(lss, mdata.ext))
-        o.Add(lsc(n))
+        o.Add(lsc(n) & "|*" & lss(n))
         For i As Integer = 0 To lsc.Length - 1
-            If i <> n Then o.Add(lsc(i))
+            If i <> n Then o.Add(lsc(i) & "|*" & lss(i))
         Next
-        o.Add("VP files")
+        o.Add("VP files|*.*")
         Return joinc(o, "|")
     End Function
     ''' <summary>

@@ -65,7 +65,10 @@ Public Class m1
         botdata2.updateport()
         Globals.getmy(Me)
         extd.running = True
+        ' The command line's file wins over the settings' one that restartclean takes.
+        Dim fn As String = startupopt.fn
         Globals.restartclean()
+        If fn > String.Empty Then startupopt.fn = fn
     End Sub
 
     Private Sub m1_Shown(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Shown
@@ -93,7 +96,7 @@ Public Class m1
         Globals.leaveview()
         extd.disconnectProp()
         Globals.sendactivate(0)
-        Globals.setMy(My.Settings.custom, If(WindowState = FormWindowState.Normal, Size, My.Settings.winsize), If(WindowState = FormWindowState.Normal, Location, My.Settings.winloc), d.portd.cfg, My.Settings.hwfile, My.Settings.spinFname, My.Settings.level, My.Settings.runmode)
+        Globals.setMy(My.Settings.custom, If(WindowState = FormWindowState.Normal, Size, My.Settings.winsize), If(WindowState = FormWindowState.Normal, Location, My.Settings.winloc), d.portd.cfg, My.Settings.hwfile, startupopt.fn, My.Settings.level, My.Settings.runmode)
         extd.running = False
         extd.enddevices()
     End Sub

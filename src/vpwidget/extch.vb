@@ -50,6 +50,8 @@ Namespace Global.vpwidget
         Public Sub New(ByVal owner As datac, ByVal n As String)
             dat = owner
             name = n
+            ' The value editor's row for the channel starts as the bare name.
+            ecfgs = n
         End Sub
 
         ''' <summary>

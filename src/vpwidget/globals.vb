@@ -106,7 +106,7 @@ Namespace Global.vpwidget
                 traceIdx += 1
                 If traceIdx > 100 Then traceIdx = 0 : traceWrap = True
             End SyncLock
-            If level >= traceit AndAlso traceit > 0 Then Console.WriteLine(s)
+            If level >= traceit Then Console.WriteLine(s)
         End Sub
         Public Sub trace(ByVal s As String)
             Tracer(s, 0)
