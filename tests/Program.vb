@@ -19,4 +19,16 @@ Public Module Program
         main.Show()
         Application.DoEvents()
     End Sub
+    ''' <summary>
+    ''' Lets the program run until cond holds or ms have passed; tells whether it held.
+    ''' </summary>
+    Public Function waitfor(ByVal cond As Func(Of Boolean), ByVal ms As Integer) As Boolean
+        Dim sw As Diagnostics.Stopwatch = Diagnostics.Stopwatch.StartNew
+        While Not cond()
+            If sw.ElapsedMilliseconds > ms Then Return False
+            Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        End While
+        Return True
+    End Function
 End Module

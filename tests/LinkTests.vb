@@ -1,0 +1,65 @@
+Imports System.Diagnostics
+Imports System.IO
+
+''' <summary>
+''' Connecting to the simulated board behind a pseudo-terminal: compile, load, stream, write,
+''' terminal and disconnect, through Connect as the main window runs it.
+''' </summary>
+Public Class LinkTests
+    Implements IDisposable
+    Private board As Process
+    Private pty As String = "/tmp/vptest" & Process.GetCurrentProcess.Id
+
+    Public Sub New()
+        Program.show()
+    End Sub
+    Public Sub Dispose() Implements IDisposable.Dispose
+        extd.disconnectProp()
+        If board IsNot Nothing AndAlso Not board.HasExited Then board.Kill()
+    End Sub
+
+    Private Sub startboard()
+        Dim exe As String = Path.GetFullPath(Path.Combine(extd.appdir, "../../../../stubs/SimBoard/bin/Debug/net48/SimBoard.exe"))
+        board = Process.Start(New ProcessStartInfo("socat", String.Format("pty,raw,echo=0,link={0} EXEC:""mono {1}""", pty, exe)) With {.UseShellExecute = False, .RedirectStandardError = True})
+        Program.waitfor(Function() File.Exists(pty), 5000)
+    End Sub
+    Private Sub chooseport(ByVal p As String)
+        d.portd = extd.portlist.find(p)
+        extd.portlist.isautomode = False
+        Dim spin As String = Path.Combine(Path.GetTempPath, "linktest.spin")
+        File.WriteAllText(spin, "VAR" & vbCrLf & "  long count, adc, led" & vbCrLf & "PUB main" & vbCrLf & "  repeat" & vbCrLf)
+        startupopt.fn = spin
+    End Sub
+
+    <Fact>
+    Public Sub ConnectStreamsWritesAndDisconnects()
+        startboard()
+        chooseport(pty)
+        extd.connectProp()
+        Assert.True(d.connected, d.lresult.getlog)
+        Dim count As extch = d.dat.lookup("count", True)
+        Dim first As Integer = count.getint
+        Assert.True(Program.waitfor(Function() count.getint > first, 3000), "count does not stream")
+        Dim led As extch = d.dat.lookup("led", True)
+        extd.sendStrToCh(led, "77")
+        Assert.True(Program.waitfor(Function() led.getint = 77, 3000), "a written value does not stream back")
+        Dim t As Integer = extd.termIdx
+        extd.sendterm(CByte(AscW("Q")))
+        Assert.True(Program.waitfor(Function() extd.terminalIn((extd.termIdx + 4999) Mod 5000) = AscW("Q"), 3000), "terminal byte not echoed")
+        Dim res As Integer
+        Assert.True(d.com.Read(led.addr, res))
+        Assert.Equal(77, res)
+        extd.disconnectProp()
+        Assert.False(d.com._port.isopen)
+    End Sub
+
+    <Fact>
+    Public Sub ConnectWhereNothingAnswersEndsInAMessage()
+        chooseport("/dev/null")
+        Dim sw As Stopwatch = Stopwatch.StartNew
+        extd.connectProp()
+        Assert.False(d.connected)
+        Assert.True(sw.ElapsedMilliseconds < 20000)
+        Assert.Contains(co(-1827537250), mfvp.sStatus1.Text)
+    End Sub
+End Class
