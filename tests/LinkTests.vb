@@ -31,12 +31,16 @@ Public Class LinkTests
         startupopt.fn = spin
     End Sub
 
-    <Fact>
-    Public Sub ConnectStreamsWritesAndDisconnects()
+    Private Sub connect()
         startboard()
         chooseport(pty)
         extd.connectProp()
         Assert.True(d.connected, d.lresult.getlog)
+    End Sub
+
+    <Fact>
+    Public Sub ConnectStreamsWritesAndDisconnects()
+        connect()
         Dim count As extch = d.dat.lookup("count", True)
         Dim first As Integer = count.getint
         Assert.True(Program.waitfor(Function() count.getint > first, 3000), "count does not stream")
@@ -51,6 +55,22 @@ Public Class LinkTests
         Assert.Equal(77, res)
         extd.disconnectProp()
         Assert.False(d.com._port.isopen)
+    End Sub
+
+    <Fact>
+    Public Sub DdeClientListsReadsAndPokesTheBoardsVariables()
+        connect()
+        Dim server As New ddeServerC("vptest")
+        server.Register()
+        Dim client As New NDde.Client.DdeClient("vptest", "data")
+        client.Connect()
+        Dim ask As Func(Of String, String) = Function(item) Text.Encoding.ASCII.GetString(client.Request(item, 1, 1000)).TrimEnd(ChrW(0))
+        Assert.Equal("count,adc,led", ask("list"))
+        Assert.Equal("scalar:int:" & d.dat.lookup("led", True).addr, ask("dir[led]"))
+        client.Poke("led", Text.Encoding.ASCII.GetBytes("9" & ChrW(0)), 1, 1000)
+        Assert.True(Program.waitfor(Function() ask("led") = "9", 3000), "the poke did not reach the board")
+        client.Disconnect()
+        server.Unregister()
     End Sub
 
     <Fact>

@@ -31,4 +31,33 @@ Public Module Program
         End While
         Return True
     End Function
+    ''' <summary>
+    ''' Runs act, which opens a modal dialog of type T; once it shows, look gets it and it is closed.
+    ''' </summary>
+    Public Sub ondialog(Of T As Form)(ByVal act As Action, ByVal look As Action(Of T))
+        Dim tim As New Timer With {.Interval = 50}
+        AddHandler tim.Tick, Sub()
+                                 For Each f As Form In Application.OpenForms
+                                     If TypeOf f Is T AndAlso f.Visible Then
+                                         tim.Stop()
+                                         look(CType(f, T))
+                                         f.Close()
+                                         Return
+                                     End If
+                                 Next
+                             End Sub
+        tim.Start()
+        act()
+        tim.Stop()
+    End Sub
+    ''' <summary>
+    ''' The text of a control and all it holds.
+    ''' </summary>
+    Public Function alltext(ByVal c As Control) As String
+        Dim s As String = c.Text
+        For Each k As Control In c.Controls
+            s &= vbLf & alltext(k)
+        Next
+        Return s
+    End Function
 End Module
