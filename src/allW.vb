@@ -1007,11 +1007,11 @@ Implements ExtData.doer
             Case "Close all"
                 closeall("+"c)
             Case "Paste"
-                mEditor.doop(769)
-            Case "Copy"
-                mEditor.doop(768)
-            Case "Cut"
                 mEditor.doop(770)
+            Case "Copy"
+                mEditor.doop(769)
+            Case "Cut"
+                mEditor.doop(768)
         End Select
 
     End Sub

@@ -25,14 +25,14 @@ Public Class fileio
                 i += 1
                 startupopt.logf = sall(i)
             ElseIf t.StartsWith("-r:") Then
-                startupopt.rate = vali(t.Substring(2))
+                startupopt.rate = vali(t.Substring(3))
             ElseIf t.StartsWith("-t:") Then
                 ' The run end is an absolute time: now plus the given number of seconds.
-                startupopt.endsec = Date.Now().AddSeconds(vali(t.Substring(2)))
+                startupopt.endsec = Date.Now().AddSeconds(vali(t.Substring(3)))
             ElseIf t.EndsWith(".dll") Then
                 ' A plugin that fails to load is ignored so the remaining arguments are still
                 ' processed.
-                Try : Plugins.addNewComp(t) : Catch ex As Exception : End Try
+                Try : Plugins.addNewComp(sall(i)) : Catch ex As Exception : End Try
             Else
                 ' Any other argument is treated as a file to open for editing.
                 startupopt.fn = sall(i)
@@ -85,7 +85,7 @@ Public Class fileio
 
     Shared Sub doOpen(Optional ByVal doall As Boolean = False)
         Using sf As New OpenFileDialog
-            sf.Filter = "vp data (*.vpd)|*.vpd"
+            sf.Filter = "data files (data.csv, data.tsv, data.mat)|data.csv;data.tsv;data.mat"
             sf.InitialDirectory = extd.datadir
             inmsg = True
             If sf.ShowDialog(mf) = DialogResult.OK Then
@@ -93,7 +93,7 @@ Public Class fileio
                 fn = sf.FileName
                 ' Unlike saving, the loader is picked by the whole file name, so only files named
                 ' data.csv, data.tsv or data.mat are read.
-                Dim x As String = (fn.Substring(fn.LastIndexOf("\") + 1)).ToLower()
+                Dim x As String = Path.GetFileName(fn).ToLower()
                 Try
                     mf.Cursor = Cursors.WaitCursor
                     Select Case x
@@ -223,9 +223,11 @@ Public Class fileio
                 Dim sss() As String
                 sss = ss.Split(sp)
                 For i = 0 To d.dat.numCh - 1
-                    ' Column 0 is the sample number, so channel i is read from column i+1. On a
-                    ' short row v keeps the previous value.
-                    If sss.Length > i + 1 Then v = d.dat.ch(i).mul(val(sss(i + 1)))
+                    ' CSV rows start with the sample number and the time, TSV rows with the time,
+                    ' so channel i is read from column i+2 or i+1. On a short row v keeps the
+                    ' previous value.
+                    Dim col As Integer = i + If(isTSV, 1, 2)
+                    If sss.Length > col Then v = d.dat.ch(i).mul(val(sss(col)))
                     Select Case d.dat.ch(i).type
                         Case 0
                             ' Type 0 channels are stored interleaved in vals; type 2 channels go
@@ -236,7 +238,7 @@ Public Class fileio
                     End Select
                 Next
             End While
-            d.dat.nowintidx = vv
+            d.dat.nowintidx = vv - d.dat.numCh
             r.Dispose()
             extd.infile = True
         Catch ex As Exception
@@ -269,7 +271,7 @@ Public Class fileio
             If newfile Then
                 w = New StreamWriter(fileName)
                 If extd.mode = 0 Then w.Write(extd.getcfgtext(""))
-                w.WriteLine("sample,ch1")
+                w.WriteLine("--- data")
                 ' TSV output has no sample-number column, here or in the rows below.
                 If sp <> vbTab Then
                     cs.Add("Sample #")
@@ -363,7 +365,7 @@ Public Class fileio
                 ' Every spr-th packet is written, so ns advances spr packets per row.
                 For i = 0 To nzl - 1 Step spr
                     If sp <> vbTab Then w.Write("{0}{1}", i, sp)
-                    w.Write("{0}{1}", CInt(dt), sp)
+                    w.Write("{0}", CInt(dt))
                     For j As Integer = 0 To v.numch - 1
                         If v.ch(j).ext.isframe Then
                             w.Write("{0}{1}", sp, d.dat.vals(ns + j))
@@ -544,7 +546,7 @@ Public Class fileio
                                     p += d.dat.numCh
                                 Next
                         End Select
-                        d.dat.nowintidx = hdr(1) * d.dat.numCh
+                        d.dat.nowintidx = (hdr(1) - 1) * d.dat.numCh
                         i += 1
                 End Select
             End While
@@ -554,7 +556,7 @@ Public Class fileio
             If w IsNot Nothing Then
                 w.Close()
             End If
-            extd.errmsg(ex, "error writing file " & fileName, String.Empty)
+            extd.errmsg(ex, "error reading file " & fileName, String.Empty)
         End Try
     End Sub
     Shared Sub savemat(ByVal fileName As String, ByVal doall As Integer)
@@ -595,7 +597,7 @@ Public Class fileio
                 Dim v As graphV = extd.allgraphs(0)
                 v.initLoop()
                 ' Saves the visible graph window: xl points per channel, with the step taken from
-                ' timePixel.
+                ' timePixel, as device values scaled down by 1000 like the full save.
                 len = v.xl
                 dv = 0
                 abk(w, "elapsedtime", 1, matfmt.msingle)
@@ -609,7 +611,7 @@ Public Class fileio
                 For i = 0 To v.numch - 1
                     abk(w, v.ch(i).ext.name, len, matfmt.msingle)
                     For j = 1 To len
-                        w.Write(CType(v.ch(i).forx(c), Single))
+                        w.Write(CType(v.ch(i).ext.mul(v.ch(i).forx(v.leftx + j - 1)) / 1000, Single))
                     Next
                 Next
                 v = Nothing

@@ -10,6 +10,7 @@ Public Class m1
     Public WithEvents Status As New TabControl With {.Dock = DockStyle.Fill}
     Public sStatus1 As New Label With {.Dock = DockStyle.Fill, .TextAlign = ContentAlignment.MiddleCenter}
     Private WithEvents connectb, disconnectb, pauseb, saveb, openb, infob As ToolStripButton
+    Private WithEvents runtimer As New Timer With {.Interval = 1000}
 
     Public Shared Sub Main()
         Application.EnableVisualStyles()
@@ -79,6 +80,15 @@ Public Class m1
         End If
         If startupopt.edit AndAlso mdbg IsNot Nothing Then mdbg.open(startupopt.fn)
         If startupopt.run Then extd.connectProp()
+        If startupopt.logf > String.Empty OrElse startupopt.endsec > Date.MinValue Then runtimer.Start()
+    End Sub
+    ''' <summary>
+    ''' The command line's log file gets the new data every second; at its end time the program
+    ''' closes.
+    ''' </summary>
+    Private Sub runtick(ByVal sender As Object, ByVal e As EventArgs) Handles runtimer.Tick
+        If startupopt.logf > String.Empty AndAlso d.connected Then fileio.doSave(startupopt.logf, 1, False)
+        If startupopt.endsec > Date.MinValue AndAlso Date.Now >= startupopt.endsec Then runtimer.Stop() : Close()
     End Sub
 
     ''' <summary>

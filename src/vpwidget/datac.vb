@@ -5,7 +5,7 @@ Namespace Global.vpwidget
     ''' </summary>
     Public Class datac
         Public myd As compilerC
-        Public ch As New List(Of extch)
+        Public ch As chlist
         Public array(7) As ExtData.extArray
         ''' <summary>
         ''' The ring of samples: maxInts longs, a row of intspacket longs per sample, the newest
@@ -20,22 +20,42 @@ Namespace Global.vpwidget
 
         Public Sub New(ByVal c As compilerC)
             myd = c
+            ch = New chlist(Me)
             For i As Integer = 0 To 7
                 array(i) = New ExtData.extArray(c)
             Next
         End Sub
 
         ''' <summary>
-        ''' Channels in use; setting it grows the list with unnamed channels when needed.
+        ''' The channels. Reading one past the end adds an unnamed channel there, so a data
+        ''' file's channels can be named in turn.
+        ''' </summary>
+        Public Class chlist
+            Inherits List(Of extch)
+            Private dat As datac
+            Public Sub New(ByVal owner As datac)
+                dat = owner
+            End Sub
+            Default Public Shadows Property Item(ByVal i As Integer) As extch
+                Get
+                    While Count <= i
+                        Add(New extch(dat, "ch" & Count) With {.boffset = Count})
+                    End While
+                    Return MyBase.Item(i)
+                End Get
+                Set(ByVal value As extch)
+                    MyBase.Item(i) = value
+                End Set
+            End Property
+        End Class
+        ''' <summary>
+        ''' Channels in use.
         ''' </summary>
         Public Property numCh As Integer
             Get
                 Return Math.Min(_numCh, ch.Count)
             End Get
             Set(ByVal value As Integer)
-                While ch.Count < value
-                    ch.Add(New extch(Me, "ch" & ch.Count) With {.boffset = ch.Count})
-                End While
                 _numCh = value
             End Set
         End Property
@@ -45,7 +65,7 @@ Namespace Global.vpwidget
         ''' variables its long in the row. Called once a configuration is in.
         ''' </summary>
         Public Sub initData()
-            Dim n As Integer = myd.cfg.varlen \ 4
+            Dim n As Integer = Math.Max(myd.cfg.varlen \ 4, numCh)
             Dim k As Integer = 0
             For Each a As ExtData.extArray In array
                 If a.len > 0 AndAlso a.type <> 1 Then a.boffset = k : k += 1

@@ -246,6 +246,7 @@ Module SimBoard
 		If varptr < 16 OrElse varptr + 4 * nvars > hub.Length Then varptr = &H100
 		slots.Clear()
 		slots.Add(New Slot(1, 4 * nvars, varptr))
+		addVideo()
 		cfgframe = config()
 		streaming = False : termOut.Clear() : fr.Clear()
 		t0 = Environment.TickCount
@@ -417,4 +418,48 @@ Module SimBoard
 		img = im
 		Return 3
 	End Function
+
+	' Video: a program whose source (the image carries it) sets the constant _tvformat to 7 or 8 gets
+	' a frame broadcast after the variables, in a type 0 slot, its format in the config's status word.
+	Private Sub addVideo()
+		status = 0
+		Dim m As RegularExpressions.Match = RegularExpressions.Regex.Match(Encoding.GetEncoding(1252).GetString(img), "\b_tvformat\s*=\s*(\d+)", RegularExpressions.RegexOptions.IgnoreCase)
+		If Not m.Success Then Return
+		Dim f As Integer = CInt(m.Groups(1).Value)
+		If f <> 7 AndAlso f <> 8 Then log("_tvformat " & f & ": this board sends frames of format 7 or 8 only") : Return
+		status = f
+		slots.Add(New FrameSlot(f, hub.Length - 160 * 120))
+		log("video: frames of format " & f & " (160 x 120) follow the variables")
+	End Sub
 End Module
+
+''' <summary>
+''' The board's camera frame as OpenCVBgnd.dokyeFrame reads it: 160 x 120, one byte a pixel, in
+''' format 7 bits 7-6 red, 5-4 green, 3-2 blue, in format 8 a grey level. The picture: eight colour
+''' bars over a grey ramp, and a white square crossing them once every 4 s.
+''' </summary>
+Public Class FrameSlot
+	Inherits Slot
+	Private ReadOnly fmt As Integer
+	' The bars as red, green, blue pairs (rrggbb): red, yellow, green, aqua, blue, purple, white, black.
+	Private Shared ReadOnly bars() As Integer = {&H30, &H3C, &HC, &HF, &H3, &H22, &H3F, 0}
+	Public Sub New(f As Integer, a As Integer)
+		MyBase.New(0, 160 * 120, a)
+		fmt = f
+	End Sub
+	Public Overrides Function Data(hub() As Byte) As Byte()
+		Dim r(len - 1) As Byte, sx As Integer = ((Environment.TickCount And Integer.MaxValue) \ 25) Mod 160
+		For y As Integer = 0 To 119
+			For x As Integer = 0 To 159
+				Dim c As Integer = If(y < 60, bars(x \ 20), (x \ 40) * &H15)
+				If x >= sx AndAlso x < sx + 16 AndAlso y >= 52 AndAlso y < 68 Then c = &H3F
+				If fmt = 7 Then
+					r(y * 160 + x) = CByte(c << 2)
+				Else
+					r(y * 160 + x) = CByte((77 * (c >> 4) + 150 * ((c >> 2) And 3) + 29 * (c And 3)) * 85 \ 256)
+				End If
+			Next
+		Next
+		Return r
+	End Function
+End Class

@@ -1,0 +1,83 @@
+Imports System.IO
+
+''' <summary>
+''' Data files, pictures, configurations and the command line, as the main window runs them.
+''' </summary>
+Public Class FileTests
+    Private dir As String = Path.Combine(Path.GetTempPath, "vpfiles" & Process.GetCurrentProcess.Id)
+
+    Public Sub New()
+        Program.show()
+        Directory.CreateDirectory(dir)
+    End Sub
+    ''' <summary>
+    ''' Channel data as a board would give it, shown on the Main view.
+    ''' </summary>
+    Private Sub withdata()
+        extd.disconnectProp()
+        d.cfg.varlen = 0
+        d.cfg.process(d, {"vars:count,volts(unit=V,scale=1000)"})
+        d.dat.initData()
+        For k As Integer = 0 To 99
+            d.dat.nextrow()
+            d.dat.vals(d.dat.nowintidx) = k
+            d.dat.vals(d.dat.nowintidx + 1) = 1000 + 10 * k
+        Next
+        gtabs.SelectedIndex = 0
+        gtabs.SelectedTab = gtabs.TabPages.Cast(Of TabPage).First(Function(t) t.Text = "Main")
+        Application.DoEvents()
+    End Sub
+
+    <Fact>
+    Public Sub SavedCsvAndMatOpenBackToTheSameValues()
+        For Each f As String In {"data.csv", "data.mat"}
+            withdata()
+            Dim fn As String = Path.Combine(dir, f)
+            File.Delete(fn)
+            fileio.doSave(fn, 0, True)
+            Assert.True(File.Exists(fn), f)
+            If f.EndsWith(".csv") Then
+                Dim lines() As String = File.ReadAllLines(fn)
+                Assert.Contains("vars:count,volts(unit=V,scale=1000)", lines)
+                Assert.EndsWith(",99,1.99", lines.Last)
+                fileio.opencsv(fn, ","c)
+            Else
+                fileio.openmat(fn)
+            End If
+            Assert.Equal(99, d.dat.ch(0).getint)
+            Assert.Equal(1990, d.dat.ch(1).getint)
+            Assert.Equal(1000 + 10 * 98, d.dat.vals(d.dat.nowintidx - d.dat.intspacket + 1))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub PictureShowsTheViewAndConfigurationLoadsBack()
+        withdata()
+        Dim png As String = Path.Combine(dir, "view.png")
+        fileio.doSave(png, 0, True)
+        Using b As New Bitmap(png)
+            Assert.Equal(gtabs.SelectedTab.ClientSize.Width + 6, b.Width)
+        End Using
+        Dim cfgf As String = Path.Combine(dir, "board.cfg")
+        fileio.savecfg(cfgf)
+        d.cfg.clear(d)
+        Assert.Equal(0, d.dat.numCh)
+        fileio.readcfg(cfgf)
+        Assert.Equal("volts", d.dat.ch(1).name)
+        Assert.Equal("V", d.dat.ch(1).unit)
+    End Sub
+
+    <Fact>
+    Public Sub CommandLineSetsFileRateAndEndTimeAndUnknownFormatsAreTold()
+        Dim f As String = Path.Combine(dir, "Prog.spin")
+        File.WriteAllText(f, "PUB main" & vbCrLf)
+        Dim t0 As Date = Date.Now
+        fileio.parseCommandLine({"vplib.exe", "-r:50", "-t:10", f})
+        Assert.Equal(50, startupopt.rate)
+        Assert.InRange(startupopt.endsec, t0.AddSeconds(9), t0.AddSeconds(11))
+        Assert.True(startupopt.edit)
+        Assert.Equal(f, startupopt.fn)
+        fileio.doSave(Path.Combine(dir, "x.xyz"), 0, True)
+        Assert.Contains("unknown file format", getTrace())
+    End Sub
+End Class
