@@ -998,7 +998,7 @@ lab:
         If r > 5 * factor Then
             r = 10 * factor
             off = 0
-        ElseIf r > 3 * factor Then
+        ElseIf r > 2 * factor Then
             r = 5 * factor
             off = 2
         ElseIf r > factor Then

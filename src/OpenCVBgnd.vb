@@ -662,6 +662,7 @@ openexit:
                         propf.id(p + 1) = .rowd(j).cold(i).g
                         propf.id(p) = .rowd(j).cold(i).b
                     Else
+                        .rowd(j).cold(i).r = v
                         propf.id(p + 2) = v
                         propf.id(p + 1) = v
                         propf.id(p) = v

@@ -1,8 +1,9 @@
 ''' <summary>
 ''' A graph's trigger. In normal (and frame-synchronised) mode the graph shows the newest place,
-''' at its middle, where the source channel (an index into the graph's channels) rose from v1 or
-''' below to v2 or above, its raw values masked with mask; in single mode the first such place
-''' only; in auto mode the newest data. The device gets the same settings for its frames.
+''' at its middle, where the source channel (an index into the graph's channels) reached v2 or
+''' above after being at v1 or below, its raw values masked with mask; in single mode the first
+''' such place only; in auto mode the newest data. The device gets the same settings for its
+''' frames.
 ''' </summary>
 Public Class Trigger
     Public Shared extval As Integer

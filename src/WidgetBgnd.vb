@@ -10,6 +10,7 @@ Public Class WidgetBgnd
     Public WithEvents Timer1 As New Timer With {.Interval = 50}
     Private tip As New ToolTip
     Private tiptext As String = String.Empty
+    Private painterr As String
 
     Public Sub New()
         SetStyle(ControlStyles.AllPaintingInWmPaint Or ControlStyles.OptimizedDoubleBuffer Or ControlStyles.UserPaint, True)
@@ -91,7 +92,8 @@ Public Class WidgetBgnd
         Try
             widgets.paintall(e.Graphics)
         Catch ex As Exception
-            Tracer("paint: " & ex.Message, 1)
+            ' A widget that fails on every frame is traced once.
+            If ex.Message <> painterr Then painterr = ex.Message : Tracer("paint: " & ex.Message, 1)
         Finally
             extd.drawing = False
         End Try

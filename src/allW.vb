@@ -693,9 +693,9 @@ Implements ExtData.doer
     Private Sub initlayout(ByVal b As String)
         Dim r As Match
         For Each sp In split(b, Chr(1))
-            ' Entries that do not match are skipped. The key is the run of word characters right
-            ' before "=,".
-            r = Regex.Match(sp, "(\w+)=,(\d+),")
+            ' Entries that do not match are skipped. The key is the run of word characters and
+            ' dashes right before "=,".
+            r = Regex.Match(sp, "([\w-]+)=,(\d+),")
             If r.Success Then
                 layouts(r.Groups(1).Value) = vali(r.Groups(2).Value)
             End If
@@ -1020,7 +1020,7 @@ Implements ExtData.doer
     ''' Stops at the first tab whose close returns False; the remaining tabs stay open.
     ''' </summary>
     Public Function closeall(ByVal b As Char) As Boolean
-        For Each tp As TabPage In editTabs.TabPages
+        For Each tp As TabPage In editTabs.TabPages.Cast(Of TabPage).ToArray
             editTabs.SelectTab(tp)
             If Not doMenu("Close tab (force)") Then
                 Return False

@@ -28,12 +28,12 @@ Partial Public Class allW
     ''' into EEPROM. A compile error is marked in the editor, a failed link reported.
     ''' </summary>
     Public Sub docompileplus(ByVal mode As compilerC.doS, ByVal dbg As Boolean, ByVal noerr As Boolean, ByVal eeprom As Boolean)
-        Dim md As tabdata = mEditor.mdata, fn As String = md.fn
+        Dim td As tabdata = mEditor.mdata, fn As String = td.fn
         lastunsaved = String.Empty
-        If md.noname OrElse Not md.unchanged Then
-            Dim dir As String = If(md.noname, extd.dir, Path.GetDirectoryName(fn))
+        If td.noname OrElse Not td.unchanged Then
+            Dim dir As String = If(td.noname, extd.dir, Path.GetDirectoryName(fn))
             If Not Directory.Exists(dir) Then dir = Path.GetTempPath
-            lastunsaved = Path.Combine(dir, "~" & Guid.NewGuid.ToString("N").Substring(0, 8) & If(md.noname, d.ext, md.ext))
+            lastunsaved = Path.Combine(dir, "~" & Guid.NewGuid.ToString("N").Substring(0, 8) & If(td.noname, d.ext, td.ext))
             File.WriteAllText(lastunsaved, mEditor.code, System.Text.Encoding.GetEncoding(1252))
             ftemplist.Add(lastunsaved)
             fn = lastunsaved
@@ -44,7 +44,7 @@ Partial Public Class allW
         d.wDBg = dbg
         d.dontShowCompileError = noerr
         d.toEEPROM = eeprom
-        Dim res As Integer = ProgressD.run(Me, md.nick, 5000, AddressOf linkG.link, String.Empty, Nothing)
+        Dim res As Integer = ProgressD.run(md, td.nick, 5000, AddressOf linkG.link, String.Empty, Nothing)
         If res = 1 Then
             mpins.newfw()
             If dbg Then setdbgmode(1)

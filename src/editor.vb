@@ -512,6 +512,7 @@ Partial Public Class Editor
                 .noname = False
                 .fn = fn
                 .nick = Path.GetFileName(fn)
+                .ext = Path.GetExtension(fn)
                 .unchanged = True
             End With
             mfiles.newDir(Path.GetDirectoryName(fn))
@@ -521,7 +522,7 @@ Partial Public Class Editor
         Catch ex As Exception
 
             ' After the message the function falls through and returns False.
-            extd.msg("Save than", ex.Message)
+            extd.msg(ex.Message, "Save than")
         End Try
     End Function
     Private Sub savefile(ByVal fn As String)

@@ -93,12 +93,15 @@ Public Class graphV
             Return
         End If
         If tr.runMode = trigMode.single AndAlso tr.fired Then Return
-        Dim o As Integer = ch(tr.source).ext.rowindex
+        ' Going back from half a screen ago: the first row at v2 or above after the last one at v1
+        ' or below.
+        Dim o As Integer = ch(tr.source).ext.rowindex, c As Integer = -1
         For k As Integer = xl \ 2 To rows - xl
-            Dim a As Integer = d.dat.vals(((now - k - 1 + rows) Mod rows) * d.dat.intspacket + o) And tr.mask
-            Dim b As Integer = d.dat.vals(((now - k + rows) Mod rows) * d.dat.intspacket + o) And tr.mask
-            If a <= tr.v1 AndAlso b >= tr.v2 AndAlso b > a Then
-                anchor = (now - k + xl \ 2 + rows) Mod rows
+            Dim v As Integer = d.dat.vals(((now - k + rows) Mod rows) * d.dat.intspacket + o) And tr.mask
+            If v >= tr.v2 Then
+                c = k
+            ElseIf v <= tr.v1 AndAlso c > -1 Then
+                anchor = (now - c + xl \ 2 + rows) Mod rows
                 tr.fired = True
                 tr.statstr = "trig'd"
                 Return

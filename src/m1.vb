@@ -61,11 +61,12 @@ Public Class m1
         extd.switchdevice(PropellerC.text, "main")
         d.portd = If(extd.portlist.find(My.Settings.port), extd.autobot)
         If My.Settings.port = "AUTO" Then d.portd = extd.autobot
+        ' Running before the video worker starts: its loop ends when running is off.
+        extd.running = True
         extd.obj(obg) = New OpenCVBgnd(extd.allow(0))
         botdata2.init(tools, Nothing)
         botdata2.updateport()
         Globals.getmy(Me)
-        extd.running = True
         ' The command line's file wins over the settings' one that restartclean takes.
         Dim fn As String = startupopt.fn
         Globals.restartclean()
@@ -103,6 +104,8 @@ Public Class m1
     End Sub
 
     Private Sub m1_Closing(ByVal sender As Object, ByVal e As FormClosingEventArgs) Handles Me.FormClosing
+        ' The IDE asks to save its files first; a cancel there keeps the program open.
+        If mdbg IsNot Nothing AndAlso mdbg.dothis(0) <> 0 Then e.Cancel = True : Return
         Globals.leaveview()
         extd.disconnectProp()
         Globals.sendactivate(0)

@@ -20,6 +20,7 @@ Public Class nxtC
     Sub New()
         ext = ".nxj"
         id = 16
+        custom = New customC.nodeC("nxt")
     End Sub
 
     Public Overrides Function getrunner() As runC
@@ -59,8 +60,8 @@ Public Class nxtC
     End Function
 
     ''' <summary>
-    ''' Returns True when the compiler output reported an error. Returns False when d2c.bat is
-    ''' missing, and True at once when dostop is set.
+    ''' Returns False when the compiler output reported an error or d2c.bat is missing, and
+    ''' True at once when dostop is set.
     ''' </summary>
     Public Overrides Function compile(ByRef didcom As Boolean) As Boolean
         If dostop Then Return True
@@ -84,7 +85,7 @@ Public Class nxtC
         Dim edir As String = appdir
         cvar("PATH") = "%PATH%;" & edir
         d.lresult.logm("Start to compile and execute " & bin)
-        p = extd.callDos(cvar, Path.GetFileName(bin), edir, args, AddressOf gotError2)
+        p = extd.callDos(cvar, bin, edir, args, AddressOf gotError2)
         d.lresult.Compile.Filename = fn
         ' Cleared before the process output is read, because gotError2 fills Error and xerror
         ' while it runs.
@@ -115,7 +116,7 @@ Public Class nxtC
                 If .Compile.line < s2.Length Then .Compile.l3 = s2(.Compile.line)
             End If
         End With
-        Return error1
+        Return Not error1
     End Function
     ''' <summary>
     ''' Only the first location is kept: once line is nonzero, later stderr lines are just
@@ -125,7 +126,7 @@ Public Class nxtC
         If e.Data = String.Empty Then Exit Sub
         xerror.Add("Error from nxjc " & e.Data)
         If d.lresult.Compile.line = 0 Then
-            Dim m = Regex.Match(e.Data, ":+([-a-zA-Z0-9_ .,?'/]+)error")
+            Dim m = Regex.Match(e.Data, "error:\s*(.+)$")
             If m.Success Then
                 Dim err = m.Groups(1).Value
                 d.lresult.Compile.[Error] = err
@@ -232,7 +233,7 @@ Public Class nxtSimC
             Sleep(50)
             ' updatesensors clears firsttime to request a read, and setting it back makes each
             ' request one pass.
-            If Not firsttime Then Continue While
+            If firsttime Then Continue While
             firsttime = True
             Dim v As sensorc
             ' Reads go through a copy, so changes to sensors meanwhile don't break the loop.
@@ -323,7 +324,7 @@ Public Class nxtSimC
         ds.freq = freq
         ds.duration = dur
         ds.tone = True
-        logm(nxt.drive(ds, "servo"))
+        logm(nxt.drive(ds, "sound"))
     End Sub
 
 

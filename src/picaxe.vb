@@ -15,6 +15,7 @@ Public Class picaxeC : Inherits compilerC
     id = 4
     hidemenu = True
     noconnect = True
+    custom = New customC.nodeC("picaxe")
   End Sub
   Public Overrides Function getDocs() As Boolean
   End Function
@@ -47,7 +48,7 @@ Public Class picaxeC : Inherits compilerC
     d.lresult.logm(vbCrLf + exfile)
     extd.dbg(arglist)
     ' Error-stream lines reach gotError2. Standard output is read line by line below.
-    up = extd.callDos(newenv, System.IO.Path.GetFileName(exfile), extd.getdir(fn), arglist, AddressOf gotError2)
+    up = extd.callDos(newenv, exfile, extd.getdir(fn), arglist, AddressOf gotError2)
     ' Clears the previous error so a clean run reports none.
     With d.lresult.Compile
       .Filename = fn

@@ -27,6 +27,8 @@ Public Class profilerp
             e.Graphics.DrawString(String.Format("{0}  {1:0.0}%", n, sh * 100), Font, Brushes.Black, 0, y)
             y += Font.Height
         Next
-        If Parent IsNot Nothing AndAlso Height <> Math.Max(y, Parent.ClientSize.Height) Then Height = Math.Max(y, Parent.ClientSize.Height)
+        Dim h As Integer = If(Parent Is Nothing, y, Math.Max(y, Parent.ClientSize.Height))
+        ' The height changes after this paint: a change during it loses what was drawn.
+        If Height <> h Then BeginInvoke(New MethodInvoker(Sub() Height = h))
     End Sub
 End Class

@@ -25,8 +25,11 @@ Public Class terminalP
         Dim s As String = System.Text.Encoding.GetEncoding(1252).GetString(b.ToArray).Replace(vbCrLf, vbCr).Replace(vbLf, vbCr).Replace(vbCr, vbCrLf)
         BeginInvoke(New MethodInvoker(Sub() tb.AppendText(s)))
     End Sub
+    ''' <summary>
+    ''' A typed character goes to the board while it is linked.
+    ''' </summary>
     Private Sub typed(ByVal sender As Object, ByVal e As KeyPressEventArgs) Handles tb.KeyPress
-        extd.sendterm(CByte(AscW(e.KeyChar) And 255))
+        If d.connected Then extd.sendterm(CByte(AscW(e.KeyChar) And 255))
         e.Handled = True
     End Sub
 End Class

@@ -97,7 +97,7 @@ Partial Class videoGUI
         Me.srcFileR.Size = New System.Drawing.Size(105, 17)
         Me.srcFileR.TabIndex = 4
         Me.srcFileR.TabStop = True
-        Me.srcFileR.Tag = "File"
+        Me.srcFileR.Tag = "2"
         Me.srcFileR.Text = "File/Source Prop"
         Me.srcFileR.UseVisualStyleBackColor = True
         '
@@ -108,7 +108,7 @@ Partial Class videoGUI
         Me.srcPropR.Name = "srcPropR"
         Me.srcPropR.Size = New System.Drawing.Size(66, 17)
         Me.srcPropR.TabIndex = 3
-        Me.srcPropR.Tag = "Camera"
+        Me.srcPropR.Tag = "1"
         Me.srcPropR.Text = "3D Camera"
         Me.srcPropR.UseVisualStyleBackColor = True
         '

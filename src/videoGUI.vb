@@ -36,7 +36,7 @@ Public Class videoGUI
         If v.source = "Camera" Then
             srcPropR.Checked = True
         ElseIf v.source.StartsWith("file:") Then
-            camT.Text = v.source.Substring(6)
+            camT.Text = v.source.Substring(5)
             srcWebR.Checked = True
             ' Called directly so the camera number just written to camT is pushed back into the
             ' processor's source.
@@ -161,8 +161,8 @@ Public Class videoGUI
                             trk = New HScrollBar
                             trk.Left = llmax
                             trk.Top = tl
-                            ' def holds "value;min;max".
-                            valt = split(tr.def, ";")
+                            ' def holds "value min max".
+                            valt = split(tr.def, " ")
                             trk.Minimum = vali(valt(1))
                             ' A user can only scroll to Maximum - LargeChange + 1, so LargeChange
                             ' - 1 is added; with the default LargeChange of 10 and max 255,
@@ -205,7 +205,7 @@ Public Class videoGUI
                     '---go to next vertical control
                     tl += pl
                 Catch ex As Exception
-                    Throw New Exception(String.Format("Application initalization error for tabpage name: {0}; control: {1}", tp.Name, ctrls))
+                    Throw New Exception(String.Format("Application initalization error for tabpage name: {0}; control: {1}", tp.Text, ctrls))
                 End Try
             Next
         End With
@@ -299,7 +299,7 @@ Public Class videoGUI
                     '-------------
                     i += 1
                 Next
-            ElseIf cntrl.Name = "" Then
+            ElseIf cntrl.Name = "" AndAlso TypeOf cntrl Is TextBox Then
                 Dim txt As TextBox
                 txt = CType(cntrl, TextBox)
                 ' The hue is widened by thu and wrapped into 0 to 179; with hl=170 and thu=10 this
@@ -462,8 +462,8 @@ Public Class videoGUI
             Exit Sub
         End Try
         ' A text box returns 1 value
-        If t2 = "link" Then
-            j = vali(split(ctl, ":")(2))
+        If t2.StartsWith("~") Then
+            j = vali(t2.Substring(1))
             CType(extd.obj(obg), OpenCVBgnd).cfg(subcfg)(j) = "url:" + i.Text
         Else
             vals = i.Text

@@ -193,6 +193,8 @@ Public Class videoV
         ' When every value is at its default, the saved entry is removed.
         If cd.Count = 0 Then
             d.cfg.remove(name)
+        Else
+            d.cfg.set_cfglist(name, cd.Select(Function(kv) kv.Key & "=" & kv.Value).ToList)
         End If
 
         Return Nothing

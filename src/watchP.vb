@@ -19,6 +19,8 @@ Public Class watchP
             e.Graphics.DrawString(String.Format("{0} = {1}  {2}", v.name, v.value, v.address), Font, Brushes.Black, 0, y)
             y += Font.Height
         Next
-        If Parent IsNot Nothing AndAlso Height <> Math.Max(y, Parent.ClientSize.Height) Then Height = Math.Max(y, Parent.ClientSize.Height)
+        Dim h As Integer = If(Parent Is Nothing, y, Math.Max(y, Parent.ClientSize.Height))
+        ' The height changes after this paint: a change during it loses what was drawn.
+        If Height <> h Then BeginInvoke(New MethodInvoker(Sub() Height = h))
     End Sub
 End Class

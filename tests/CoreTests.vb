@@ -50,6 +50,10 @@ Public Class CoreTests
         Assert.Equal(5.0, extd.str2val("%101"))
         Assert.Equal(1.0, extd.str2val("On"))
         Assert.Equal("10" & s28 & "1101", spacer("101101"))
+        Dim off As Integer
+        Assert.Equal(5.0, extd.niceScale(2.5, off), 9)
+        Assert.Equal(2, off)
+        Assert.Equal(2.0, extd.niceScale(1.5, off), 9)
     End Sub
 
     <Fact>

@@ -111,8 +111,11 @@ Namespace Global.vpwidget
             bytesRcv = 0 : decodeN = 0 : decodeMax = 0 : packetMax = 0 : packetn = 0
             statT = Environment.TickCount : statN = 0
         End Sub
+        ''' <summary>
+        ''' Drops received bytes that no handler has taken yet.
+        ''' </summary>
         Public Sub Flush()
-            If _port IsNot Nothing AndAlso _port.isopen Then _port.write(bout, 0, 0)
+            If _port IsNot Nothing Then _port.discardinbuffer()
         End Sub
         ''' <summary>
         ''' Stops taking data before the link is closed.
@@ -129,6 +132,7 @@ Namespace Global.vpwidget
             If reset Then statT = Environment.TickCount : statN = decodeN
             Return s
         End Function
+        ' The frames each link kind has; a link without one of them ignores it.
         Public Overridable Sub Send(ByVal bp As Integer, ByVal sI As Integer, Optional ByVal doflush As Boolean = False)
         End Sub
         Public Overridable Sub Sendcmd(ByVal sI As Byte, Optional ByVal doflush As Boolean = False)

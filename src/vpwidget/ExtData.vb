@@ -202,8 +202,11 @@ Namespace Global.vpwidget
             If f.StartsWith(b, StringComparison.OrdinalIgnoreCase) Then Return f.Substring(b.Length)
             Return p
         End Function
+        ''' <summary>
+        ''' The names as a configuration list value, "(a,b,c)", which cfgC.unparens reads back.
+        ''' </summary>
         Public Function list2str(ByVal l As IEnumerable(Of String)) As String
-            Return String.Join(",", l)
+            Return "(" & String.Join(",", l) & ")"
         End Function
         Public Sub setclipboardtxt(ByVal s As String)
             If String.IsNullOrEmpty(s) Then Clipboard.Clear() Else Clipboard.SetText(s)
@@ -222,6 +225,7 @@ Namespace Global.vpwidget
                 Case "java" : f = vplib.nxtC.text
                 Case "aesl" : f = vplib.asebaC.text
                 Case "pbas" : f = vplib.propBasic.text
+                Case "py" : f = vplib.rpiC.text
                 Case Else : Return
             End Select
             switchdevice(f, If(d Is Nothing, Nothing, d.nick))

@@ -35,7 +35,7 @@ Namespace Global.vpwidget
             Public [Error] As String = String.Empty
             Public msg As String = String.Empty
             Public Detail As String = String.Empty
-            Public line As Integer = -1
+            Public line As Integer
             Public l1, l2, l3 As String
             Public ByteStart, ByteLength As Integer
         End Class

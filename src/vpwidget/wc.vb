@@ -186,7 +186,7 @@ Namespace Global.vpwidget
             End If
             If labels.Length > 0 Then e.SetAttribute("labels", joinc(labels, ","))
             If cfg IsNot Nothing Then e.SetAttribute("cfg", joinc(cfg, ","))
-            If fontr IsNot SystemFonts.DefaultFont Then e.SetAttribute("font", font2str(fontr))
+            If Not fontr.Equals(SystemFonts.DefaultFont) Then e.SetAttribute("font", font2str(fontr))
             If color <> Color.Black Then e.SetAttribute("color", conv.color2str(color))
             If varname > String.Empty Then e.SetAttribute("var", varname)
         End Sub

@@ -247,6 +247,7 @@ Module SimBoard
 		slots.Clear()
 		slots.Add(New Slot(1, 4 * nvars, varptr))
 		addVideo()
+		addRobot()
 		cfgframe = config()
 		streaming = False : termOut.Clear() : fr.Clear()
 		t0 = Environment.TickCount
@@ -353,6 +354,7 @@ Module SimBoard
 				If addr > hub.Length - 4 Then log(String.Format("write to ${0:X4} is outside the hub", addr)) : Return False
 				Buffer.BlockCopy(f, 6, hub, addr, 4)
 				log(String.Format("write ${0:X4} = {1}", addr, hubLong(addr)))
+				robotWrite(addr)
 			Case 12
 				If Not streaming OrElse addr > hub.Length - 4 Then log(String.Format("read ${0:X4} not answered", addr)) : Return False
 				' The reply is followed at once by a packet, whose head ends it for the host.
@@ -430,6 +432,27 @@ Module SimBoard
 		status = f
 		slots.Add(New FrameSlot(f, hub.Length - 160 * 120))
 		log("video: frames of format " & f & " (160 x 120) follow the variables")
+	End Sub
+
+	' Robot mailbox (propsimc in vpscope.vb): a program whose VAR area holds four longs more than the
+	' variables runs as a robot. The first is the mailbox, a variable named as propsimc looks it up
+	' (strtab key -1827566858); the robot commands write their three arguments to the longs after it,
+	' then the command. The board takes a command as it is written: it logs it and clears the mailbox.
+	Private Const mailbox As String = "-1827566858"
+	Private ReadOnly robotcmds() As String = {"", "move", "servo", "", "", "", "", "colour", "sound", "motors", "turn", "cruise"}
+	Private robot As Boolean
+
+	Private Sub addRobot()
+		robot = BitConverter.ToUInt16(img, 10) - 8 - varptr >= 4 * (nvars + 4)
+		cfglines(0) = "vars:" & vars & If(robot, "," & mailbox, "")
+		If robot Then slots(0) = New Slot(1, 4 * (nvars + 1), varptr) : log("robot: mailbox at $" & (varptr + 4 * nvars).ToString("X4"))
+	End Sub
+
+	Private Sub robotWrite(addr As Integer)
+		Dim c As Integer = hubLong(addr)
+		If Not robot OrElse addr <> varptr + 4 * nvars OrElse c = 0 Then Return
+		log(String.Format("robot {0} {1}, {2}, {3}", If(c > 0 AndAlso c < robotcmds.Length AndAlso robotcmds(c) > "", robotcmds(c), "command " & c), hubLong(addr + 4), hubLong(addr + 8), hubLong(addr + 12)))
+		setHub(addr, 0)
 	End Sub
 End Module
 

@@ -327,13 +327,24 @@ Namespace VPEdit.TextEditor
         End Sub
     End Class
 
-    ' The box hands its command keys to the control first.
+    ' The box hands its command keys to the control first (on key down: Mono's box never calls
+    ' ProcessCmdKey), so the box's own undo and clipboard do not run.
     Friend Class EditBox
         Inherits RichTextBox
         Friend Owner As TextEditorControl
-        Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
-            Return (Owner IsNot Nothing AndAlso Owner.HandleKey(keyData)) OrElse MyBase.ProcessCmdKey(msg, keyData)
-        End Function
+        Protected Overrides Sub OnKeyDown(e As KeyEventArgs)
+            If Owner IsNot Nothing AndAlso Owner.HandleKey(e.KeyData) Then
+                e.Handled = True
+                e.SuppressKeyPress = True
+            Else
+                MyBase.OnKeyDown(e)
+            End If
+        End Sub
+        ' The character of a key taken above (a Tab turned into spaces, a control key) is dropped.
+        Protected Overrides Sub OnKeyPress(e As KeyPressEventArgs)
+            If (e.KeyChar = vbTab AndAlso Owner.ConvertTabsToSpaces) OrElse (AscW(e.KeyChar) < 32 AndAlso e.KeyChar <> vbCr AndAlso e.KeyChar <> vbBack) Then e.Handled = True
+            MyBase.OnKeyPress(e)
+        End Sub
     End Class
 
     Public Class TextAreaControl

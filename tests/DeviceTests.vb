@@ -1,0 +1,208 @@
+Imports System.Diagnostics
+Imports System.IO
+
+''' <summary>
+''' The other devices: chosen by the file's extension, their compilers through the stand-in tools or
+''' to the code's own message, the NXT brick, the BS2 and PICAXE links against the test's own bytes,
+''' and the robot runner's mailbox on the simulated board.
+''' </summary>
+Public Class DeviceTests
+    Implements IDisposable
+    Private dir As String = Path.Combine(Path.GetTempPath, "vpdev" & Guid.NewGuid.ToString("N"))
+    Private procs As New List(Of Process)
+    Private port As portd
+
+    Public Sub New()
+        Program.show()
+        port = d.portd
+        extd.portlist.isautomode = False
+        extd.stresult = 0
+        Directory.CreateDirectory(dir)
+    End Sub
+    Public Sub Dispose() Implements IDisposable.Dispose
+        d.com.Close()
+        For Each p As Process In procs
+            If Not p.HasExited Then p.Kill()
+        Next
+        extd.switchdevice(PropellerC.text, "main")
+        d.portd = port
+        Directory.Delete(dir, True)
+    End Sub
+
+    Private Function src(ByVal name As String, ParamArray lines() As String) As String
+        Dim fn As String = Path.Combine(dir, name)
+        File.WriteAllLines(fn, lines)
+        Return fn
+    End Function
+    ''' <summary>
+    ''' Runs socat with args; its error output (the simulated board's log) is collected in log.
+    ''' </summary>
+    Private Function socat(ByVal args As String, ByVal link As String, Optional ByVal log As List(Of String) = Nothing) As String
+        Dim p As Process = Process.Start(New ProcessStartInfo("socat", args) With {.UseShellExecute = False, .RedirectStandardError = True})
+        procs.Add(p)
+        AddHandler p.ErrorDataReceived, Sub(s, e) If log IsNot Nothing AndAlso e.Data IsNot Nothing Then SyncLock log : log.Add(e.Data) : End SyncLock
+        p.BeginErrorReadLine()
+        Assert.True(Program.waitfor(Function() File.Exists(link), 5000))
+        Return link
+    End Function
+    ''' <summary>
+    ''' A pseudo-terminal pair: the device's link opens the first, the test's stream is the second;
+    ''' what the link sends is collected in got.
+    ''' </summary>
+    Private Function ptypair(ByVal got As List(Of Byte)) As Stream
+        Dim a As String = Path.Combine(dir, "a"), b As String = Path.Combine(dir, "b")
+        socat(String.Format("pty,raw,echo=0,link={0} pty,raw,echo=0,link={1}", a, b), b)
+        Program.waitfor(Function() File.Exists(a), 5000)
+        d.portd = New portd("pty", a)
+        Dim s As New FileStream(b, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite, 1, False)
+        Dim th As New Threading.Thread(Sub()
+                                           Try
+                                               Dim c As Integer = s.ReadByte
+                                               While c >= 0
+                                                   SyncLock got : got.Add(CByte(c)) : End SyncLock
+                                                   c = s.ReadByte
+                                               End While
+                                           Catch ex As Exception
+                                           End Try
+                                       End Sub) With {.IsBackground = True}
+        th.Start()
+        Return s
+    End Function
+    Private Sub put(ByVal s As Stream, ByVal t As String)
+        Dim b() As Byte = Text.Encoding.ASCII.GetBytes(t)
+        s.Write(b, 0, b.Length) : s.Flush()
+    End Sub
+
+    <Theory>
+    <InlineData("bs2", GetType(bsC), GetType(bs2C))>
+    <InlineData("bas", GetType(picaxeC), GetType(PicC))>
+    <InlineData("ino", GetType(arduinoC), GetType(ardC))>
+    <InlineData("java", GetType(nxtC), GetType(nxtcomc))>
+    <InlineData("aesl", GetType(asebaC), GetType(conAsebaC))>
+    <InlineData("pbas", GetType(propBasic), GetType(Conduit2C))>
+    <InlineData("py", GetType(rpiC), GetType(Conduit2C))>
+    <InlineData("spin", GetType(PropellerC), GetType(Conduit2C))>
+    Public Sub EachDeviceIsChosenByItsFilesExtension(ByVal ext As String, ByVal dev As Type, ByVal link As Type)
+        extd.setdevice(ext)
+        Assert.IsType(dev, d)
+        Assert.IsType(link, d.com)
+        Assert.Same(d, d.com.myd)
+    End Sub
+
+    <Fact>
+    Public Sub PicaxeCompilerRunsAndItsErrorIsParsedOnItsLine()
+        extd.setdevice("bas")
+        Dim didcom As Boolean
+        d.fn = src("blink.bas", "main:", "  high 1", "  flash 1", "  goto main")
+        d.how = compilerC.doS.connect
+        Assert.False(d.compile(didcom))
+        With d.lresult.Compile
+            Assert.Equal("Unknown symbol - flash", .Error)
+            Assert.Equal(2, .line)
+            Assert.Equal("  flash 1", .l2)
+        End With
+        d.lresult.init()
+        d.fn = src("blink.bas", "main:", "  high 1", "  pause 500", "  goto main")
+        Assert.True(d.compile(didcom), d.lresult.getlog)
+        Assert.Equal(String.Empty, d.lresult.Compile.Error)
+    End Sub
+
+    <Fact>
+    Public Sub NxtProgramIsBuiltUploadedRunAndItsSensorsRead()
+        extd.setdevice("java")
+        d.portd = New portd("nxt", "/dev/null")
+        d.fn = src("Prog.java", "public class Prog {", "  public static void main(String[] a) {", "    int x = 3", "  }", "}")
+        d.ftitle = "Prog"
+        d.how = compilerC.doS.connect
+        Assert.Equal(0, ProgressD.run(Nothing, "nxt", 1000, AddressOf linkG.link, String.Empty, Nothing))
+        Assert.Equal("';' expected", d.lresult.Compile.Error)
+        d.fn = src("Prog.java", "public class Prog {", "  public static void main(String[] a) {", "    int x = 3;", "  }", "}")
+        Assert.Equal(1, ProgressD.run(Nothing, "nxt", 1000, AddressOf linkG.link, String.Empty, Nothing))
+        Assert.True(File.Exists(Path.Combine(dir, "Prog.nxj")))
+        Assert.True(nxt.running)
+        Assert.True(Program.waitfor(Function() Text.Encoding.ASCII.GetString(extd.terminalIn).Contains("Prog.nxj"), 3000), "the program's output does not reach the terminal")
+        setETC("nxtsensors", "TOUCH" & vbNewLine & "LIGHT" & vbNewLine & "ULTRA")
+        Dim r As runC = d.getrunner
+        Try
+            r.connect(d.fn, Nothing)
+            Assert.Equal({"TOUCH - 1.port", "ULTRA - 3.port"}, r.sensors.Select(Function(s) s.name))
+            r.updatesensors()
+            Assert.True(Program.waitfor(Function() r.sensors.All(Function(s) s.val > String.Empty), 3000), "no sensor read")
+            r.sound(440, 200)
+            Assert.StartsWith("sound:", r.log.Last)
+        Finally
+            extd.running = False
+            Threading.Thread.Sleep(200)
+            extd.running = True
+            clearEtc("nxtsensors")
+            r.close()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Bs2LinkTakesTheConfigSeenTwiceThenSamplesAndAnswersWithQueuedBytes()
+        extd.setdevice("bs2")
+        Dim got As New List(Of Byte)
+        Dim s As Stream = ptypair(got)
+        Assert.True(d.com.open(d.portd))
+        Dim connected As Boolean
+        Dim th As New Threading.Thread(Sub() connected = d.com.connect())
+        th.Start()
+        Assert.True(Program.waitfor(Function() got.Count = 1, 2000), "no start byte")
+        put(s, ChrW(1) & "vars:a" & vbLf & ChrW(1) & "vars:a" & vbLf)
+        th.Join()
+        Assert.True(connected)
+        Assert.Equal({"vars:a"}, d.com.cfg)
+        d.cfg.process(d, {"vars:a,b,t"})
+        extd.finishcfg(d)
+        d.com.iomode = 2
+        d.com.Send(4, 7)
+        put(s, ChrW(2) & "12,34" & vbCr)
+        Assert.True(Program.waitfor(Function() got.Count >= 5, 2000), "no answer to the samples")
+        Assert.Equal(New Byte() {1, 1, 98, 7, 2}, got.Take(5))
+        Assert.Equal({12, 34}, d.dat.vals.Skip(d.dat.nowintidx).Take(2))
+    End Sub
+
+    <Fact>
+    Public Sub PicaxeLinkPassesTheChipsBytesToTheTerminal()
+        extd.setdevice("bas")
+        Dim s As Stream = ptypair(New List(Of Byte))
+        Assert.True(d.com.open(d.portd))
+        Assert.True(d.com.connect())
+        put(s, "hi")
+        Assert.True(Program.waitfor(Function() extd.terminalIn((extd.termIdx + 4998) Mod 5000) = AscW("h") AndAlso extd.terminalIn((extd.termIdx + 4999) Mod 5000) = AscW("i"), 2000))
+    End Sub
+
+    <Fact>
+    Public Sub RobotCommandsReachTheBoardsMailbox()
+        Dim log As New List(Of String)
+        Dim exe As String = Path.GetFullPath(Path.Combine(extd.appdir, "../../../../stubs/SimBoard/bin/Debug/net48/SimBoard.exe"))
+        Dim pty As String = socat(String.Format("pty,raw,echo=0,link={0} EXEC:""mono {1}""", Path.Combine(dir, "board"), exe), Path.Combine(dir, "board"), log)
+        d.portd = extd.portlist.find(pty)
+        src(strtab.getstr(-1827564775), "VAR", "  long count, adc, led, cmd, a1, a2, a3", "PUB main", "  repeat")
+        Dim r As runC = New PropellerC().getrunner
+        r.connect(src("robot.spin", "PUB main"), Nothing)
+        r.servo(1, 90)
+        r.setmotor(50, -50)
+        r.sound(440, 200)
+        Dim has As Func(Of String, Boolean) = Function(t) log.ToArray.Any(Function(l) l.EndsWith(t))
+        Assert.True(Program.waitfor(Function() has("robot servo 1, 90, 0") AndAlso has("robot motors 50, -50, 0") AndAlso has("robot sound 440, 200, 0"), 3000), String.Join(vbLf, log))
+        r.close()
+    End Sub
+
+    <Fact>
+    Public Sub WhatThisMachineCannotRunEndsInTheCodesOwnMessage()
+        Dim didcom As Boolean
+        extd.setdevice("bs2")
+        d.fn = src("x.bs2", "' {$STAMP BS2}", "DEBUG ""hi""")
+        Assert.False(d.compile(didcom))
+        Assert.Equal("Compile failed, View *.dyncom file in \.Parallax for more information.", d.lresult.Compile.Error)
+        extd.setdevice("ino")
+        d.fn = src("x.ino", "void setup() {}", "void loop() {}")
+        Assert.False(d.compile(didcom))
+        Assert.Equal("Compiler not ready.", d.lresult.Compile.msg)
+        CType(d, arduinoC).compilestr = "-Os "
+        Assert.False(d.compile(didcom))
+        Assert.StartsWith("Sorry, the arduino compiler", d.lresult.Compile.msg)
+    End Sub
+End Class
