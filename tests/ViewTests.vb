@@ -167,6 +167,10 @@ Public Class ViewTests
             Assert.Null(widgets)
             showview("Main")
             Assert.NotNull(widgets)
+            ' The type chooser of the Properties grid lists the registered types.
+            Dim t As String = Nothing
+            ondialog(Of WidgetDialog)(Sub() t = gettypew("graph"), Sub(f) Assert.Equal("graph", f.type))
+            Assert.Equal("graph", t)
         Finally
             IO.File.Delete(bad)
             IO.File.Delete(odd)
