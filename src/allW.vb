@@ -629,6 +629,8 @@ Implements ExtData.doer
         Tracer("debugmode", 0)
         mf.SuspendLayout()
         dbgmode = b
+        ' The watch loop follows the debugger while the debug panes show.
+        pausewatch = b > 0
         mdbg.chdebugmode(mdbg.splitroot, b)
         mdbg.splitroot.doResize()
         If b > 0 Then

@@ -38,6 +38,14 @@ Partial Public Class allW
             ftemplist.Add(lastunsaved)
             fn = lastunsaved
         End If
+        ' A debug run with a debuglogic debugger compiles the source with its debug lines.
+        If dbg AndAlso TypeOf adb Is debuglogic Then
+            Dim ifn As String = Nothing
+            If CType(adb, debuglogic).instrument(True, ifn, fn) Then Return
+            ftemplist.Add(ifn)
+            fn = ifn
+        End If
+        extd.hasDebug = dbg
         mfiles.noupd = True
         d.fn = fn
         d.how = If(mode = compilerC.doS.load, compilerC.doS.load, compilerC.doS.connect)
@@ -47,7 +55,8 @@ Partial Public Class allW
         Dim res As Integer = ProgressD.run(md, td.nick, 5000, AddressOf linkG.link, String.Empty, Nothing)
         If res = 1 Then
             mpins.newfw()
-            If dbg Then setdbgmode(1)
+            ' The debugged program starts running.
+            If dbg Then setdbgmode(1) : setrun(True)
             res = 0
         ElseIf d.lresult.Compile.Error > String.Empty Then
             res = If(noerr, 0, 2)

@@ -320,14 +320,15 @@ Public Class debuglogic
     End Sub
 
     ''' <summary>
-    ''' Regenerates the instrumented file to rebuild pausePoints, then returns the row2 of the first
-    ''' pause point at or after r. Gives 0 if instrumenting fails, -1 with no pause points, and the
-    ''' last row2 when r is past them all. E.g. row2s 5, 9, 14 and r = 10 give 14.
+    ''' Regenerates the instrumented file to rebuild pausePoints (with the debug lines, which give
+    ''' each point its public), then returns the row2 of the first pause point at or after r. Gives
+    ''' 0 if instrumenting fails, -1 with no pause points, and the last row2 when r is past them
+    ''' all. E.g. row2s 5, 9, 14 and r = 10 give 14.
     ''' </summary>
     Public Function getclosest(r As Integer) As Integer
         Dim fn As String = String.Empty
         Dim p As pauseC
-        If instrument(False, fn, String.Empty) Then
+        If instrument(True, fn, String.Empty) Then
             Return 0
         End If
         Dim t As Integer = -1
@@ -566,14 +567,16 @@ Public Class debuglogic
                 End If
                 If ma.Groups(2).Length > 0 Then 'label lines, not methods
                     If objName > String.Empty Then
-                        u = Regex.Match(s, "\s*PUB(.*)" & objName & "\.\S+", RegexOptions.IgnoreCase)
-                        If u.Success Then
-                            pubPrefix = u.Groups(1).Value
-                            Return False
-                        End If
+                        ' A call with arguments is a dispatch line; it is checked before the plainer form,
+                        ' which matches it too.
                         u = Regex.Match(s, "\s*PUB(.*)" & objName & "\.\S+\(", RegexOptions.IgnoreCase)
                         If u.Success Then
                             dispatchLines.Add(m)
+                            Return False
+                        End If
+                        u = Regex.Match(s, "\s*PUB(.*)" & objName & "\.\S+", RegexOptions.IgnoreCase)
+                        If u.Success Then
+                            pubPrefix = u.Groups(1).Value
                             Return False
                         End If
                         u = Regex.Match(s, "\s*PUB(.*)" & objName & "\.\S+\(", RegexOptions.IgnoreCase)
@@ -582,11 +585,11 @@ Public Class debuglogic
                         End If
                     End If
                     cpuip1 = New pauseC(m, ma.Groups(1).Length, False, s, m + splt)
-                    ' A colon followed by a backslash leaves the line whole. Otherwise only the
+                    ' A colon followed by "=" (an assignment) leaves the line whole. Otherwise only the
                     ' text after the colon is kept, and colon is recorded unless the line starts
                     ' with "if ". Nothing after the colon means no pause point.
                     If colpos > -1 Then
-                        If (colpos + 2 <= s.Length AndAlso CStr(s.Chars(colpos + 1)) = "\") Then
+                        If (colpos + 2 <= s.Length AndAlso CStr(s.Chars(colpos + 1)) = "=") Then
                         Else
                             prefix = s.Substring(0, colpos).ToLower
                             u = Regex.Match(prefix, "\s*if ")
@@ -652,7 +655,7 @@ Public Class debuglogic
                 ' reaches the output.
                 s = srcLines(lastline) & 0
                 remstr(s, p2, p3)
-                ma = Regex.Match(s, "^\s*(\S*)")
+                ma = Regex.Match(s, "^(\s*)(\S*)(.*)")
                 If ma.Success Then
                     addpre(ma, lastline, sec, xpubs, pubo, mainloc)
                     parseSection(ma, sec, s, pubo, p3, lastline, mainloc)
@@ -735,7 +738,7 @@ Public Class debuglogic
                         p2 += buf(xpub.st + xpub.amt + p2, objName)
                     End If
                     If showpub Then
-                        For Each s In split(extd.getcfgtext("config"), vbCrLf)
+                        For Each s In split(extd.getcfgtext(), vbCrLf)
                             If s > String.Empty Then
                                 addpre(xpub.st + xpub.amt + p2, s)
                                 p2 += 1
@@ -864,7 +867,7 @@ Public Class debuglogic
     Private Function buf(j As Integer, obj As String) As Integer
         Dim r As Integer
         If mEditor.mdata.bkpt.Count > 0 Then
-            addpre(j, String.Format("DbugIP_1[0] := {0}", mEditor.mdata.bkpt(0)))
+            addpre(j, String.Format("DbugIP_0[0] := {0}", mEditor.mdata.bkpt(0)))
             r += 1
         End If
         addpre(j, String.Format("Dbug.getstart({0})", obj))

@@ -103,6 +103,7 @@ Public Class nxtC
                     error1 = True
                 End If
             Loop
+            p.WaitForExit()
         End If
         ' Stderr lines are logged after all stdout lines, not interleaved with them.
         For Each s In xerror

@@ -78,6 +78,7 @@ Public Class picaxeC : Inherits compilerC
           compiled = True
         End If
       End While
+      up.WaitForExit()
     End If
     With d.lresult
       If Not compiled AndAlso .Compile.line > 0 Then

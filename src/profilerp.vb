@@ -12,7 +12,7 @@ Public Class profilerp
     End Sub
     ''' <summary>
     ''' One row per method seen: a bar of its share, its name (from a debuglogic debugger) and the
-    ''' share in percent.
+    ''' share in percent. Counts are kept by the stack's entries, method index + 1; 0 is none.
     ''' </summary>
     Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
         If d Is Nothing Then Return
@@ -22,7 +22,7 @@ Public Class profilerp
         For i As Integer = 0 To p.Length - 1
             If p(i) = 0 Then Continue For
             Dim sh As Double = p(i) / total
-            Dim n As String = If(TypeOf adb Is debuglogic, CType(adb, debuglogic).funcname(i), "func_" & i)
+            Dim n As String = If(TypeOf adb Is debuglogic, CType(adb, debuglogic).funcname(i - 1), "func_" & (i - 1))
             e.Graphics.FillRectangle(Brushes.LightSteelBlue, 0, y, CInt(Width * sh), Font.Height - 1)
             e.Graphics.DrawString(String.Format("{0}  {1:0.0}%", n, sh * 100), Font, Brushes.Black, 0, y)
             y += Font.Height

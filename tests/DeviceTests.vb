@@ -10,11 +10,11 @@ Public Class DeviceTests
     Implements IDisposable
     Private dir As String = Path.Combine(Path.GetTempPath, "vpdev" & Guid.NewGuid.ToString("N"))
     Private procs As New List(Of Process)
-    Private port As portd
+    Private dev As compilerC, port As portd
 
     Public Sub New()
         Program.show()
-        port = d.portd
+        dev = d : port = d.portd
         extd.portlist.isautomode = False
         extd.stresult = 0
         Directory.CreateDirectory(dir)
@@ -24,8 +24,9 @@ Public Class DeviceTests
         For Each p As Process In procs
             If Not p.HasExited Then p.Kill()
         Next
-        extd.switchdevice(PropellerC.text, "main")
+        d = dev
         d.portd = port
+        extd.devices(d.nick) = d
         Directory.Delete(dir, True)
     End Sub
 
@@ -131,9 +132,9 @@ Public Class DeviceTests
             r.sound(440, 200)
             Assert.StartsWith("sound:", r.log.Last)
         Finally
-            extd.running = False
-            Threading.Thread.Sleep(200)
-            extd.running = True
+            ' The runner reads while the program runs; the test ends its reader.
+            Dim th As Object = GetType(nxtSimC).GetField("th", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(r)
+            If th IsNot Nothing Then CType(th, Threading.Thread).Abort()
             clearEtc("nxtsensors")
             r.close()
         End Try

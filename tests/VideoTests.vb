@@ -19,6 +19,12 @@ Public Class VideoTests
     Public Sub Dispose() Implements IDisposable.Dispose
         extd.disconnectProp()
         If board IsNot Nothing AndAlso Not board.HasExited Then board.Kill()
+        ' The board's packet slots go with it.
+        If board IsNot Nothing Then
+            For Each a As ExtData.extArray In d.dat.array
+                a.len = 0
+            Next
+        End If
         gtabs.SelectedIndex = 0
         ov.reset()
         d.cfg.remove("Analyze Video")
@@ -46,16 +52,19 @@ Public Class VideoTests
         extd.connectProp()
         Assert.True(d.connected, d.lresult.getlog)
         ' The board's bars: red at x 10, blue at x 90 (rows 0-59); below them a grey ramp, 85 at x 50.
-        Dim id() As Byte = ov.propF.id, p As Integer = 10 * 720 + 10 * 3
-        Assert.True(Program.waitfor(Function() id(p + 2) = 255, 3000), "no frame decoded")
+        Assert.True(Program.waitfor(Function() extd.tv.len = 160 * 120 AndAlso extd.tv.getbyte(10 * 160 + 10) = &HC0, 3000), "no frame from the board")
         Assert.Equal(7, extd.tv.extra)
-        Assert.Equal(160, ov.propF.width)
+        Dim pf As New propImage
+        OpenCVBgnd.doframe(pf)
+        Assert.Equal(160, pf.width)
+        Dim id() As Byte = pf.id, p As Integer = 10 * 720 + 10 * 3
         Assert.Equal(New Byte() {0, 0, 255}, {id(p), id(p + 1), id(p + 2)})
         p = 10 * 720 + 90 * 3
         Assert.Equal(New Byte() {255, 0, 0}, {id(p), id(p + 1), id(p + 2)})
-        Dim c As propImage.rowdata.coldata = ov.propF.rowd(100).cold(50)
+        Dim c As propImage.rowdata.coldata = pf.rowd(100).cold(50)
         Assert.Equal(New Byte() {85, 85, 85}, {c.r, c.g, c.b})
-        Assert.Equal("RGB : 85 85 85", ov.propF.getval(50, 100))
+        Assert.Equal("RGB : 85 85 85", pf.getval(50, 100))
+        pf.free()
         Assert.True(Program.waitfor(Function() d.dat.lookup("count", True).getint > 5, 3000), "the variables do not stream beside the frame")
     End Sub
 

@@ -92,12 +92,12 @@ Namespace Global.vpwidget
         ''' <summary>
         ''' The configuration as text, one entry a line through fmt ({0} key, {1} value, {2} line
         ''' end); an empty fmt is "key:value". The view's widgets first write their settings in,
-        ''' and view becomes the start view.
+        ''' and view becomes the start view (lowercase, as findtab compares it).
         ''' </summary>
         Public Function getcfgtext(ByVal dev As compilerC, ByVal view As String, ByVal widgets As wc, ByVal fmt As String) As String
             If String.IsNullOrEmpty(fmt) Then fmt = "{0}:{1}{2}"
             If widgets IsNot Nothing Then widgets._tocfg(String.Empty)
-            If view > String.Empty Then cfgstring("startview") = view
+            If view > String.Empty Then cfgstring("startview") = view.ToLower
             Dim sb As New Text.StringBuilder
             For Each k As String In keys
                 sb.AppendFormat(fmt, k, entries(k), vbCrLf)

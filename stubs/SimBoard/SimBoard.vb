@@ -38,7 +38,7 @@ Module SimBoard
 	Private Const vars As String = "count,adc(unit=mV,min=0,max=3300),led"
 	Private Const nvars As Integer = 3
 	' The six configuration strings of the config frame; lines split at CR.
-	Private ReadOnly cfglines() As String = {"vars:" & vars, "", "", "", "", ""}
+	Private ReadOnly cfglines() As String = {"vars:" & vars, "startview:main", "", "", "", ""}
 	' Status word of the config frame (a video slot's frame format).
 	Private status As Integer
 
@@ -248,6 +248,7 @@ Module SimBoard
 		slots.Add(New Slot(1, 4 * nvars, varptr))
 		addVideo()
 		addRobot()
+		addDebugger()
 		cfgframe = config()
 		streaming = False : termOut.Clear() : fr.Clear()
 		t0 = Environment.TickCount
@@ -257,7 +258,7 @@ Module SimBoard
 			Dim wait As Integer = nextT - Environment.TickCount
 			If wait <= 0 Then
 				If streaming Then
-					stepVars()
+					If Not dbgStep() Then stepVars()
 					packet()
 				Else
 					put(cfgframe)
@@ -355,6 +356,7 @@ Module SimBoard
 				Buffer.BlockCopy(f, 6, hub, addr, 4)
 				log(String.Format("write ${0:X4} = {1}", addr, hubLong(addr)))
 				robotWrite(addr)
+				If addr = dbgMail Then dbgGo()
 			Case 12
 				If Not streaming OrElse addr > hub.Length - 4 Then log(String.Format("read ${0:X4} not answered", addr)) : Return False
 				' The reply is followed at once by a packet, whose head ends it for the host.
@@ -385,10 +387,10 @@ Module SimBoard
 		Return False
 	End Function
 
-	' Command 4 continues a program stopped at a breakpoint (debuglogic). This board has no debugger
-	' slot or mailbox yet, so nothing is stopped.
+	' Command 4 continues a program stopped at a breakpoint (debuglogic).
 	Private Sub onContinue()
-		log("command 4: continue; no debugger on this board")
+		log("command 4: continue")
+		dbgGo()
 	End Sub
 
 	' Waits for the bytes s in a row.
@@ -453,6 +455,114 @@ Module SimBoard
 		If Not robot OrElse addr <> varptr + 4 * nvars OrElse c = 0 Then Return
 		log(String.Format("robot {0} {1}, {2}, {3}", If(c > 0 AndAlso c < robotcmds.Length AndAlso robotcmds(c) > "", robotcmds(c), "command " & c), hubLong(addr + 4), hubLong(addr + 8), hubLong(addr + 12)))
 		setHub(addr, 0)
+	End Sub
+
+	' Debugger (debuglogic): a program compiled with the instrumenter's debug lines runs here one
+	' statement a packet. Its methods are the PUB and PRI lines followed by a "long DbugIP_" line; a
+	' statement where it can stop comes after a "send_n(DbugH_1, ...)" line and three
+	' "Dbug.report_row(...)" lines, row being its line in the editor. A statement that names one of
+	' the methods enters it, the end of a method returns, and the end of the first method goes back
+	' to its first repeat. A stack slot (type 4) sends the methods in progress (index + 1 a byte,
+	' outermost first) and the line where the program stands, 0 while it runs. Its address is the
+	' mailbox the host writes: +4 the breakpoint line, +8 the command (0 run, else stop at the next
+	' statement of a method whose bit 1 << index is set); a write to +0, or command 4, hands the
+	' command to a stopped program.
+	Private Class DbgPoint
+		Public row, calls As Integer
+		Public text As String
+	End Class
+	Private Class DbgSlot : Inherits Slot
+		Public Sub New(a As Integer)
+			MyBase.New(4, 24, a)
+		End Sub
+		Public Overrides Function Data(hub() As Byte) As Byte()
+			Dim r(23) As Byte
+			For i As Integer = 0 To Math.Min(dbgStack.Count, 20) - 1
+				r(i) = CByte(dbgStack(i)(0) + 1)
+			Next
+			If dbgStopped Then BitConverter.GetBytes(dbgAt().row).CopyTo(r, 20)
+			Return r
+		End Function
+	End Class
+	Private ReadOnly dbgPoints As New List(Of List(Of DbgPoint)), dbgLoop As New List(Of Integer)
+	' The methods in progress, each {method, its next statement}.
+	Private ReadOnly dbgStack As New List(Of Integer())
+	Private dbgMail As Integer, dbgStopped As Boolean
+
+	Private Sub addDebugger()
+		dbgPoints.Clear() : dbgLoop.Clear() : dbgStack.Clear() : dbgStopped = False
+		Dim names As New List(Of String), bk As Integer, cur As Integer = -1
+		Dim ln() As String = Encoding.GetEncoding(1252).GetString(img, 16, Math.Max(0, Math.Min(varptr, img.Length) - 16)).Split(ChrW(13))
+		For i As Integer = 0 To ln.Length - 1
+			Dim m As RegularExpressions.Match = RegularExpressions.Regex.Match(ln(i), "^(PUB|PRI|CON|VAR|OBJ|DAT)\b\s*(\w*)", RegularExpressions.RegexOptions.IgnoreCase)
+			If m.Success Then
+				cur = -1
+				If m.Groups(1).Value.ToUpper.StartsWith("P") AndAlso i + 1 < ln.Length AndAlso ln(i + 1).Contains("DbugIP_") Then
+					names.Add(m.Groups(2).Value) : dbgPoints.Add(New List(Of DbgPoint)) : dbgLoop.Add(-1) : cur = names.Count - 1
+				End If
+			ElseIf cur >= 0 AndAlso ln(i).StartsWith("send_") AndAlso ln(i).Contains("(DbugH_1,") AndAlso i + 4 < ln.Length Then
+				m = RegularExpressions.Regex.Match(ln(i + 1), "^Dbug\.report_(\d+)\(")
+				If m.Success Then dbgPoints(cur).Add(New DbgPoint With {.row = CInt(m.Groups(1).Value), .text = ln(i + 4), .calls = -1}) : i += 3
+			ElseIf cur >= 0 AndAlso dbgLoop(cur) < 0 AndAlso RegularExpressions.Regex.IsMatch(ln(i), "^repeat\b", RegularExpressions.RegexOptions.IgnoreCase) Then
+				dbgLoop(cur) = dbgPoints(cur).Count
+			Else
+				m = RegularExpressions.Regex.Match(ln(i), "^DbugIP_\d+\[0\]\s*:=\s*(\d+)")
+				If m.Success Then bk = CInt(m.Groups(1).Value)
+			End If
+		Next
+		If dbgPoints.Count = 0 OrElse dbgPoints(0).Count = 0 Then dbgPoints.Clear() : Return
+		For Each f As List(Of DbgPoint) In dbgPoints
+			For Each p As DbgPoint In f
+				For j As Integer = 0 To names.Count - 1
+					If dbgPoints(j).Count > 0 AndAlso RegularExpressions.Regex.IsMatch(p.text, "(?<![\w.])" & names(j) & "\b", RegularExpressions.RegexOptions.IgnoreCase) Then p.calls = j : Exit For
+				Next
+			Next
+		Next
+		' The mailbox lies after the variables, where the Spin stack would start (dbase).
+		dbgMail = Math.Min(BitConverter.ToUInt16(img, 10), hub.Length - 12) And Not 3
+		setHub(dbgMail + 4, bk)
+		dbgStack.Add({0, 0})
+		slots.Add(New DbgSlot(dbgMail))
+		log(String.Format("debugger: methods {0}, mailbox at ${1:X4}, breakpoint line {2}", String.Join(", ", names), dbgMail, bk))
+		dbgCheck()
+	End Sub
+
+	Private Function dbgAt() As DbgPoint
+		Dim t() As Integer = dbgStack(dbgStack.Count - 1)
+		Return dbgPoints(t(0))(t(1))
+	End Function
+
+	' The program stops before its next statement when the command has the method's bit or the
+	' statement is on the breakpoint line.
+	Private Sub dbgCheck()
+		Dim f As Integer = dbgStack(dbgStack.Count - 1)(0), cmd As Integer = hubLong(dbgMail + 8), bk As Integer = hubLong(dbgMail + 4)
+		dbgStopped = (f < 31 AndAlso ((cmd >> f) And 1) = 1) OrElse (bk <> 0 AndAlso bk = dbgAt().row)
+		If dbgStopped Then log(String.Format("debugger: stopped at line {0}, method {1}, depth {2}", dbgAt().row, f, dbgStack.Count))
+	End Sub
+
+	' Runs one statement unless the program is stopped; True while it stands (its variables then
+	' stay as they are). No debugged program: False.
+	Private Function dbgStep() As Boolean
+		If dbgPoints.Count = 0 Then Return False
+		If dbgStopped Then Return True
+		Dim p As DbgPoint = dbgAt()
+		dbgStack(dbgStack.Count - 1)(1) += 1
+		If p.calls >= 0 AndAlso dbgStack.Count < 20 Then dbgStack.Add({p.calls, 0})
+		Do
+			Dim t() As Integer = dbgStack(dbgStack.Count - 1)
+			If t(1) < dbgPoints(t(0)).Count Then Exit Do
+			If dbgStack.Count = 1 Then t(1) = If(dbgLoop(0) < 0 OrElse dbgLoop(0) >= dbgPoints(0).Count, 0, dbgLoop(0)) : Exit Do
+			dbgStack.RemoveAt(dbgStack.Count - 1)
+		Loop
+		dbgCheck()
+		Return False
+	End Function
+
+	' The host hands over the command: a stopped program goes on with its statement.
+	Private Sub dbgGo()
+		If dbgPoints.Count = 0 Then Return
+		log(String.Format("debugger: go, command {0}, breakpoint line {1}", hubLong(dbgMail + 8), hubLong(dbgMail + 4)))
+		dbgStopped = False
 	End Sub
 End Module
 

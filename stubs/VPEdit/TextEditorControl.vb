@@ -133,6 +133,8 @@ Namespace VPEdit.TextEditor
                 Return
             End If
             If Doc.MarkerStrategy.Changed Then ApplyMarkers()
+            ' The icon bar draws the current-line arrow, which moves with the markers.
+            IconBar.Invalidate()
             MyBase.Refresh()
         End Sub
 
