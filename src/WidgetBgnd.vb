@@ -114,6 +114,7 @@ Public Class WidgetBgnd
     End Sub
     Protected Overrides Sub OnMouseClick(ByVal e As MouseEventArgs)
         MyBase.OnMouseClick(e)
+        If e.Button = MouseButtons.Right Then editprops(e.Location) : Return
         If extd.hovctrl Is Nothing Then Return
         Try
             extd.hovctrl._doclick(e.Location)
@@ -122,6 +123,44 @@ Public Class WidgetBgnd
             extd.errmsg(ex, "click on " & extd.hovctrl.type)
         End Try
     End Sub
+    ''' <summary>
+    ''' A right click edits the widget under the mouse in the Properties grid: its text (a file for
+    ''' a picture), font, colour and type. A change rebuilds the widget from its element with the
+    ''' new values.
+    ''' </summary>
+    Private Sub editprops(ByVal p As Point)
+        Dim w As wc = tree(widgets).LastOrDefault(Function(x) x.parent IsNot Nothing AndAlso x.scrR.Contains(p))
+        If w Is Nothing Then Return
+        Using f As New Form With {.Text = w.type, .Size = New Size(380, 200), .StartPosition = FormStartPosition.CenterParent}
+            Dim pr As New Properties With {.Dock = DockStyle.Fill}
+            pr.types = "name" & If(TypeOf w Is imageV, keyvalsep & ctypefile, String.Empty) & ",font=" & ctypefont & ",color=" & ctypecolor & ",type=" & ctypetypew
+            pr.cfg = New List(Of String) From {"name=" & w.name, "font=" & font2str(w.fontr), "color=" & conv.color2str(w.color), "type=" & w.type}
+            pr.done()
+            AddHandler pr.save, Sub(x) w = rebuild(w, x.cfg)
+            f.Controls.Add(pr)
+            f.ShowDialog(mf)
+        End Using
+    End Sub
+    Private Function rebuild(ByVal w As wc, ByVal kv As List(Of String)) As wc
+        Dim doc As New xmldocument2
+        Dim e As XmlElement = w.toXML(doc)
+        Dim t As String = w.type
+        For Each s As String In kv
+            Dim v As String = Nothing
+            Dim k As String = d.cfg.parsenamevalue(s, v)
+            If k = "type" Then t = v Else e.SetAttribute(k, v)
+        Next
+        Dim i As Integer = w.parent.gChild.IndexOf(w)
+        w._del()
+        w.parent.gChild.Remove(w)
+        Dim n As wc = newvisc(w.parent, t)
+        w.parent.gChild.Remove(n)
+        w.parent.gChild.Insert(i, n)
+        n.fromXML(e, w.parent, doc, True)
+        n.mygraph = w.mygraph
+        extd.bigr = True
+        Return n
+    End Function
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
         If disposing Then
             Timer1.Dispose()
