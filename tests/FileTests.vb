@@ -16,6 +16,7 @@ Public Class FileTests
     Private Sub withdata()
         extd.disconnectProp()
         d.cfg.varlen = 0
+        d.cfg.clear(d)
         d.cfg.process(d, {"vars:count,volts(unit=V,scale=1000)"})
         d.dat.initData()
         For k As Integer = 0 To 99
