@@ -609,9 +609,10 @@ Implements ExtData.doer
                 End If
             End If
             Try
-                ' ByteStart is shifted down by one before use as the marker start. A failure to
-                ' place the marker is ignored so the message still appears.
-                mEditor.addIndicator(1, ce2.ByteStart - 1, ce2.ByteLength)
+                ' ByteStart is shifted down by one before use as the marker start; an error with
+                ' no byte range marks its whole line. A failure to place the marker is ignored so
+                ' the message still appears.
+                mEditor.addIndicator(1, If(ce2.ByteLength = 0, ce2.line, ce2.ByteStart - 1), ce2.ByteLength)
             Catch ex As Exception : End Try
         End If
         extd.msg(ce2.[Error], "Message")

@@ -48,6 +48,7 @@ Partial Public Class allW
         extd.hasDebug = dbg
         mfiles.noupd = True
         d.fn = fn
+        d.ftitle = Path.GetFileNameWithoutExtension(td.fn)
         d.how = If(mode = compilerC.doS.load, compilerC.doS.load, compilerC.doS.connect)
         d.wDBg = dbg
         d.dontShowCompileError = noerr
@@ -62,7 +63,7 @@ Partial Public Class allW
             res = If(noerr, 0, 2)
         Else
             With d.lresult
-                linkmsg = joinc(New String() {.build, .load, .config, If(.Exception Is Nothing, String.Empty, .Exception.Message)}.Where(Function(s) s > String.Empty), " ")
+                linkmsg = joinc(New String() {.Compile.msg, .build, .load, .config, If(.Exception Is Nothing, String.Empty, .Exception.Message)}.Where(Function(s) s > String.Empty), " ")
             End With
             res = 1
         End If
