@@ -59,8 +59,7 @@ Public Class m1
         avisel = New Dictionary(Of String, aviseC)
         globalgfx = CreateGraphics()
         extd.switchdevice(PropellerC.text, "main")
-        d.portd = If(extd.portlist.find(My.Settings.port), extd.autobot)
-        If My.Settings.port = "AUTO" Then d.portd = extd.autobot
+        d.portd = If(My.Settings.port = "AUTO", extd.autobot, If(extd.portlist.find(My.Settings.port), extd.autobot))
         ' Running before the video worker starts: its loop ends when running is off.
         extd.running = True
         extd.obj(obg) = New OpenCVBgnd(extd.allow(0))

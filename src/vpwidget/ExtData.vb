@@ -153,9 +153,6 @@ Namespace Global.vpwidget
         Public here As Integer
         Public stack(19) As Byte
 
-        Public Sub New()
-        End Sub
-
         ''' <summary>
         ''' Debug output: traced and written to the console.
         ''' </summary>

@@ -135,9 +135,6 @@ Namespace Global.vpwidget
         Public dat As datac
         Public lresult As New resultC
 
-        Public Sub New()
-        End Sub
-
         ''' <summary>
         ''' The status line after a connect: device, port and rate.
         ''' </summary>
