@@ -15,6 +15,7 @@ Public Class FileTests
     ''' </summary>
     Private Sub withdata()
         extd.disconnectProp()
+        gtabs.SelectedIndex = 0
         d.cfg.varlen = 0
         d.cfg.clear(d)
         d.cfg.process(d, {"vars:count,volts(unit=V,scale=1000)"})
@@ -24,7 +25,6 @@ Public Class FileTests
             d.dat.vals(d.dat.nowintidx) = k
             d.dat.vals(d.dat.nowintidx + 1) = 1000 + 10 * k
         Next
-        gtabs.SelectedIndex = 0
         gtabs.SelectedTab = gtabs.TabPages.Cast(Of TabPage).First(Function(t) t.Text = "Main")
         Application.DoEvents()
     End Sub
@@ -37,6 +37,8 @@ Public Class FileTests
             File.Delete(fn)
             fileio.doSave(fn, 0, True)
             Assert.True(File.Exists(fn), f)
+            ' A device's debug slot left from its link must not widen the file's rows.
+            d.dat.array(3).init(0, 24, 4, 0)
             If f.EndsWith(".csv") Then
                 Dim lines() As String = File.ReadAllLines(fn)
                 Assert.Contains("vars:count,volts(unit=V,scale=1000)", lines)

@@ -8,7 +8,7 @@ Imports System.IO
 Public Class LinkTests
     Implements IDisposable
     Private board As Process
-    Private pty As String = "/tmp/vptest" & Process.GetCurrentProcess.Id
+    Private pty As String = "/tmp/vptest" & Guid.NewGuid.ToString("N").Substring(0, 8)
 
     Public Sub New()
         Program.show()

@@ -9,7 +9,7 @@ Imports System.Reflection
 Public Class VideoTests
     Implements IDisposable
     Private board As Process
-    Private pty As String = "/tmp/vpvideo" & Process.GetCurrentProcess.Id
+    Private pty As String = "/tmp/vpvideo" & Guid.NewGuid.ToString("N").Substring(0, 8)
     Private ov As OpenCVBgnd
 
     Public Sub New()

@@ -10,6 +10,10 @@ Namespace Global.vpwidget
         Public functprofile(31) As Integer
         Private keys As New List(Of String)
         Private entries As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+        Private owner As compilerC
+        Public Sub New(ByVal dev As compilerC)
+            owner = dev
+        End Sub
 
         Public Function hasEntry(ByVal k As String) As Boolean
             Return k IsNot Nothing AndAlso entries.ContainsKey(k)
@@ -38,11 +42,18 @@ Namespace Global.vpwidget
             If entries.Remove(k) Then keys.RemoveAll(Function(x) String.Compare(x, k, True) = 0)
         End Sub
         ''' <summary>
-        ''' Drops every entry, and the channels of dev when one is given.
+        ''' Drops every entry and the device's packet layout, which a new configuration sets again;
+        ''' the channels of dev too when one is given.
         ''' </summary>
         Public Sub clear(ByVal dev As compilerC)
             keys.Clear()
             entries.Clear()
+            varptr = 0 : varlen = 0 : wirePacketLen = 0
+            If owner.dat IsNot Nothing Then
+                For Each a As ExtData.extArray In owner.dat.array
+                    a.len = 0
+                Next
+            End If
             If dev IsNot Nothing AndAlso dev.dat IsNot Nothing Then dev.dat.ch.Clear() : dev.dat.numCh = 0
         End Sub
 

@@ -131,7 +131,7 @@ Namespace Global.vpwidget
         Public com As ComlinkC
         Public portd As portd
         Public custom As customC.nodeC
-        Public cfg As New cfgC
+        Public cfg As New cfgC(Me)
         Public dat As datac
         Public lresult As New resultC
 
