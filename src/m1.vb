@@ -78,7 +78,14 @@ Public Class m1
                 n.ShowDialog(Me)
             End Using
         End If
-        If startupopt.edit AndAlso mdbg IsNot Nothing Then mdbg.open(startupopt.fn)
+        startoptions()
+    End Sub
+    ''' <summary>
+    ''' The command line's file opens in the editor or runs on the board; a log file or an end
+    ''' time starts the run timer.
+    ''' </summary>
+    Public Sub startoptions()
+        If startupopt.edit AndAlso mdbg IsNot Nothing Then mdbg.selectFile(startupopt.fn, String.Empty)
         If startupopt.run Then extd.connectProp()
         If startupopt.logf > String.Empty OrElse startupopt.endsec > Date.MinValue Then runtimer.Start()
     End Sub

@@ -80,6 +80,16 @@ Public Class FileTests
         Assert.InRange(startupopt.endsec, t0.AddSeconds(9), t0.AddSeconds(11))
         Assert.True(startupopt.edit)
         Assert.Equal(f, startupopt.fn)
+        startupopt.endsec = Date.MinValue
+        Program.main.startoptions()
+        Assert.Equal(f, mEditor.mdata.fn)
+        Assert.Contains("PUB main", mEditor.code)
+        startupopt.edit = False
+        startupopt.endsec = Date.MinValue
+        Program.main.startoptions()
+        Assert.Equal(f, mEditor.mdata.fn)
+        Assert.Contains("PUB main", mEditor.code)
+        startupopt.edit = False
         fileio.doSave(Path.Combine(dir, "x.xyz"), 0, True)
         Assert.Contains("unknown file format", getTrace())
     End Sub
