@@ -41,11 +41,9 @@ Namespace Global.vpwidget
         End Class
 
         ''' <summary>
-        ''' A regular expression of a tool's output and the groups that give file, line and message.
+        ''' A pattern of a tool's output that a compiler parses.
         ''' </summary>
         Public Class compileParseItem
-            Public rx As Text.RegularExpressions.Regex
-            Public filegroup, linegroup, msggroup As Integer
         End Class
 
         ''' <summary>
