@@ -13,7 +13,7 @@ Namespace Global.vpwidget
             StartPosition = FormStartPosition.CenterParent
         End Sub
         ''' <summary>
-        ''' Shows the report rt with its link label and link, and the trace tr.
+        ''' Shows the report rt with its link label and link, and the trace tr when there is one.
         ''' </summary>
         Public Sub upd(ByVal lab As Label, ByVal llab As LinkLabel, ByVal rt As RichTextBox, ByVal tr As String)
             Dim p As New FlowLayoutPanel With {.Dock = DockStyle.Bottom, .Height = 32, .FlowDirection = FlowDirection.RightToLeft}
@@ -30,7 +30,7 @@ Namespace Global.vpwidget
             Controls.Add(rt)
             Controls.Add(lab)
             Controls.Add(llab)
-            Controls.Add(trace)
+            If tr IsNot Nothing Then Controls.Add(trace)
             Controls.Add(p)
             AcceptButton = ok
         End Sub
