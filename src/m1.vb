@@ -59,7 +59,7 @@ Public Class m1
         avisel = New Dictionary(Of String, aviseC)
         globalgfx = CreateGraphics()
         extd.switchdevice(PropellerC.text, "main")
-        d.portd = If(My.Settings.port = "AUTO", extd.autobot, If(extd.portlist.find(My.Settings.port), extd.autobot))
+        d.portd = If(My.Settings.port = "AUTO" Or My.Settings.port = extd.autobot.cfg, extd.autobot, If(extd.portlist.find(My.Settings.port), extd.autobot))
         ' Running before the video worker starts: its loop ends when running is off.
         extd.running = True
         extd.obj(obg) = New OpenCVBgnd(extd.allow(0))

@@ -183,7 +183,7 @@ Public Class linkerc
         If res = 1 Then
             ' The port list is updated only when the search ended on a different port.
             If (extd.idem Or extd.mode <> 2) And d.portd IsNot startport Then PortManager.updateport()
-            updatestatbar(If(howtext(d.how) = co(-1827550075), d.connectstr(), howtext(d.how) & co(-1827545058) & d.name))
+            updatestatbar(If(howtext.ElementAtOrDefault(d.how) = co(-1827550075), d.connectstr(), howtext.ElementAtOrDefault(d.how) & co(-1827545058) & d.name))
         Else
             d.portd = startport
             updatestatbar(co(-1827570837) & failmsg)

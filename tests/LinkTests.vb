@@ -58,6 +58,19 @@ Public Class LinkTests
     End Sub
 
     <Fact>
+    Public Sub LoadToEepromThenConnectLinksAndSaysSo()
+        startboard()
+        chooseport(pty)
+        mdbg.selectFile(startupopt.fn, String.Empty)
+        mdbg.dothis(22)
+        Assert.False(d.connected)
+        mfvp.sStatus1.Text = String.Empty
+        extd.connectProp()
+        Assert.True(d.connected, d.lresult.getlog)
+        Assert.NotEqual(String.Empty, mfvp.sStatus1.Text)
+    End Sub
+
+    <Fact>
     Public Sub DdeClientListsReadsAndPokesTheBoardsVariables()
         connect()
         Dim server As New ddeServerC("vptest")

@@ -34,6 +34,8 @@ Namespace Global.vpwidget
         Public errors As Integer
         Private statT As Integer = Environment.TickCount
         Private statN As Integer
+        Private rateT As Integer = Environment.TickCount
+        Private rateN As Integer
 
         ' The terminal ring and run flag are the program's own.
         Public Property terminalIn As Byte()
@@ -109,7 +111,7 @@ Namespace Global.vpwidget
         ''' </summary>
         Public Sub initdata()
             bytesRcv = 0 : decodeN = 0 : decodeMax = 0 : packetMax = 0 : packetn = 0
-            statT = Environment.TickCount : statN = 0
+            statT = Environment.TickCount : statN = 0 : rateT = statT : rateN = 0
         End Sub
         ''' <summary>
         ''' Drops received bytes that no handler has taken yet.
@@ -153,10 +155,15 @@ Namespace Global.vpwidget
         End Sub
 
         ''' <summary>
-        ''' Starts the next sample row.
+        ''' Starts the next sample row. Each second of a stream that counts its packets (decodeN)
+        ''' sets the sample time from the packets of that second; a longer gap (a pause) sets none.
         ''' </summary>
         Protected Sub updateidx()
             myd.dat.nextrow()
+            Dim ms As Integer = Environment.TickCount - rateT
+            If ms < 1000 Then Return
+            If ms < 2000 And decodeN > rateN Then extd.timeSample = ms / 1000.0 / (decodeN - rateN)
+            rateT += ms : rateN = decodeN
         End Sub
         ''' <summary>
         ''' Copies the variable block from the buffer into the sample row.
