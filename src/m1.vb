@@ -43,8 +43,21 @@ Public Class m1
         openb = New ToolStripButton("Open data")
         infob = New ToolStripButton("Connection info")
         tools.Items.AddRange(New ToolStripItem() {connectb, disconnectb, pauseb, saveb, openb, infob})
+        ' The main menu: the IDE's file commands by the captions allW.doMenu takes, the editor's
+        ' searches, and the registration dialog.
+        Dim filem As New ToolStripMenuItem("File"), searchm As New ToolStripMenuItem("Search")
+        For Each c As String In {"New file", "Open file...", "&Save file", "&Save file as...", "Print...", "New Template from file...", "Close tab", "Exit Code Editing"}
+            filem.DropDownItems.Add(c, Nothing, Sub() mdbg?.doMenu(c))
+        Next
+        searchm.DropDownItems.AddRange(New ToolStripItem() {
+            New ToolStripMenuItem("&Find", Nothing, Sub() mEditor.searchFindMenuItem_Click(), Keys.Control Or Keys.F),
+            New ToolStripMenuItem("&Incremental Search", Nothing, Sub() mEditor.searchIncrementalSearchMenuItem_Click(), Keys.Control Or Keys.I),
+            New ToolStripMenuItem(ag.co(-1827539429), Nothing, Sub() mEditor.searchrevIncrementalSearchMenuItem_Click(), Keys.Control Or Keys.Shift Or Keys.I)})
+        MainMenuStrip = New MenuStrip
+        MainMenuStrip.Items.AddRange(New ToolStripItem() {filem, searchm, New ToolStripMenuItem("Register", Nothing, Sub() extd.showreg(Text))})
         Controls.Add(Status)
         Controls.Add(tools)
+        Controls.Add(MainMenuStrip)
     End Sub
 
     Private Sub m1_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load

@@ -1,5 +1,5 @@
 ''' <summary>
-''' The program's own dialogs: errors with their trace, the trial and the registration.
+''' The program's own dialogs and main menu: errors with their trace, the IDE's file commands, the trial and the registration.
 ''' </summary>
 Public Class DialogTests
     Public Sub New()
@@ -15,13 +15,31 @@ Public Class DialogTests
         Assert.Contains("opening a data file", shown)
     End Sub
 
+    ''' <summary>
+    ''' The main menu's item with caption c, at the top or in a menu.
+    ''' </summary>
+    Private Function menu(ByVal c As String) As ToolStripMenuItem
+        Dim top = Program.main.MainMenuStrip.Items.OfType(Of ToolStripMenuItem)
+        Return top.Concat(top.SelectMany(Function(m) m.DropDownItems.OfType(Of ToolStripMenuItem))).First(Function(i) i.Text = c)
+    End Function
+
+    <Fact>
+    Public Sub FileMenuSendsItsCaptionsToTheIde()
+        menu("New file").PerformClick()
+        Dim n As Integer = mdbg.tabc.TabCount
+        menu("New file").PerformClick()
+        Assert.Equal(n + 1, mdbg.tabc.TabCount)
+        menu("Close tab").PerformClick()
+        Assert.Equal(n, mdbg.tabc.TabCount)
+    End Sub
+
     <Fact>
     Public Sub TrialAndRegistrationRefuse()
         Using n As New Ng
             Assert.Contains(vbLf & "0", Program.alltext(n))
         End Using
         Dim answer As String = Nothing
-        Program.ondialog(Of Reg)(Sub() extd.showreg("vplib"),
+        Program.ondialog(Of Reg)(Sub() menu("Register").PerformClick(),
                                  Sub(r)
                                      Dim code As TextBox = r.Controls.OfType(Of TextBox).First
                                      code.Text = "1234-5678"
