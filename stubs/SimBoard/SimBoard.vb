@@ -3,7 +3,8 @@
 ' Conduit2 link in conduit2C.vb. It talks raw bytes on stdin/stdout (run it behind a pseudo-terminal:
 ' socat pty,raw,echo=0,link=/tmp/vpsim EXEC:"mono stubs/SimBoard/bin/Debug/net48/SimBoard.exe") and
 ' logs to stderr. It keeps the image it is given in its hub memory but does not run the Spin code: its
-' variables count up, follow a slow wave, or change only when the host writes them.
+' variables count up, follow a slow wave, or change only when the host writes them. A debugged
+' program that stops sends its hub memory.
 Imports System
 Imports System.Collections.Generic
 Imports System.IO
@@ -325,7 +326,19 @@ Module SimBoard
 				If n Mod 1024 = 0 Then ob.WriteByte(&H1A)
 			Next
 		Next
-		If termOut.Count > 0 Then put(&HA5, termOut.Dequeue())
+		If dbgDump Then
+			' A stop of the debugger sends the hub memory after the packet that reports it
+			' (conduit2C.bud and onReceive's iomode 5): AC and a byte the host skips, then 32 blocks
+			' of 1024 bytes, each followed by one byte. A terminal byte waits for the next packet.
+			dbgDump = False
+			put(&HAC, 0)
+			For i As Integer = 0 To 31
+				ob.Write(hub, i * 1024, 1024)
+				ob.WriteByte(0)
+			Next
+		ElseIf termOut.Count > 0 Then
+			put(&HA5, termOut.Dequeue())
+		End If
 	End Sub
 
 	Private Function headOk() As Boolean
@@ -487,10 +500,10 @@ Module SimBoard
 	Private ReadOnly dbgPoints As New List(Of List(Of DbgPoint)), dbgLoop As New List(Of Integer)
 	' The methods in progress, each {method, its next statement}.
 	Private ReadOnly dbgStack As New List(Of Integer())
-	Private dbgMail As Integer, dbgStopped As Boolean
+	Private dbgMail As Integer, dbgStopped, dbgDump As Boolean
 
 	Private Sub addDebugger()
-		dbgPoints.Clear() : dbgLoop.Clear() : dbgStack.Clear() : dbgStopped = False
+		dbgPoints.Clear() : dbgLoop.Clear() : dbgStack.Clear() : dbgStopped = False : dbgDump = False
 		Dim names As New List(Of String), bk As Integer, cur As Integer = -1
 		Dim ln() As String = Encoding.GetEncoding(1252).GetString(img, 16, Math.Max(0, Math.Min(varptr, img.Length) - 16)).Split(ChrW(13))
 		For i As Integer = 0 To ln.Length - 1
@@ -537,7 +550,7 @@ Module SimBoard
 	Private Sub dbgCheck()
 		Dim f As Integer = dbgStack(dbgStack.Count - 1)(0), cmd As Integer = hubLong(dbgMail + 8), bk As Integer = hubLong(dbgMail + 4)
 		dbgStopped = (f < 31 AndAlso ((cmd >> f) And 1) = 1) OrElse (bk <> 0 AndAlso bk = dbgAt().row)
-		If dbgStopped Then log(String.Format("debugger: stopped at line {0}, method {1}, depth {2}", dbgAt().row, f, dbgStack.Count))
+		If dbgStopped Then log(String.Format("debugger: stopped at line {0}, method {1}, depth {2}", dbgAt().row, f, dbgStack.Count)) : dbgDump = True
 	End Sub
 
 	' Runs one statement unless the program is stopped; True while it stands (its variables then
