@@ -102,6 +102,9 @@ Public Class DebuggerTests
         End With
         Assert.True(Program.waitfor(Function() Not mdbg.whileV.started AndAlso Not extd.spinrun, 8000))
         Assert.True(wl.getval("count", c) AndAlso c > mdbg.whileV.val)
+        ' The pause sends the hub memory: the image at 0 (its clock first), count at its address.
+        Dim a As Integer = d.dat.lookup("count", True).addr
+        Assert.True(Program.waitfor(Function() BitConverter.ToInt32(extd.allmem, 0) = 80000000 AndAlso BitConverter.ToInt32(extd.allmem, a) = c, 3000))
         mdbg.dorun()
         Assert.True(Program.waitfor(Function() extd.here = 0 AndAlso d.dat.lookup("count", True).getint > c + 10, 3000))
         mdbg.stopB_Click(Nothing, Nothing)
