@@ -27,10 +27,12 @@ Public Class mysplit
 
     ''' <summary>
     ''' Lays the panels out at splitper (panel1 alone while panel2 is collapsed) and does the same
-    ''' for the nodes below.
+    ''' for the nodes below. A split without a size yet (or collapsed to nothing) leaves its panels
+    ''' as they are: shrunk to nothing, their anchored panes would lose their margins (the memory
+    ''' pane its scroll bar's room).
     ''' </summary>
     Public Sub doResize()
-        If panel1 Is Nothing Then Return
+        If panel1 Is Nothing OrElse Width = 0 OrElse Height = 0 Then Return
         Dim full As Integer = If(orientation, Height, Width)
         Dim a As Integer = If(panel2collapsed, full, Math.Max(0, Math.Min(full - bar, full * splitper \ 100)))
         panel2.Visible = Not panel2collapsed
