@@ -135,6 +135,7 @@ Public Class fileio
         Try
             s = New StreamReader(f)
             ss = readCfgFile(s, False)
+            s.Dispose()
         Catch ex As vpwidget.globals.vpex
             If s IsNot Nothing Then s.Dispose()
             extd.errmsg(ex, "error reading cfg file " & f, ex.link)

@@ -66,6 +66,9 @@ Public Class FileTests
         d.cfg.clear(d)
         Assert.Equal(0, d.dat.numCh)
         fileio.readcfg(cfgf)
+        fileio.savecfg(cfgf)
+        d.cfg.clear(d)
+        fileio.readcfg(cfgf)
         Assert.Equal("volts", d.dat.ch(1).name)
         Assert.Equal("V", d.dat.ch(1).unit)
     End Sub
