@@ -71,6 +71,11 @@ Public Class FileTests
         fileio.readcfg(cfgf)
         Assert.Equal("volts", d.dat.ch(1).name)
         Assert.Equal("V", d.dat.ch(1).unit)
+        File.WriteAllText(cfgf, "no key here")
+        Dim shown As String = Nothing
+        Program.ondialog(Of UserErrMsg)(Sub() fileio.readcfg(cfgf), Sub(f) shown = f.Text & Program.alltext(f))
+        Assert.Contains("Configuration error", shown)
+        Assert.Contains("configuration line without key: no key here", shown)
     End Sub
 
     <Fact>

@@ -1,11 +1,12 @@
 Namespace Global.vpwidget
     ''' <summary>
-    ''' A configuration error: shown to the user without a trace.
+    ''' A configuration error: shown to the user without a trace. A vpex without a help topic, so
+    ''' the code's catches of vpex take it.
     ''' </summary>
     Public Class vpcfgex
-        Inherits Exception
+        Inherits vpex
         Public Sub New(ByVal msg As String)
-            MyBase.New(msg)
+            MyBase.New(msg, String.Empty)
         End Sub
     End Class
     ''' <summary>
