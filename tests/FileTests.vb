@@ -45,7 +45,11 @@ Public Class FileTests
                 Assert.EndsWith(",99,1.99", lines.Last)
                 fileio.opencsv(fn, ","c)
             Else
-                fileio.openmat(fn)
+                ' As in a fresh start: data that no configuration has sized.
+                d.dat = New datac(d)
+                Dim err As String = Nothing
+                Program.ondialog(Of vpwidget.ErrMsg)(Sub() fileio.openmat(fn), Sub(e) err = Program.alltext(e))
+                Assert.Null(err)
             End If
             Assert.Equal(99, d.dat.ch(0).getint)
             Assert.Equal(1990, d.dat.ch(1).getint)

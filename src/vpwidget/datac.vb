@@ -49,7 +49,8 @@ Namespace Global.vpwidget
             End Property
         End Class
         ''' <summary>
-        ''' Channels in use.
+        ''' Channels in use. More channels than a row holds, as a data file read without a
+        ''' configuration gives, widen the rows to one long each and empty the ring.
         ''' </summary>
         Public Property numCh As Integer
             Get
@@ -57,6 +58,7 @@ Namespace Global.vpwidget
             End Get
             Set(ByVal value As Integer)
                 _numCh = value
+                If value > intspacket Then intspacket = value : maxInts = value * rows : ReDim vals(maxInts + intspacket)
             End Set
         End Property
 
