@@ -94,8 +94,8 @@ Public Class m1
     ''' closes.
     ''' </summary>
     Private Sub runtick(ByVal sender As Object, ByVal e As EventArgs) Handles runtimer.Tick
+        If startupopt.endsec > Date.MinValue AndAlso Date.Now >= startupopt.endsec Then runtimer.Stop() : Close() : Return
         If startupopt.logf > String.Empty AndAlso d.connected Then fileio.doSave(startupopt.logf, 1, False)
-        If startupopt.endsec > Date.MinValue AndAlso Date.Now >= startupopt.endsec Then runtimer.Stop() : Close()
     End Sub
 
     ''' <summary>
