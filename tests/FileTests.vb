@@ -45,7 +45,11 @@ Public Class FileTests
                 Assert.EndsWith(",99,1.99", lines.Last)
                 fileio.opencsv(fn, ","c)
             Else
-                fileio.openmat(fn)
+                ' As in a fresh start: data that no configuration has sized.
+                d.dat = New datac(d)
+                Dim err As String = Nothing
+                Program.ondialog(Of vpwidget.ErrMsg)(Sub() fileio.openmat(fn), Sub(e) err = Program.alltext(e))
+                Assert.Null(err)
             End If
             Assert.Equal(99, d.dat.ch(0).getint)
             Assert.Equal(1990, d.dat.ch(1).getint)
@@ -66,8 +70,16 @@ Public Class FileTests
         d.cfg.clear(d)
         Assert.Equal(0, d.dat.numCh)
         fileio.readcfg(cfgf)
+        fileio.savecfg(cfgf)
+        d.cfg.clear(d)
+        fileio.readcfg(cfgf)
         Assert.Equal("volts", d.dat.ch(1).name)
         Assert.Equal("V", d.dat.ch(1).unit)
+        File.WriteAllText(cfgf, "no key here")
+        Dim shown As String = Nothing
+        Program.ondialog(Of UserErrMsg)(Sub() fileio.readcfg(cfgf), Sub(f) shown = f.Text & Program.alltext(f))
+        Assert.Contains("Configuration error", shown)
+        Assert.Contains("configuration line without key: no key here", shown)
     End Sub
 
     <Fact>
