@@ -38,12 +38,13 @@ Namespace Global.vpwidget
             mark()
         End Sub
         ''' <summary>
-        ''' Marks each known port present when the system has it, and lists those.
+        ''' Marks each known port present when the system has it, and lists those. It runs on the
+        ''' port mapping thread too, so it reads a copy of the ports the program may be adding to.
         ''' </summary>
         Public Sub mark()
             Dim sys As New List(Of String)(SerialPort.GetPortNames)
             Dim l As New List(Of portd)
-            For Each p As portd In d.Values
+            For Each p As portd In d.Values.ToArray
                 p.present = sys.Contains(p.port) OrElse (p.port.StartsWith("/") AndAlso IO.File.Exists(p.port))
                 If p.present Then l.Add(p)
             Next
