@@ -58,7 +58,7 @@ Namespace Global.vpwidget
             End Get
             Set(ByVal value As Integer)
                 _numCh = value
-                If value > intspacket Then intspacket = value : maxInts = value * rows : ReDim vals(maxInts + intspacket)
+                If value > intspacket Then sizerows(value)
             End Set
         End Property
 
@@ -72,11 +72,17 @@ Namespace Global.vpwidget
             For Each a As ExtData.extArray In array
                 If a.len > 0 AndAlso a.type <> 1 Then a.boffset = k : k += 1
             Next
-            intspacket = Math.Max(1, n + k)
-            maxInts = intspacket * rows
-            ReDim vals(maxInts + intspacket)
+            sizerows(Math.Max(1, n + k))
             nowintidx = 0
             numCh = ch.Count
+        End Sub
+        ''' <summary>
+        ''' Makes the rows n longs wide and the ring empty.
+        ''' </summary>
+        Private Sub sizerows(ByVal n As Integer)
+            intspacket = n
+            maxInts = n * rows
+            ReDim vals(maxInts + intspacket)
         End Sub
         ''' <summary>
         ''' Moves to the next row of the ring and starts it as a copy of the last one.
