@@ -20,6 +20,8 @@ Public Class ViewTests
         d.cfg.varlen = 12
         d.cfg.process(d, {"vars:count,adc(max=1023),led"})
         d.dat.initData()
+        ' One sample a second: a link tested before may have measured its own rate.
+        extd.timeSample = 1
         For i As Integer = 0 To 999
             d.dat.nextrow()
             d.dat.vals(d.dat.nowintidx) = i
