@@ -63,9 +63,7 @@ Public Class DebuggerTests
 
     <Fact>
     Public Sub DebugRunPausesStepsStopsAtBreakpointAndSetsVariables()
-        Dim exe As String = Path.GetFullPath(Path.Combine(extd.appdir, "../../../../stubs/SimBoard/bin/Debug/net48/SimBoard.exe"))
-        board = Process.Start(New ProcessStartInfo("socat", String.Format("pty,raw,echo=0,link={0} EXEC:""mono {1}""", pty, exe)) With {.UseShellExecute = False})
-        Program.waitfor(Function() File.Exists(pty), 5000)
+        board = Program.startboard(pty)
         mdbg.selectFile(srcfile(src), String.Empty)
         Assert.IsType(Of debuglogic)(adb)
         d.portd = extd.portlist.find(pty)

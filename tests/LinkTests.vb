@@ -18,11 +18,6 @@ Public Class LinkTests
         If board IsNot Nothing AndAlso Not board.HasExited Then board.Kill()
     End Sub
 
-    Private Sub startboard()
-        Dim exe As String = Path.GetFullPath(Path.Combine(extd.appdir, "../../../../stubs/SimBoard/bin/Debug/net48/SimBoard.exe"))
-        board = Process.Start(New ProcessStartInfo("socat", String.Format("pty,raw,echo=0,link={0} EXEC:""mono {1}""", pty, exe)) With {.UseShellExecute = False, .RedirectStandardError = True})
-        Program.waitfor(Function() File.Exists(pty), 5000)
-    End Sub
     Private Sub chooseport(ByVal p As String)
         d.portd = extd.portlist.find(p)
         extd.portlist.isautomode = False
@@ -32,7 +27,7 @@ Public Class LinkTests
     End Sub
 
     Private Sub connect()
-        startboard()
+        board = Program.startboard(pty)
         chooseport(pty)
         extd.connectProp()
         Assert.True(d.connected, d.lresult.getlog)
@@ -59,7 +54,7 @@ Public Class LinkTests
 
     <Fact>
     Public Sub LoadToEepromThenConnectLinksAndSaysSo()
-        startboard()
+        board = Program.startboard(pty)
         chooseport(pty)
         mdbg.selectFile(startupopt.fn, String.Empty)
         mdbg.dothis(22)

@@ -32,6 +32,15 @@ Public Module Program
         Return True
     End Function
     ''' <summary>
+    ''' Starts the simulated board behind the pseudo-terminal pty and waits for its link.
+    ''' </summary>
+    Public Function startboard(ByVal pty As String) As Diagnostics.Process
+        Dim exe As String = IO.Path.GetFullPath(IO.Path.Combine(extd.appdir, "../../../../stubs/SimBoard/bin/Debug/net48/SimBoard.exe"))
+        Dim p As Diagnostics.Process = Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo("socat", String.Format("pty,raw,echo=0,link={0} EXEC:""mono {1}""", pty, exe)) With {.UseShellExecute = False})
+        waitfor(Function() IO.File.Exists(pty), 5000)
+        Return p
+    End Function
+    ''' <summary>
     ''' Runs act, which opens a modal dialog of type T; once it shows, look gets it and it is closed.
     ''' </summary>
     Public Sub ondialog(Of T As Form)(ByVal act As Action, ByVal look As Action(Of T))

@@ -42,9 +42,8 @@ Public Class VideoTests
 
     <Fact>
     Public Sub BoardFrameIsDecodedIntoTheImage()
-        Dim exe As String = Path.GetFullPath(Path.Combine(extd.appdir, "../../../../stubs/SimBoard/bin/Debug/net48/SimBoard.exe"))
-        board = Process.Start(New ProcessStartInfo("socat", String.Format("pty,raw,echo=0,link={0} EXEC:""mono {1}""", pty, exe)) With {.UseShellExecute = False})
-        Assert.True(Program.waitfor(Function() File.Exists(pty), 5000))
+        board = Program.startboard(pty)
+        Assert.True(File.Exists(pty))
         d.portd = extd.portlist.find(pty)
         extd.portlist.isautomode = False
         startupopt.fn = Path.Combine(Path.GetTempPath, "videotest.spin")
