@@ -115,7 +115,7 @@ Public Class bs_dllC
                 .com._port.discardinbuffer()
                 ' The abort flag is checked before every packet. Whatever reply bytes arrived
                 ' during the 50 ms pause after each write are collected.
-                For idx = 0 To rec.PacketCount
+                For idx = 0 To rec.PacketCount - 1
                     If vpwidget.globals.extd.stresult > 0 Then
                         vpwidget.globals.d.lresult.logm($"load aborted {idx + 1} of {rec.PacketCount}")
                         Return False
@@ -278,6 +278,7 @@ Public Class bs_dllC
                 Try
                     CompileSo(rec, ptrChar, False, True, srcRef)
                 Catch e2 As Exception
+                    rec.Succeeded = 0
                     vpwidget.globals.extd.dbg("Error second try: " & e2.Message)
                 End Try
             End Try
@@ -302,12 +303,12 @@ Public Class bs_dllC
                 errorcol = 0
                 Dim n As Integer
 
-                ' Every byte below 20 counts as a line break and resets the column. With CRLF
+                ' Every CR and every LF counts as a line break and resets the column. With CRLF
                 ' endings each line therefore adds 2 to errorrow.
                 For n = 0 To rec.ErrorStart
                     rc = Marshal.ReadByte(ptrChar, n)
                     Select Case rc
-                        Case Is < 20
+                        Case a, endPtr
                             errorcol = 0
                             errorrow += 1
                         Case Else
@@ -335,15 +336,14 @@ Public Class bs_dllC
 
                 .Compile.line = errorrow
 
-                ' ln(line + 1) needs a following line. On the last line it throws, and the outer
-                ' Catch replaces Compile.Error.
+                ' On the last line there is no following line, and l3 stays empty.
                 If .Compile.line > 1 Then
                     Dim ln As String()
                     ln = vpwidget.globals.split(code, vbCrLf)
 
                     .Compile.l1 = ln(.Compile.line - 1)
                     .Compile.l2 = ln(.Compile.line)
-                    .Compile.l3 = ln(.Compile.line + 1)
+                    If .Compile.line + 1 < ln.Length Then .Compile.l3 = ln(.Compile.line + 1)
                 End If
 
 
