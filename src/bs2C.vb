@@ -154,7 +154,8 @@ Public Class bs2C
 
                             toks = s.Split(",")
 
-                            For si = 0 To toks.Length - 1
+                            ' Fields past the packet's slots are dropped.
+                            For si = 0 To Math.Min(toks.Length, d.dat.intspacket) - 1
                                 myd.dat.vals(myd.dat.nowintidx + si) = vali(toks(si))
                             Next
                             ' The last slot of each packet is overwritten with extd.endms.
