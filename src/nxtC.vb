@@ -72,8 +72,9 @@ Public Class nxtC
         ProgressD.upd("Compiling file", 10)
         Dim dir As String = IO.Path.GetDirectoryName(fn)
         binFn = pcmb(dir, Path.GetFileNameWithoutExtension(fn) & ".nxj")
-        ' Both paths are relative to appdir, which is also the directory passed to callDos.
-        Dim args As String = "-build-path=" & extd.GetRelativePath(appdir, binFn) & " -sourcepath=" & extd.GetRelativePath(appdir, fn) & " -quiet"
+        ' Both paths are relative to appdir, which is also the directory passed to callDos. Chr(34)
+        ' quotes them, so a path with spaces stays one argument.
+        Dim args As String = "-build-path=" & Chr(34) & extd.GetRelativePath(appdir, binFn) & Chr(34) & " -sourcepath=" & Chr(34) & extd.GetRelativePath(appdir, fn) & Chr(34) & " -quiet"
 
         bin = pcmb(appdir, "d2c.bat")
         If Not File.Exists(bin) Then
@@ -85,12 +86,12 @@ Public Class nxtC
         Dim edir As String = appdir
         cvar("PATH") = "%PATH%;" & edir
         d.lresult.logm("Start to compile and execute " & bin)
-        p = extd.callDos(cvar, bin, edir, args, AddressOf gotError2)
         d.lresult.Compile.Filename = fn
-        ' Cleared before the process output is read, because gotError2 fills Error and xerror
-        ' while it runs.
+        ' Cleared before the process starts, because gotError2 fills Error and xerror while it
+        ' runs.
         d.lresult.Compile.[Error] = String.Empty
         xerror.Clear()
+        p = extd.callDos(cvar, bin, edir, args, AddressOf gotError2)
         If p IsNot Nothing Then
             Dim cout As StreamReader = p.StandardOutput
             Do
