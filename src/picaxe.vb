@@ -47,13 +47,14 @@ Public Class picaxeC : Inherits compilerC
     newenv("_PC_DOSKEY") = "bas2" & extd.getdir(exfile)
     d.lresult.logm(vbCrLf + exfile)
     extd.dbg(arglist)
-    ' Error-stream lines reach gotError2. Standard output is read line by line below.
-    up = extd.callDos(newenv, exfile, extd.getdir(fn), arglist, AddressOf gotError2)
-    ' Clears the previous error so a clean run reports none.
+    ' Clears the previous error before the tool starts, so a clean run reports none.
     With d.lresult.Compile
       .Filename = fn
       .Error = String.Empty
+      .line = 0
     End With
+    ' Error-stream lines reach gotError2. Standard output is read line by line below.
+    up = extd.callDos(newenv, exfile, extd.getdir(fn), arglist, AddressOf gotError2)
     If up IsNot Nothing Then
       output = up.StandardOutput
       While Not output.EndOfStream
@@ -85,7 +86,7 @@ Public Class picaxeC : Inherits compilerC
         Dim l = ReadAllLines(fn)
         .Compile.l1 = l(.Compile.line - 1)
         .Compile.l2 = l(.Compile.line)
-        .Compile.l3 = l(.Compile.line + 1)
+        If .Compile.line + 1 < l.Length Then .Compile.l3 = l(.Compile.line + 1)
       End If
     End With
     ' Error-stream lines are logged after all of standard output.
