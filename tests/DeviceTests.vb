@@ -103,6 +103,11 @@ Public Class DeviceTests
             Assert.Equal("  flash 1", .l2)
         End With
         d.lresult.init()
+        d.fn = src("blink.bas", "main:", "  high 1", "  flash 1")
+        Assert.False(d.compile(didcom))
+        Assert.Equal("  flash 1", d.lresult.Compile.l2)
+        Assert.Null(d.lresult.Compile.l3)
+        d.lresult.init()
         d.fn = src("blink.bas", "main:", "  high 1", "  pause 500", "  goto main")
         Assert.True(d.compile(didcom), d.lresult.getlog)
         Assert.Equal(String.Empty, d.lresult.Compile.Error)
@@ -162,6 +167,50 @@ Public Class DeviceTests
         Assert.True(Program.waitfor(Function() got.Count >= 5, 2000), "no answer to the samples")
         Assert.Equal(New Byte() {1, 1, 98, 7, 2}, got.Take(5))
         Assert.Equal({12, 34}, d.dat.vals.Skip(d.dat.nowintidx).Take(2))
+        ' More fields than the packet's three slots, in the ring's last row: answered all the same.
+        d.dat.nowintidx = d.dat.maxInts - 2 * d.dat.intspacket
+        put(s, "1,2,3,4,5,6,7,8" & vbCr)
+        Assert.True(Program.waitfor(Function() got.Count >= 6, 2000), "no answer to the long sample")
+        Assert.Equal({1, 2}, d.dat.vals.Skip(d.dat.nowintidx).Take(2))
+    End Sub
+
+    <Fact>
+    Public Sub Bs2DownloadSendsEachPacketOnceAfterTheHandshake()
+        extd.setdevice("bs2")
+        Dim got As New List(Of Byte)
+        Dim s As Stream = ptypair(got)
+        Assert.True(d.com.open(d.portd))
+        ' Two packets, as the tokenizer (not on this machine) leaves them in the record.
+        Dim rec As New bs_dllC.TModuleRec With {.PacketCount = 2, .PacketBuffer = New Byte(2303) {}}
+        For i As Integer = 0 To 35 : rec.PacketBuffer(i) = CByte(i + 1) : Next
+        Dim bs As New bs_dllC(d)
+        Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+        GetType(bs_dllC).GetField("rec", flags).SetValue(bs, rec)
+        GetType(bsC).GetField("_btrq", flags).SetValue(d, bs)
+        Dim loaded As Boolean
+        Dim th As New Threading.Thread(Sub() loaded = d.loadimg(0))
+        th.Start()
+        ' The reset's zero byte, then the handshake, each byte answered as the Stamp does.
+        Dim answers() As Byte = {&HBE, &HAD, &HCE, 0}
+        For k As Integer = 0 To 3
+            Assert.True(Program.waitfor(Function() got.Count >= k + 2, 2000), "no handshake byte " & k)
+            s.Write(answers, k, 1) : s.Flush()
+        Next
+        th.Join()
+        Assert.True(loaded, d.lresult.getlog)
+        Assert.Equal(5L + 36, d.com._port.bytesout)
+        Assert.True(Program.waitfor(Function() got.Count >= 41, 2000))
+        Assert.Equal(Enumerable.Range(1, 36).Select(Function(i) CByte(i)), got.Skip(5))
+    End Sub
+
+    <Fact>
+    Public Sub NxtProgramInAFolderWithSpacesIsBuilt()
+        extd.setdevice("java")
+        Directory.CreateDirectory(Path.Combine(dir, "my progs"))
+        d.fn = src(Path.Combine("my progs", "Prog.java"), "public class Prog {", "  public static void main(String[] a) {", "  }", "}")
+        Dim didcom As Boolean
+        Assert.True(d.compile(didcom), d.lresult.getlog)
+        Assert.True(File.Exists(Path.Combine(dir, "my progs", "Prog.nxj")))
     End Sub
 
     <Fact>
