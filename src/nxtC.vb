@@ -87,9 +87,10 @@ Public Class nxtC
         cvar("PATH") = "%PATH%;" & edir
         d.lresult.logm("Start to compile and execute " & bin)
         d.lresult.Compile.Filename = fn
-        ' Cleared before the process starts, because gotError2 fills Error and xerror while it
-        ' runs.
+        ' Cleared before the process starts, because gotError2 fills Error, line and xerror while
+        ' it runs.
         d.lresult.Compile.[Error] = String.Empty
+        d.lresult.Compile.line = 0
         xerror.Clear()
         p = extd.callDos(cvar, bin, edir, args, AddressOf gotError2)
         If p IsNot Nothing Then
