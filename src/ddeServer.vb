@@ -27,7 +27,7 @@ Public Class ddeClientC
     Public Function unlink(item As String, v As String, m As ddeServerC) As Boolean
         Dim vl As List(Of String) = varl(item)
         If vl IsNot Nothing AndAlso vl.Contains(v) Then vl.Remove(v)
-        If vl.Count = 0 Then varl.Remove(item)
+        If vl.Count = 0 Then varl.Remove(item) : c.StopAdvise(item, 60000)
         If varl.Count > 0 Then Return False
         RemoveHandler c.Disconnected, AddressOf m.OnDisconnected
         RemoveHandler c.Advise, AddressOf m.OnAdviseClient

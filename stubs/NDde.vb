@@ -291,6 +291,13 @@ Namespace NDde.Server
             Return True
         End Function
 
+        Friend Sub stopAdvise(c As DdeConversation, item As String)
+            SyncLock c.loops
+                If Not c.loops.Remove(item) Then Return
+            End SyncLock
+            OnStopAdvise(c, item)
+        End Sub
+
         Friend Function execute(c As DdeConversation, command As String) As Boolean
             Return OnExecute(c, command).done
         End Function
@@ -380,6 +387,10 @@ Namespace NDde.Client
             If Not server.startAdvise(live(), item, format) Then
                 Throw New InvalidOperationException("The server refused the advise loop for " & item & ".")
             End If
+        End Sub
+
+        Public Sub StopAdvise(item As String, timeout As Integer)
+            server.stopAdvise(live(), item)
         End Sub
 
         ''' <summary>Sends a command to the server's OnExecute.</summary>

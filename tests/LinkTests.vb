@@ -77,6 +77,14 @@ Public Class LinkTests
         Assert.Equal("scalar:int:" & d.dat.lookup("led", True).addr, ask("dir[led]"))
         client.Poke("led", Text.Encoding.ASCII.GetBytes("9" & ChrW(0)), 1, 1000)
         Assert.True(Program.waitfor(Function() ask("led") = "9", 3000), "the poke did not reach the board")
+        ' The server links its own items: unlinking one while the other stays watched ends only its advise.
+        client.Execute("clientdde[vptest]:data:count", 1000)
+        client.Execute("clientdde[vptest]:data:led", 1000)
+        Assert.True(clientl.ContainsKey("vptestdata"), "the link was not made")
+        client.Execute("clientdde[][vptest]:data:count", 1000)
+        server.Advise("data", "count")
+        client.Execute("clientdde[][vptest]:data:led", 1000)
+        Assert.Empty(clientl)
         client.Disconnect()
         server.Unregister()
     End Sub
