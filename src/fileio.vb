@@ -185,6 +185,7 @@ Public Class fileio
             listS.Add(val(sss(chselect)))
 
         End While
+        r.Dispose()
     End Sub
 
     Shared Sub savecsvgen(ByVal filename As String, ByVal sp As Char, ByVal b As Byte())

@@ -55,6 +55,13 @@ Public Class FileTests
             Assert.Equal(1990, d.dat.ch(1).getint)
             Assert.Equal(1000 + 10 * 98, d.dat.vals(d.dat.nowintidx - d.dat.intspacket + 1))
         Next
+        ' The general reader takes one column of the data rows and leaves the file free to write.
+        Dim gen As String = Path.Combine(dir, "gen.csv")
+        File.WriteAllLines(gen, {"vars:a", "--- data", "0,5", "1,7"})
+        Dim l As New List(Of Double)
+        fileio.opencsvgen(gen, ","c, 1, l)
+        Assert.Equal({5.0, 7.0}, l)
+        File.WriteAllText(gen, String.Empty)
     End Sub
 
     <Fact>
