@@ -398,6 +398,7 @@ Public Module Globals
         client.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
         For Each i In what.Keys
             ' Only the values are URL-encoded. Keys are written as given.
+            If sb.Length > 0 Then sb.Append("&")
             sb.Append(String.Format("{0}={1}", i, System.Web.HttpUtility.UrlEncode(what(i))))
         Next i
         Dim data As Byte() = System.Text.Encoding.ASCII.GetBytes(sb.ToString())

@@ -78,4 +78,32 @@ Public Class CoreTests
         Assert.Equal(2, again.dat.ch(2).base)
         Assert.Throws(Of vpcfgex)(Sub() again.cfg.process(again, {"no key here"}))
     End Sub
+
+    <Fact>
+    Public Sub UploadPostsEachFieldAsItsOwnPair()
+        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        l.Start()
+        Dim body As String = Nothing
+        Dim srv As Threading.Tasks.Task = Threading.Tasks.Task.Run(
+            Sub()
+                Using c As Net.Sockets.TcpClient = l.AcceptTcpClient(), s As IO.Stream = c.GetStream()
+                    Dim r As New IO.StreamReader(s, Text.Encoding.ASCII)
+                    Dim n As Integer, h As String = r.ReadLine()
+                    While h <> String.Empty
+                        If h.ToLower.StartsWith("content-length:") Then n = CInt(h.Substring(15))
+                        h = r.ReadLine()
+                    End While
+                    Dim b(n - 1) As Char
+                    r.ReadBlock(b, 0, n)
+                    body = New String(b)
+                    Dim ok() As Byte = Text.Encoding.ASCII.GetBytes("HTTP/1.1 200 OK" & vbCrLf & "Content-Length: 2" & vbCrLf & "Connection: close" & vbCrLf & vbCrLf & "ok")
+                    s.Write(ok, 0, ok.Length)
+                End Using
+            End Sub)
+        Dim reply As String = upload(New Dictionary(Of String, String) From {{"name", "a b"}, {"code", "12"}}, "http://127.0.0.1:" & CType(l.LocalEndpoint, Net.IPEndPoint).Port & "/")
+        srv.Wait(5000)
+        l.Stop()
+        Assert.Equal("ok", reply)
+        Assert.Equal("name=a+b&code=12", body)
+    End Sub
 End Class
