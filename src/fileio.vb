@@ -542,13 +542,13 @@ Public Class fileio
                             Case 10
                                 'fill in data
                                 For j = 1 To hdr(1)
-                                    ' Channel i, sample k lands at i + k * numCh. The factor 1000
+                                    ' Channel i, sample k lands at i + k * intspacket. The factor 1000
                                     ' undoes the division done in savemat.
                                     d.dat.vals(p) = w.ReadSingle() * 1000
-                                    p += d.dat.numCh
+                                    p += d.dat.intspacket
                                 Next
                         End Select
-                        d.dat.nowintidx = (hdr(1) - 1) * d.dat.numCh
+                        d.dat.nowintidx = (hdr(1) - 1) * d.dat.intspacket
                         i += 1
                 End Select
             End While
@@ -587,11 +587,11 @@ Public Class fileio
                         abk(w, .ch(i).name, len, matfmt.msingle)
                         j = i
                         For c = 1 To len
-                            ' Reads the interleaved buffer for channel i (indexes i, i + numCh,
+                            ' Reads the interleaved buffer for channel i (indexes i, i + intspacket,
                             ' and so on) and scales it down by 1000 for the file.
                             dv = d.dat.vals(j) / 1000
                             w.Write(CType(dv, Single))
-                            j += .numCh
+                            j += .intspacket
                         Next
                     Next
                 End With

@@ -55,6 +55,17 @@ Public Class FileTests
             Assert.Equal(1990, d.dat.ch(1).getint)
             Assert.Equal(1000 + 10 * 98, d.dat.vals(d.dat.nowintidx - d.dat.intspacket + 1))
         Next
+        ' All the data, with rows that hold a debugger's slot after the channels, saves and opens back.
+        withdata()
+        d.dat.array(3).init(0, 24, 4, 0) : d.dat.initData()
+        For k As Integer = 0 To 99
+            d.dat.nextrow() : d.dat.vals(d.dat.nowintidx) = k : d.dat.vals(d.dat.nowintidx + 1) = 1000 + 10 * k
+        Next
+        Dim all As String = Path.Combine(dir, "data.mat")
+        fileio.doSave(all, 1, True)
+        fileio.openmat(all)
+        Assert.Equal(1990, d.dat.ch(1).getint)
+        Assert.Equal(1000 + 10 * 98, d.dat.vals(d.dat.nowintidx - d.dat.intspacket + 1))
         ' The general reader takes one column of the data rows and leaves the file free to write.
         Dim gen As String = Path.Combine(dir, "gen.csv")
         File.WriteAllLines(gen, {"vars:a", "--- data", "0,5", "1,7"})
