@@ -44,7 +44,7 @@ Public Class fileio
     Shared Sub doSavedial(Optional ByVal doall As Integer = 0)
         Using sf As New SaveFileDialog
             If (doall > 0) Then
-                sf.Filter = "vp data (*.vpd)|*.vpd"
+                sf.Filter = "data files (*.csv,*.tsv,*.mat)|*.csv;*.tsv;*.mat"
             Else
                 sf.Filter = "data files (*.jpg,*.csv,*.png,*.tsv,*.mat)|*.jpg;*.csv;*.png;*.tsv;*.mat"
             End If
