@@ -61,8 +61,8 @@ Partial Public Class arduinoC
             ' must not contain braces.
             compilestr = String.Format("-g -Os -w -Wall -fdata-sections -I{0} -mmcu={1} -DF_CPU={2} ", l2l, custom.getdict("mcu", True),
                                        custom.getdict("cpuhz", True))
-            linkstr = String.Format("-Os -Wl,--gc-sections -mmcu={0} -o ""%t%"" ", custom.getdict("mcu", True))
-            ' compile only appends to filestr, so this is where the list is reset.
+            linkstr = String.Format("-Os -Wl,--gc-sections -mmcu={0} -o ""%t%"" {{0}}", custom.getdict("mcu", True))
+            ' compile adds to a copy of filestr, so this is where the list is reset.
             filestr.Clear()
             For Each s In l3
                 ' Sketch sources have no subfolder, so their objects sit beside the source as name
@@ -80,13 +80,13 @@ Partial Public Class arduinoC
                     Dim di As New DirectoryInfo(m)
                     Dim ns As String = di.Name
                     addsources(di.GetFiles("*.c"), ns, addi)
-                    addsources(di.GetFiles("*.h"), ns, addi)
+                    addsources(di.GetFiles("*.cpp"), ns, addi)
                     ' A non-empty addi means the utility folder exists.
                     If addi > String.Empty Then
                         ns = pcmb(ns, "utility")
                         di = New DirectoryInfo(util)
                         addsources(di.GetFiles("*.c"), ns, addi)
-                        addsources(di.GetFiles("*.h"), ns, addi)
+                        addsources(di.GetFiles("*.cpp"), ns, addi)
                     End If
                 Next
             End If
@@ -194,6 +194,8 @@ Partial Public Class arduinoC
                 If File.Exists(ofs) Then File.Delete(ofs)
 
                 errl.Clear()
+                ' This compile's flags and sources: the includes below add to these, not to the setup.
+                Dim cflags As String = compilestr, fl As New List(Of compileeC)(filestr)
                 hd("arduino_h") = "-Iarduino_h -Iarduino_srcdir "
                 ' An include whose lowercased name equals an entry in these lists is left out.
                 ' Continue For also skips the second pattern for that line.
@@ -208,10 +210,9 @@ Partial Public Class arduinoC
                         Dim comp As String = pcmb(nn, m.Groups(1).Value)
                         line = String.Format("#include ""{0}""", comp)
                         Dim obj As String = pcmb(comp, String.Format("{0}.o", s))
-                        filestr.Add(New compileeC(obj, "", obj & ".o", ""))
-                        ' Each match prepends to the compilestr held by d, so the rewritten
-                        ' include lines pile up across the sketch.
-                        compilestr = line & CType(d, arduinoC).compilestr
+                        fl.Add(New compileeC(obj, "", obj & ".o", ""))
+                        ' Each match puts the library's folder on this compile's include path.
+                        cflags = String.Format("-I""{0}"" ", comp) & cflags
                     End If
                     ' This runs on the rewritten line from the first match when that one
                     ' succeeded.
@@ -222,15 +223,15 @@ Partial Public Class arduinoC
                         Dim nn As String = s
                         line = String.Format("#include ""{0}""", nn)
                         Dim obj As String = String.Format("{0}.o", s)
-                        filestr.Add(New compileeC(obj, "", obj & ".o", ""))
-                        compilestr = line & CType(d, arduinoC).compilestr
+                        fl.Add(New compileeC(obj, "", obj & ".o", ""))
+                        cflags = String.Format("-I""{0}"" ", nn) & cflags
                     End If
 
                 Next
 
                 ProgressD.upd("loading files", 1)
                 Dim gcc As New GccCmd
-                For Each c In filestr
+                For Each c In fl
                     Dim fd As String = Nothing
                     If c.md > String.Empty Then
                         fd = pcmb(cmpdir, c.md)
@@ -238,7 +239,7 @@ Partial Public Class arduinoC
                     End If
                     ' {0} and {1} become the quoted source and object. Per-file options come
                     ' before the shared flags.
-                    gcc.run("avr-g++ -c " & c.obj, errl, pcmb(cmpdir, "cpperr.dbg"), String.Format(If(c.obj.EndsWith(".c"), String.Empty, "-c {0} -o {1} ") & c.comp & compilestr, """" & c.file & """", """" & c.obj & """"), dir, hd)
+                    gcc.run("avr-g++ -c " & c.obj, errl, pcmb(cmpdir, "cpperr.dbg"), String.Format(If(c.obj.EndsWith(".c"), String.Empty, "-c {0} -o {1} ") & c.comp & cflags, """" & c.file & """", """" & c.obj & """"), dir, hd)
                     ml.Add(c.obj)
                 Next
 
@@ -246,15 +247,15 @@ Partial Public Class arduinoC
                 gcc.run("avr-gcc " & "l", errl, pcmb(cmpdir, "linkerr.dbg"), String.Format(linkstr, joinc(ml, " ")), dir, hd)
 
                 'objcopy - gets an hex file.
-                gcc.run("avr-objcopy" & "objcopy", errl, pcmb(cmpdir, "copyerr.dbg"), "-O ihex -R .eeprom obj.out obj.hex", dir, hd)
+                gcc.run("avr-objcopy " & "objcopy", errl, pcmb(cmpdir, "copyerr.dbg"), "-O ihex -R .eeprom obj.out obj.hex", dir, hd)
                 Dim sizer As New SizeCmd() With {.doerr = False}
                 sizer.run("avr-size " & "-mcmu=atmega328p -A=obj.hex", errl, (pcmb(cmpdir, "asize.dbg")), "-A", dir, hd)
 
                 Dim sizes As New SizeListCmd() With {.doerr = False}
                 sizes.run("avr-size " & "-mcmu=atmega328p *.o", errl, (pcmb(cmpdir, "size.dbg")), "", dir, hd)
+                SymbolTable.mapsymbols(Me)
                 ' Consumes one line of sizes.lines per ".a" symbol.
                 SymbolTable.mapsymbols(Me, sizes.lines)
-                SymbolTable.mapsymbols(Me)
 
                 Dim upload As New UploadCmd
                 ' Compile-only returns here, before errl is logged.
@@ -274,7 +275,7 @@ Partial Public Class arduinoC
                 End If
 
                 ' Only this exact ending counts as success.
-                If errl(errl.Count - 1).EndsWith("bytes of flash writtenxx") Then
+                If errl(errl.Count - 1).EndsWith("bytes of flash written") Then
                     Return True
                 End If
 
@@ -291,7 +292,7 @@ Partial Public Class arduinoC
                                 Dim f() As String = File.ReadAllLines(comp)
                                 .Compile.l1 = f(nl - 1)
                                 .Compile.l2 = f(nl)
-                                .Compile.l3 = f(nl + 1)
+                                .Compile.l3 = If(nl + 1 < f.Length, f(nl + 1), String.Empty)
                             End If
                         End If
                     End If
@@ -338,11 +339,12 @@ Partial Public Class arduinoC
         Public Shared symbols As New Dictionary(Of String, Symbol)
         ''' <summary>
         ''' Only ".a" symbols are used. Their index is 1-based into _dbgptr, so it must be 1 to 3.
-        ''' controlbase is appended to and not cleared here. Each symbol, in address order, takes
+        ''' controlbase is cleared and refilled here. Each symbol, in address order, takes
         ''' the next entry from lines (which is mutated) and logs it with every "0000" replaced.
         ''' </summary>
         Public Shared Sub mapsymbols(ByVal owner As arduinoC, ByVal lines As List(Of String))
             Dim sorted As New List(Of KeyValuePair(Of Integer, Symbol))
+            owner.controlbase.Clear()
             For Each entry In symbols
                 If entry.Value.section = ".a" Then
                     owner._dbgptr(entry.Value.index - 1) = entry.Value.addr

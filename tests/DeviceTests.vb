@@ -206,4 +206,41 @@ Public Class DeviceTests
         Assert.False(d.compile(didcom))
         Assert.StartsWith("Sorry, the arduino compiler", d.lresult.Compile.msg)
     End Sub
+
+    ''' <summary>
+    ''' The Arduino build where this machine lets it run: without the avr tools each step only logs the
+    ''' command it would run (its .dbg file), built twice from the same setup.
+    ''' </summary>
+    <Fact>
+    Public Sub ArduinoBuildGivesEachToolItsFlagsAndObjectsEachTime()
+        extd.setdevice("ino")
+        Dim ard As arduinoC = CType(d, arduinoC), didcom As Boolean
+        Dim libd As String = Path.Combine(dir, "Servo")
+        Directory.CreateDirectory(libd)
+        File.WriteAllText(Path.Combine(libd, "Servo.cpp"), "")
+        File.WriteAllText(Path.Combine(libd, "Servo.h"), "")
+        ard.custom = New customC.nodeC("arduino")
+        ard.custom.dict("mcu") = "atmega328p" : ard.custom.dict("cpuhz") = "16000000"
+        d.fn = src("sketch.cpp", "#include <Servo.h>", "void setup() {}", "void loop() {}")
+        ard.setupcompile(dir, New List(Of String) From {d.fn}, New List(Of String) From {Path.Combine(libd, "Servo.h")})
+        d.how = compilerC.doS.Compile
+        Dim logs As New List(Of String)
+        extd.mono = False
+        Try
+            For i As Integer = 1 To 2
+                ard.compile(didcom)
+                For Each n As String In {"cpperr.dbg", "linkerr.dbg", "copyerr.dbg"}
+                    logs.Add(File.ReadAllLines(Path.Combine(dir, n))(0))
+                Next
+            Next
+        Finally
+            extd.mono = True
+        End Try
+        Assert.DoesNotContain("#include", logs(0))
+        Assert.Contains(d.fn & ".o", logs(1))
+        Assert.Contains(Path.Combine("Servo", "Servo.cpp.o"), logs(1))
+        Assert.StartsWith("> avr-objcopy -O ihex", logs(2))
+        Assert.Equal(logs.Take(3), logs.Skip(3))
+    End Sub
+
 End Class
