@@ -178,7 +178,8 @@ Public Class cPropGCC
     Dim l As List(Of String)
     Dim dir As String
 
-    parse(fname)
+    d.lresult.Compile.Error = parse(fname)
+    If d.lresult.Compile.Error > String.Empty Then Return d.lresult.Compile
     mobjects.clr()
 
     ProgressD.upd("Parametry systemowe...", 10)
@@ -202,6 +203,7 @@ Public Class cPropGCC
         End If
       Next
       If cso = 1 And espin = 0 Then
+        Me.exe = My.Settings.ccompiler
         i = 0
         runc(String.Format("", Me.spinf, Me.srcn(i), Me.libs, Me.cflags, Me.preld(), Me.src(i), Me.joinl(Me.cfltpa, "-I{0}"), Me.joinl(Me.lfltpa, "-l" & Me.spinf & "{0}"), Me.loadprop, Me.lflags), New compHandler(Me))
       Else
@@ -231,13 +233,14 @@ Public Class cPropGCC
 
   Public Function load() As Boolean
     ProgressD.upd("Wgrywanie kodu...", 10)
-    ' The serial port is released for the debugger. If the upload throws, it is not reopened.
-    d.com.Close()
     Me.exe = pcmb(Path.GetDirectoryName(My.Settings.ccompiler), "arm-none-eabi-gdb.exe")
+    ' The serial port is released for the debugger and opened again whether or not the upload works.
+    d.com.Close()
     Try
       runc(String.Format("""{0}"" ""{1}"" -ex ""tar ser:{2}"" -ex ""load {3}"" -ex ""mon reset"" -ex ""detach"" -ex ""quit""", extd.GetShortPath(My.Settings.cloader), outp, d.portd.port, extd.GetShortPath(Me.binf)), New loadHandler(Me))
     Catch e As Exception
       If e.Message <> "fixme" Then d.lresult.build = e.Message
+      d.com.open(d.portd)
       Throw New Exception(d.lresult.build)
     End Try
     d.com.open(d.portd)

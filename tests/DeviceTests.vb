@@ -243,4 +243,17 @@ Public Class DeviceTests
         Assert.Equal(logs.Take(3), logs.Skip(3))
     End Sub
 
+    <Fact>
+    Public Sub PropellerCProjectStopsAtItsParseErrorAndAFailedUploadKeepsThePort()
+        ' A Propeller of its own, so the program's own one keeps no C build.
+        extd.setdevice("ino") : extd.setdevice("c")
+        Dim didcom As Boolean
+        d.fn = src("main.c", "int main() {", "  return 0;", "}")
+        Assert.False(d.compile(didcom))
+        Assert.Equal("nieznana deklaracja: int main() {", d.lresult.Compile.Error)
+        ptypair(New List(Of Byte))
+        Assert.True(d.com.open(d.portd))
+        Assert.ThrowsAny(Of Exception)(Function() New cPropGCC().load())
+        Assert.True(d.com._port.isopen, "the port closed for the upload is not opened again")
+    End Sub
 End Class
