@@ -61,7 +61,7 @@ Partial Public Class arduinoC
             ' must not contain braces.
             compilestr = String.Format("-g -Os -w -Wall -fdata-sections -I{0} -mmcu={1} -DF_CPU={2} ", l2l, custom.getdict("mcu", True),
                                        custom.getdict("cpuhz", True))
-            linkstr = String.Format("-Os -Wl,--gc-sections -mmcu={0} -o ""%t%"" {{0}}", custom.getdict("mcu", True))
+            linkstr = String.Format("-Os -Wl,--gc-sections -mmcu={0} -o ""obj.out"" {{0}}", custom.getdict("mcu", True))
             ' compile adds to a copy of filestr, so this is where the list is reset.
             filestr.Clear()
             For Each s In l3

@@ -237,7 +237,7 @@ Public Class DeviceTests
             extd.mono = True
         End Try
         Assert.DoesNotContain("#include", logs(0))
-        Assert.Contains(d.fn & ".o", logs(1))
+        Assert.Contains("-o ""obj.out"" " & d.fn & ".o", logs(1))
         Assert.Contains(Path.Combine("Servo", "Servo.cpp.o"), logs(1))
         Assert.StartsWith("> avr-objcopy -O ihex", logs(2))
         Assert.Equal(logs.Take(3), logs.Skip(3))
