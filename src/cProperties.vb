@@ -55,7 +55,7 @@ Partial Public Class Properties
         Try
             Dim curcell As DataGridViewCell = dg.CurrentCell
             Dim currow As Integer = curcell.RowIndex
-            Dim r As DataRow = l.Rows(currow)
+            Dim r As DataRow = CType(dg.Rows(currow).DataBoundItem, DataRowView).Row
             Dim v As String = r.Item(1).ToString
             Select Case r.Item(2).ToString
                 Case ctypeboolean

@@ -299,7 +299,7 @@ Public Class videoGUI
                     '-------------
                     i += 1
                 Next
-            ElseIf cntrl.Name = "" AndAlso TypeOf cntrl Is TextBox Then
+            ElseIf cntrl.Name = "" AndAlso TypeOf cntrl Is TextBox AndAlso Not CStr(cntrl.Tag).Contains("~") Then
                 Dim txt As TextBox
                 txt = CType(cntrl, TextBox)
                 ' The hue is widened by thu and wrapped into 0 to 179; with hl=170 and thu=10 this

@@ -143,6 +143,7 @@ Public Class videoV
                     Next
             End Select
         Next
+        Me.dogamma()
         If ov.loaded IsNot Nothing Then
             ov.loaded.docfg()
         End If

@@ -90,6 +90,12 @@ Public Class VideoTests
         Assert.Equal("file:12", ov.source)
         Assert.Equal({"adc", "led"}, ov.lch.Select(Function(ch) ch.name))
         Assert.Equal("12", find(ov.loaded, "camT").Text)
+        ' Loaded levels rebuild the 4-bit level table: contrast at 0, brightness at 15.
+        d.cfg.cfgstring("Analyze Video") = "brightness=200,contrast=10,gamma=1"
+        WidgetBgnd.fromcfg()
+        Assert.Equal(New Byte() {10, 200}, {OpenCVBgnd.picv(0), OpenCVBgnd.picv(15)})
+        d.cfg.cfgstring("Analyze Video") = "brightness=235,contrast=0,gamma=.7"
+        WidgetBgnd.fromcfg()
         File.Delete(f)
     End Sub
 
@@ -121,6 +127,7 @@ Public Class VideoTests
                 raise(page.Controls.OfType(Of PictureBox).First(Function(x) CStr(x.Tag) = "pic:0"), "OnClick")
                 Assert.Equal("170", ov.cfg(1)(0))
                 Assert.Equal(170, page.Controls.OfType(Of HScrollBar).Single.Value)
+                Assert.Equal("url:eyes.xml", ov.cfg(1)(4))
             End Using
         Finally
             ov.loaded = Nothing

@@ -153,6 +153,23 @@ Public Class ViewTests
     End Sub
 
     <Fact>
+    Public Sub PropertiesGridEditsTheRowShownAfterASort()
+        Using f As New Form, pr As New Properties With {.Dock = DockStyle.Fill}
+            pr.types = "a=" & ctypeboolean & ",b=" & ctypeboolean
+            pr.cfg = New List(Of String) From {"a=true", "b=true"}
+            pr.done()
+            f.Controls.Add(pr)
+            f.Show()
+            ' Sorted by name from the top down, the first row shown is b.
+            Dim dg As DataGridView = CType(pr.Controls(0), DataGridView)
+            dg.Sort(dg.Columns(0), ComponentModel.ListSortDirection.Descending)
+            dg.CurrentCell = dg.Item(1, 0)
+            dg.BeginEdit(False)
+            Assert.Equal({"a=true", "b=false"}, pr.cfg)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub BrokenViewFilesAreReportedAndTheProgramGoesOn()
         Dim bad As String = IO.Path.Combine(extd.visdir, "_Bad.ed"), odd As String = IO.Path.Combine(extd.visdir, "_Odd.ed")
         IO.File.WriteAllText(bad, "<view><graph name=""g"" p=""0,0 10,10""></view>")
