@@ -392,7 +392,7 @@ fc:
                             ' Input channels fill inV in list order. inV and outV hold six entries
                             ' each, so more than six input or output channels raise an index error
                             ' that ends the inner loop.
-                            For Each ch As extch In inch
+                            For Each ch As extch In inch.ToArray
                                 inV(cnt) = ch.getint
                                 cnt += 1
                             Next
@@ -405,7 +405,7 @@ fc:
                             If cvmode = 0 Then outV(0) = inV(0)
                             ' While paused, frames are still processed, but nothing is sent.
                             If lchs Then
-                                For Each ch As extch In lch
+                                For Each ch As extch In lch.ToArray
                                     extd.send(ch.addr, outV(cnt), True)
                                     cnt += 1
                                 Next
@@ -523,7 +523,7 @@ openexit:
                 ptrc += 2
                 propf.rowd(j).bi = u
                 propf.rowd(j).bq = v
-                rowAng = Math.Atan2(v1, v2)
+                rowAng = Math.Atan2(u, v)
                 For i = 0 To 91
                     ptrj = i
                     Z = CByte(extd.tv.get4bit(ptrh) * 8)
@@ -596,7 +596,7 @@ openexit:
                 ptrc += 2
                 propf.rowd(j).bi = u
                 propf.rowd(j).bq = v
-                rowAng = Math.Atan2(v1, v2)
+                rowAng = Math.Atan2(u, v)
                 For i = 0 To 91
                     ptrj = i
                     Z = CByte(extd.tv.get4bit(ptrh) * 8)

@@ -90,7 +90,9 @@ Public Class OverviewV : Inherits vpwidget.wc
         si = (i * fonth) + y
         ' Puts the circle near the middle of the plot column. For example, columns at 100 and 140
         ' with fonth 14 give x = 113. Its colour matches the channel's plot colour ii.
-        CheckCircle.draw(tgfx, New SolidBrush(vp.mcolors(ii)), (scrP(1).X + scrP(2).X - fonth) \ 2, si + 1, rd)
+        Using b As New SolidBrush(vp.mcolors(ii))
+          CheckCircle.draw(tgfx, b, (scrP(1).X + scrP(2).X - fonth) \ 2, si + 1, rd)
+        End Using
       Next
     End With
     With CType(vp.extd.editor, editorV)

@@ -29,7 +29,8 @@ Public Class callP
 
         Try
 
-            With Graphics.FromImage(img)
+            Using g As Graphics = Graphics.FromImage(img)
+            With g
                 .Clear(Color.White)
                 Dim h As Integer
                 If a.stackt.Count > 0 Then
@@ -41,6 +42,7 @@ Public Class callP
                 End If
 
             End With
+            End Using
             c.Graphics.DrawImage(img, 0, 0)
 
 

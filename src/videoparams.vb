@@ -396,6 +396,7 @@ Public Class videoV
                     gfx.DrawLine(pn, Me.curtip.X, Me.scrP(0).Y, Me.curtip.X, Me.scrP(1).Y)
                     gfx.DrawLine(pn, Me.scrP(0).X, Me.curtip.Y, Me.scrP(1).X, Me.curtip.Y)
                     gfx.DrawString(String.Format("x{0} y{1}", tiX, tiy), Me.fontP, Me.br, Me.scrP(8))
+                    pn.Dispose()
                 End If
             End If
             ovn = Nothing

@@ -240,6 +240,7 @@ Public Class propsimc
         Dim cval As Integer = vpwidget.globals.inrange(If(isdark, (100 - val) * 255 \ 100, val), 0, 255)
         Dim sb As New SolidBrush(Color.FromArgb(255, cval, cval, cval))
         g.FillRectangle(sb, dx, y, w, h)
+        sb.Dispose()
         ' The outline is 12 pixels taller than the fill, so it also encloses the number drawn at
         ' y+10.
         g.DrawRectangle(Pens.Blue, dx, y, w, h + 12)
@@ -260,6 +261,7 @@ Public Class propsimc
         Dim l As Integer = Math.Abs(P.dat.ch(n).getint)
         ' The bar is half the reading, capped at 200 pixels. A reading of 500 gives 200.
         g.FillRectangle(b, x + 20, y, Math.Min(200, l \ 2), 20)
+        b.Dispose()
         g.DrawString(l.ToString, f, Brushes.Blue, x, y)
     End Sub
     Private Sub drawsw(ByVal g As Graphics, ByVal i As Integer, ByVal f As Font, ByVal y As Integer)
