@@ -281,7 +281,7 @@ Implements ExtData.doer
     End Sub
 
     Public Function open(ByVal fn As String) As Boolean
-        mEditor.open(fn)
+        Return mEditor.open(fn)
     End Function
 
     ''' <summary>
@@ -579,6 +579,7 @@ Implements ExtData.doer
     Public Function selectname(ByVal n As String) As Boolean
         For Each tp As TabPage In editTabs.TabPages
             If DirectCast(tp.Tag, tabdata).fn = n Then
+                editTabs.SelectedTab = tp
                 tp.Select()
                 Return True
             End If

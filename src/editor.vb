@@ -409,6 +409,7 @@ Partial Public Class Editor
             mdata.unchanged = True
             mdbg.tabc.SelectedTab = nt
         End Using
+        Return True
     End Function
     ''' <summary>
     ''' An empty or missing path opens the dialog. A given path must have an extension found in the
@@ -433,6 +434,7 @@ Partial Public Class Editor
         mfiles.upd()
         mdbg.enterTab()
         mdbg.selectFile(fn, String.Empty)
+        Return True
     End Function
 
     Public Function getfilter() As String
@@ -480,7 +482,7 @@ Partial Public Class Editor
                         If dlg.ShowDialog(mf) <> DialogResult.OK Then
                             Return False
                         End If
-                        fn = SaveFileDialog1.FileName
+                        fn = dlg.FileName
                     Catch ex As Exception
                         extd.msg("error while saving file.", "save")
                         Return False

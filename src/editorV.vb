@@ -92,6 +92,7 @@ Public Class editorV
 	End Sub
 	Public Sub rmEdit(ByVal id As Integer)
 		ch.RemoveAt(id)
+		numch -= 1
 	End Sub
 	''' <summary>
 	''' Throws when the name is not found; lookupint returns -1 instead.

@@ -3,7 +3,7 @@ Imports vpwidget
 Public Class interpreterP
 
     Dim lastcmd As Integer
-    Dim lastcmd2 As String
+    Dim lastcmd2 As String = String.Empty
 
     Public Sub New()
         MyBase.New()
@@ -55,7 +55,7 @@ Public Class interpreterP
                             sm = s.Substring(6)
                             If adb.GetVar(sm, n2) Then eoc = String.Format(co(-1827541058), sm, n2) Else eoc = co(-1827541088) & sm
 
-                        Else
+                        ElseIf s > String.Empty Then
 
                             Select Case s(0)
                                 Case "b"c

@@ -33,6 +33,69 @@ Public Class DialogTests
         Assert.Equal(n, mdbg.tabc.TabCount)
     End Sub
 
+    ''' <summary>
+    ''' Runs act, which shows a file dialog, and picks the file fn in it.
+    ''' </summary>
+    Private Shared Sub pick(ByVal act As Action, ByVal fn As String)
+        Dim tim As New Timer With {.Interval = 50}
+        AddHandler tim.Tick, Sub()
+                                 For Each f As Form In Application.OpenForms
+                                     If f.Visible AndAlso f.GetType.Name = "DialogForm" Then
+                                         tim.Stop()
+                                         f.Controls.OfType(Of ComboBox).First(Function(c) c.Text = String.Empty).Text = fn
+                                         f.Controls.OfType(Of Button).First(Function(b) b.Text = "Open").PerformClick()
+                                         Return
+                                     End If
+                                 Next
+                             End Sub
+        tim.Start()
+        act()
+        tim.Stop()
+    End Sub
+
+    <Fact>
+    Public Sub OpenAndTemplateTellThatTheyOpenedAFile()
+        Dim fn As String = IO.Path.Combine(IO.Path.GetTempPath, "dlgtest" & Guid.NewGuid.ToString("N").Substring(0, 8) & ".txt")
+        Dim bas As String = IO.Path.ChangeExtension(fn, ".bas")
+        IO.File.WriteAllText(fn, "some text")
+        IO.File.WriteAllText(bas, "10 PRINT 1")
+        Try
+            Dim r As Boolean
+            pick(Sub() r = mdbg.open(String.Empty), fn)
+            Assert.True(r)
+            Assert.Equal(fn, mEditor.mdata.fn)
+            ' The save dialog offers the file's own type first.
+            Assert.Equal("*.txt", mEditor.getfilter.Split("|"c)(1))
+            pick(Sub() r = mEditor.template(), bas)
+            Assert.True(r)
+            Assert.Equal("10 PRINT 1", mEditor.code)
+            menu("Close tab").PerformClick()
+            mdbg.selectFile(fn, String.Empty)
+            menu("Close tab").PerformClick()
+        Finally
+            IO.File.Delete(fn)
+            IO.File.Delete(bas)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub TabMenuClosesTabsAndACompileErrorSelectsItsTab()
+        menu("New file").PerformClick()
+        Dim tp As TabPage = mdbg.tabc.SelectedTab, n As String = mEditor.mdata.fn
+        menu("New file").PerformClick()
+        Dim ce As New compilerC.CompileErr With {.Filename = n, .[Error] = "no such name", .line = 0}
+        Program.ondialog(Of LMsg)(Sub() mdbg.dothis(14, ce), Sub(f) Assert.Contains("no such name", Program.alltext(f)))
+        Assert.Same(tp, mdbg.tabc.SelectedTab)
+
+        Dim ctx As Menu.MenuItemCollection = mdbg.tabc.ContextMenu.MenuItems
+        Dim c As Integer = mdbg.tabc.TabCount
+        ctx.Cast(Of MenuItem).First(Function(m) m.Text = "Close tab (force)").PerformClick()
+        Assert.Equal(c - 1, mdbg.tabc.TabCount)
+        ctx.Cast(Of MenuItem).First(Function(m) m.Text = "Close all").PerformClick()
+        Assert.Equal(1, mdbg.tabc.TabCount)
+        Assert.True(mdbg.closeall("+"c))
+    End Sub
+
     <Fact>
     Public Sub TrialAndRegistrationRefuse()
         Using n As New Ng
