@@ -53,6 +53,22 @@ Public Class DialogTests
         tim.Stop()
     End Sub
 
+    ''' <summary>
+    ''' Runs act; each dialog it shows is answered with the first of the buttons b it has.
+    ''' </summary>
+    Private Shared Sub answer(ByVal act As Action, ByVal ParamArray b() As String)
+        Dim tim As New Timer With {.Interval = 50}
+        AddHandler tim.Tick, Sub()
+                                 For Each f As Form In Application.OpenForms
+                                     Dim k As Button = f.Controls.OfType(Of Button).FirstOrDefault(Function(x) b.Contains(x.Text.Replace("&", String.Empty)))
+                                     If f.Visible AndAlso f IsNot Program.main AndAlso k IsNot Nothing Then k.PerformClick() : Return
+                                 Next
+                             End Sub
+        tim.Start()
+        act()
+        tim.Stop()
+    End Sub
+
     <Fact>
     Public Sub OpenAndTemplateTellThatTheyOpenedAFile()
         Dim fn As String = IO.Path.Combine(IO.Path.GetTempPath, "dlgtest" & Guid.NewGuid.ToString("N").Substring(0, 8) & ".txt")
@@ -72,6 +88,18 @@ Public Class DialogTests
             menu("Close tab").PerformClick()
             mdbg.selectFile(fn, String.Empty)
             menu("Close tab").PerformClick()
+            ' A changed file whose save fails stays open.
+            Dim dir As String = IO.Path.ChangeExtension(fn, Nothing)
+            IO.Directory.CreateDirectory(dir)
+            IO.File.Copy(fn, IO.Path.Combine(dir, "a.txt"))
+            mdbg.selectFile(IO.Path.Combine(dir, "a.txt"), String.Empty)
+            Dim tp As TabPage = mdbg.tabc.SelectedTab
+            mEditor.np.Text = "changed"
+            IO.Directory.Delete(dir, True)
+            answer(Sub() menu("Close tab").PerformClick(), "Yes", "OK")
+            Assert.True(mdbg.tabc.TabPages.Contains(tp))
+            answer(Sub() menu("Close tab").PerformClick(), "No")
+            Assert.False(mdbg.tabc.TabPages.Contains(tp))
         Finally
             IO.File.Delete(fn)
             IO.File.Delete(bas)
@@ -91,6 +119,8 @@ Public Class DialogTests
         Dim c As Integer = mdbg.tabc.TabCount
         ctx.Cast(Of MenuItem).First(Function(m) m.Text = "Close tab (force)").PerformClick()
         Assert.Equal(c - 1, mdbg.tabc.TabCount)
+        ctx.Cast(Of MenuItem).First(Function(m) m.Text = "New file").PerformClick()
+        Assert.Equal(c, mdbg.tabc.TabCount)
         ctx.Cast(Of MenuItem).First(Function(m) m.Text = "Close all").PerformClick()
         Assert.Equal(1, mdbg.tabc.TabCount)
         Assert.True(mdbg.closeall("+"c))
