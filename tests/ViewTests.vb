@@ -90,6 +90,10 @@ Public Class ViewTests
         Dim ed As editorV = find(Of editorV)(widgets)
         Assert.Equal(1, ed.numch)
         Assert.Same(d.dat.ch(1), ed.ch(0).ext)
+        ' With its entry removed the editor takes the channel again.
+        ed.rmEdit(0)
+        ed.toggle(1)
+        Assert.Equal(1, ed.numch)
         click(New Point(ov.scrP(0).X + 5, y))
         Assert.True(chm.Visible)
         Assert.Equal(1, chm.chn)
