@@ -564,7 +564,7 @@ Public Class MExtData
                         rt.Text += .wdgt.getxml(st, errline) + vbCrLf
                     End If
 
-                    If d.cfg.hasEntry(.wdgt.name) Then
+                    If .wdgt IsNot Nothing AndAlso d.cfg.hasEntry(.wdgt.name) Then
                         rt.Text += vbCrLf + "Widget Configuration data:" + vbCrLf
                         Dim txt As String
                         txt = .wdgt.name + ":" + d.cfg.cfgstring(.wdgt.name) + vbCrLf
@@ -701,7 +701,7 @@ Public Class MExtData
 
     Public Overrides Function connectProp(Optional ByVal wait As Boolean = False) As Boolean
         d.how = 1
-        ProgressD.run(md, "Connecting the Propeller", 5000, AddressOf doLink, String.Empty, AddressOf sleepShort)
+        Return ProgressD.run(md, "Connecting the Propeller", 5000, AddressOf doLink, String.Empty, AddressOf sleepShort) = 1
     End Function
 
     ''' <summary>

@@ -126,12 +126,12 @@ Public Class arrayupload
         End Using
     End Sub
     ''' <summary>
-    ''' The outcome is left in msg; the returned string is always empty.
+    ''' The outcome is left in msg and returned.
     ''' </summary>
     Public Shared Function doup(ByVal fn As String) As String
         f = fn
         ProgressD.run(Md, "loading files", 500000, AddressOf doUp2, Nothing, Nothing)
-        Return String.Empty
+        Return msg
     End Function
     Public Shared Function doUp2() As Boolean
         ' The three control words sit just below this, at address - 12, - 8 and - 4.
@@ -184,7 +184,7 @@ Public Class arrayupload
                     done = False
 
                     If getpage(total) Then
-                        msg = "error EEProm sending fail"
+                        msg = "Completed Flash Write"
                         Return True
                     End If
 
@@ -214,7 +214,7 @@ Public Class arrayupload
                     extadd = 0
                     chunklen = 0
                     If getpage(total) Then
-                        msg = "error Boftl sending fail"
+                        msg = "Completed Flash Write"
                         Return True
                     End If
                 Loop
@@ -224,7 +224,7 @@ Public Class arrayupload
             msg = "faultxx: " & ex.Message
             Return True
         End Try
-        msg = "Completed Flash Write"
+        msg = "error board disconnected"
         Return True
     End Function
 End Class

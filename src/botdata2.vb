@@ -105,7 +105,7 @@ Public Class botdata2
         If ci Is extd.autobot Then
             extd.portlist.isautomode = True
         Else
-            extd.portlist.isautomode = ListBox2.SelectedItem.ToString.StartsWith(" (auto)")
+            extd.portlist.isautomode = extd.portlist.isautomode AndAlso ListBox2.SelectedItem.ToString.StartsWith("Lock in")
         End If
     End Sub
     Private Sub refreshbtlist()

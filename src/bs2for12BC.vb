@@ -10,7 +10,7 @@ Public Class bs2for12BC
     Private clnt As Integer
 
     Public Overrides Function tostr() As String
-        Return "bs2C"
+        Return "bs2for12BC"
     End Function
 
     ''' <summary>

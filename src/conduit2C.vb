@@ -124,7 +124,7 @@ Public Class Conduit2C: Inherits ComlinkC
                 t = r.ToString
                 If Not inPayload Then 'that means discard bytes and wait for next event
                     b(0) = b(h)
-                    count = h + 1
+                    count = 1
                     Return
                 End If
                 headerCount += 1
@@ -437,8 +437,10 @@ Public Class Conduit2C: Inherits ComlinkC
                             mempos += 1
                         End If
                     Next
-                    ' All 32768 bytes are in. Streaming resumes and newmem tells the reader.
+                    ' All 32768 bytes are in. Streaming resumes with the bytes after the dump, and
+                    ' newmem tells the reader.
                     If mempos = 32 Then
+                        Array.ConstrainedCopy(b, memp, b, 0, count - memp) : count -= memp
                         iomode = 2 'resume data collection. We should somehow check if there are many events filling the mem
                         extd.newmem = True
                     End If
@@ -505,6 +507,7 @@ Public Class Conduit2C: Inherits ComlinkC
         Const max2 As Integer = 200
         Dim size As Integer, i As Integer, tries As Integer
         Tracer("request iomode=6", 0)
+        syncByte = 0
         Sendcmd(1, True) 'request to target halt and transfer mode iostate=6.
         tries = 0
         ' Waits up to 50 x 20 ms for sync byte 42, or until stresult is nonzero.

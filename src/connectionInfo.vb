@@ -26,6 +26,6 @@ Public Class ConnectionInfo
         ' reset every second.
         If Not msgT.Focused Then msgT.Text = d.lresult.getlog()
         If d.connected Then paramT.Text = d.com.getIOStats(True)
-        If extd.mode = 1 Then paramT.Text &= mpscope.stat
+        If extd.mode = 1 Then paramT.Text = If(d.connected, paramT.Text, String.Empty) & mpscope.stat
     End Sub
 End Class

@@ -65,7 +65,7 @@ Public Class labelV
         ' A leading marker character makes the text a channel reference; a doubled marker draws
         ' the rest literally, minus one marker.
         If name(0) = co(-1827550713) Then
-            If name(1) = co(-1827550713) Then
+            If name.Length > 1 AndAlso name(1) = co(-1827550713) Then
                 tgfx.DrawString(name.Substring(1), fontP, br, scrR.X, scrR.Y, align)
                 Return
             End If
@@ -263,7 +263,7 @@ Public Class linkerc
             Array.Clear(extd.qsdata, 0, extd.qslen \ 4)
             tracestats = True : dosync = True
             md.com.initdata() : md.com.Flush()
-            If Not noswitch AndAlso extd.mode <> 1 Then
+            If Not noswitch Then
                 Tracer(co(-1827570491), 0)
 
                 If extd.mode = 1 OrElse (extd.mode = 0 AndAlso gtabs.SelectedIndex = 0) Then

@@ -175,6 +175,47 @@ Public Class DeviceTests
     End Sub
 
     <Fact>
+    Public Sub ConduitLinkFindsTheConfigAfterNoiseAndStreamsOnAfterAMemoryDump()
+        extd.setdevice("spin")
+        Dim s As Stream = ptypair(New List(Of Byte))
+        Assert.True(d.com.open(d.portd))
+        Dim connected As Boolean
+        Dim th As New Threading.Thread(Sub() connected = d.com.connect())
+        th.Start()
+        ' Noise longer than the receive buffer, then the config (state 7, propclk, six empty
+        ' strings, no slots) twice, each behind its 5A A5 head.
+        Dim cfg As New List(Of Byte)({&H5A, &HA5, 7, 0, 0, 0, 0, 0, 0, 0, 0, &HB4, &HC4, 4})
+        cfg.AddRange(New Byte(43) {})
+        Dim noise(41999) As Byte
+        For i As Integer = 0 To noise.Length - 1 : noise(i) = 1 : Next
+        s.Write(noise, 0, noise.Length)
+        For i As Integer = 0 To 2 : s.Write(cfg.ToArray, 0, cfg.Count) : Next
+        s.Flush()
+        th.Join()
+        Assert.True(connected, d.lresult.getlog)
+        d.cfg.process(d, {"vars:a"})
+        extd.finishcfg(d)
+        extd.paused = 0 : extd.newmem = False
+        d.com.iomode = 2
+        ' A packet that asks for the memory dump; the hub holds the board's own last packet, which
+        ' carries terminal byte X. After the dump comes a packet with terminal byte Y.
+        Dim pk() As Byte = {&H5B, &H1A, &HA5, AscW("X")}
+        Dim dump As New List(Of Byte)({&H5B, &H1A, &HAC, 0})
+        For blk As Integer = 0 To 31
+            Dim m(1024) As Byte
+            If blk = 1 Then pk.CopyTo(m, 100)
+            dump.AddRange(m)
+        Next
+        s.Write(dump.ToArray, 0, dump.Count) : s.Flush()
+        Assert.True(Program.waitfor(Function() extd.newmem, 3000), "no memory dump")
+        Dim t As Integer = extd.termIdx
+        pk(3) = AscW("Y")
+        s.Write(pk, 0, 4) : s.Flush()
+        Assert.True(Program.waitfor(Function() extd.terminalIn((extd.termIdx + 4999) Mod 5000) = AscW("Y"), 3000), "no terminal byte after the dump")
+        Assert.Equal((t + 1) Mod 5000, extd.termIdx)
+    End Sub
+
+    <Fact>
     Public Sub RobotCommandsReachTheBoardsMailbox()
         Dim log As New List(Of String)
         Dim exe As String = Path.GetFullPath(Path.Combine(extd.appdir, "../../../../stubs/SimBoard/bin/Debug/net48/SimBoard.exe"))

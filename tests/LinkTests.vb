@@ -29,7 +29,7 @@ Public Class LinkTests
     Private Sub connect()
         board = Program.startboard(pty)
         chooseport(pty)
-        extd.connectProp()
+        Assert.True(extd.connectProp(), d.lresult.getlog)
         Assert.True(d.connected, d.lresult.getlog)
     End Sub
 
@@ -79,6 +79,17 @@ Public Class LinkTests
         Assert.True(Program.waitfor(Function() ask("led") = "9", 3000), "the poke did not reach the board")
         client.Disconnect()
         server.Unregister()
+    End Sub
+
+    <Fact>
+    Public Sub TheDeviceDialogOpensWithoutEndingAutoMode()
+        d.portd = extd.portlist.find("/dev/null")
+        extd.portlist.isautomode = True
+        Dim auto As Boolean
+        Program.ondialog(Of botdata2)(Sub() botdata2.manageport(Nothing, Nothing), Sub(f) auto = extd.portlist.isautomode)
+        Assert.True(auto)
+        Assert.True(extd.portlist.isautomode)
+        extd.portlist.isautomode = False
     End Sub
 
     <Fact>
