@@ -617,6 +617,8 @@ Public Class Conduit2C: Inherits ComlinkC
 
         extd.ts = False
         inPayload = False
+        ' Frames queued while no port was open (a value edited before Connect) belong to no link.
+        outLen = 0
         ' Clears the first 10001 bytes of the receive buffer before the port starts filling it.
         For cnt As Integer = 0 To 10000
             b(cnt) = 0
