@@ -37,36 +37,23 @@ Public Class DialogTests
     ''' Runs act, which shows a file dialog, and picks the file fn in it.
     ''' </summary>
     Private Shared Sub pick(ByVal act As Action, ByVal fn As String)
-        Dim tim As New Timer With {.Interval = 50}
-        AddHandler tim.Tick, Sub()
-                                 For Each f As Form In Application.OpenForms
-                                     If f.Visible AndAlso f.GetType.Name = "DialogForm" Then
-                                         tim.Stop()
-                                         f.Controls.OfType(Of ComboBox).First(Function(c) c.Text = String.Empty).Text = fn
-                                         f.Controls.OfType(Of Button).First(Function(b) b.Text = "Open").PerformClick()
-                                         Return
-                                     End If
-                                 Next
-                             End Sub
-        tim.Start()
-        act()
-        tim.Stop()
+        Program.whileshown(act, Function(f)
+                                    If f.GetType.Name <> "DialogForm" Then Return False
+                                    f.Controls.OfType(Of ComboBox).First(Function(c) c.Text = String.Empty).Text = fn
+                                    f.Controls.OfType(Of Button).First(Function(b) b.Text = "Open").PerformClick()
+                                    Return True
+                                End Function)
     End Sub
 
     ''' <summary>
     ''' Runs act; each dialog it shows is answered with the first of the buttons b it has.
     ''' </summary>
     Private Shared Sub answer(ByVal act As Action, ByVal ParamArray b() As String)
-        Dim tim As New Timer With {.Interval = 50}
-        AddHandler tim.Tick, Sub()
-                                 For Each f As Form In Application.OpenForms
-                                     Dim k As Button = f.Controls.OfType(Of Button).FirstOrDefault(Function(x) b.Contains(x.Text.Replace("&", String.Empty)))
-                                     If f.Visible AndAlso f IsNot Program.main AndAlso k IsNot Nothing Then k.PerformClick() : Return
-                                 Next
-                             End Sub
-        tim.Start()
-        act()
-        tim.Stop()
+        Program.whileshown(act, Function(f)
+                                    Dim k As Button = f.Controls.OfType(Of Button).FirstOrDefault(Function(x) b.Contains(x.Text.Replace("&", String.Empty)))
+                                    If f IsNot Program.main AndAlso k IsNot Nothing Then k.PerformClick()
+                                    Return False
+                                End Function)
     End Sub
 
     <Fact>

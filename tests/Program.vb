@@ -41,23 +41,31 @@ Public Module Program
         Return p
     End Function
     ''' <summary>
-    ''' Runs act, which opens a modal dialog of type T; once it shows, look gets it and it is closed.
+    ''' Runs act while every 50 ms each visible form is offered to look, until look tells it is done.
     ''' </summary>
-    Public Sub ondialog(Of T As Form)(ByVal act As Action, ByVal look As Action(Of T))
+    Public Sub whileshown(ByVal act As Action, ByVal look As Func(Of Form, Boolean))
         Dim tim As New Timer With {.Interval = 50}
         AddHandler tim.Tick, Sub()
-                                 For Each f As Form In Application.OpenForms
-                                     If TypeOf f Is T AndAlso f.Visible Then
-                                         tim.Stop()
-                                         look(CType(f, T))
-                                         f.Close()
-                                         Return
-                                     End If
+                                 tim.Stop()
+                                 For Each f As Form In Application.OpenForms.Cast(Of Form).ToArray
+                                     If f.Visible AndAlso look(f) Then Return
                                  Next
+                                 tim.Start()
                              End Sub
         tim.Start()
         act()
         tim.Stop()
+    End Sub
+    ''' <summary>
+    ''' Runs act, which opens a modal dialog of type T; once it shows, look gets it and it is closed.
+    ''' </summary>
+    Public Sub ondialog(Of T As Form)(ByVal act As Action, ByVal look As Action(Of T))
+        whileshown(act, Function(f)
+                            If Not TypeOf f Is T Then Return False
+                            look(CType(f, T))
+                            f.Close()
+                            Return True
+                        End Function)
     End Sub
     ''' <summary>
     ''' The text of a control and all it holds.
