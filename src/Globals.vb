@@ -1,6 +1,6 @@
 Imports System.Threading
 Imports Microsoft.Win32
-Imports NKH.Mindsqualls
+Imports NKH.MindSqualls
 Imports System.Net
 Imports System.Text
 Imports System.Windows.Forms
