@@ -5,7 +5,6 @@ Imports System.Net
 Imports System.Text
 Imports System.Windows.Forms
 Imports vpwidget
-Imports vpe
 
 Public Module Globals
     Public bfont, bfonts, bcfont, bifont, bbifont, biufont As Font, bufont As Font
