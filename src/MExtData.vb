@@ -476,8 +476,8 @@ Public Class MExtData
     Public Overrides Sub viewtext(ByVal s As String, ByVal t As String)
         Using vt As New Global.vplib.viewText()
             vt.Text = t
-            vt.RichTextBox1.Text = s
-            vt.RichTextBox1.SelectionStart = s.Length
+            vt.TextBox1.Text = s
+            vt.TextBox1.SelectionStart = s.Length
             vt.ShowDialog(mf)
         End Using
     End Sub

@@ -3,14 +3,6 @@ Imports vpwidget
 ''' Dialog that shows text; the wired button copies all of it to the clipboard.
 ''' </summary>
 Public Class viewText
-    ''' <summary>
-    ''' The text box under the name the program's callers use.
-    ''' </summary>
-    Public ReadOnly Property RichTextBox1 As TextBox
-        Get
-            Return TextBox1
-        End Get
-    End Property
 
     Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         Me.DialogResult = Windows.Forms.DialogResult.OK
