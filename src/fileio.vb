@@ -539,7 +539,7 @@ Public Class fileio
                         p = i
                         Select Case hdr(0)
                             ' Only single-precision channel blocks are loaded into vals.
-                            Case 10
+                            Case matfmt.msingle
                                 'fill in data
                                 For j = 1 To hdr(1)
                                     ' Channel i, sample k lands at i + k * intspacket. The factor 1000
