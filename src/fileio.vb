@@ -206,7 +206,6 @@ Public Class fileio
         Dim ss As String
         Dim v As Integer
         Dim vv As Integer
-        Dim b(4) As Byte
         Dim i, j As Integer
         Dim isTSV As Boolean = sp = vbTab
         Try
@@ -259,7 +258,6 @@ Public Class fileio
         Dim timec As String
         Dim timemul As Double
         Dim c As graphCh
-        Dim sb As New StringBuilder
         Dim i As Integer
         If extd.allgraphs.Count = 0 Then
             extd.msg("no graph to save", "save")
@@ -354,7 +352,6 @@ Public Class fileio
                 Dim spr As Integer = activeControl().sampleI
                 Dim inc As Integer = spr * d.dat.intspacket
                 Dim ns As Integer 'start
-                Dim nsl As Integer
                 Dim nz As Integer 'end
                 Dim nzl As Integer 'size
                 ' savealll remembers where the last save ended, so each call writes only the
