@@ -817,12 +817,9 @@ Public Module Globals
                     End If
 
                     If x1.IsSubclassOf(vpwidget.globals.extd.basetype) Then
-                        Dim t3 As System.Type = x1.GetType
                         Dim mwc As wc
-                        Dim n As String
                         Try
                             mwc = Activator.CreateInstance(x1)
-                            n = x1.Name.Substring(0, x1.Name.Length - 1)
                             vpwidget.globals.widgetl(mwc.type) = x1
                         Catch ex As Exception
                             vpwidget.globals.Tracer("0reject " + x1.Name + " " + ex.Message + If(ex.InnerException IsNot Nothing, ex.InnerException.StackTrace, ex.StackTrace), 0)
