@@ -369,18 +369,18 @@ Partial Public Class Editor
         End Get
     End Property
 
-    Private Sub AbortThreadToolStripMenuItem1_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles NewToolStripMenuItem.Click
+    Private Sub NewToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles NewToolStripMenuItem.Click
         mdbg.doMenu(ag.co(-1827542693))
 
     End Sub
 
 
-    Private Sub EvaluateStarToolStripMenuItem2_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles SaveToolStripMenuItem.Click
+    Private Sub SaveToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles SaveToolStripMenuItem.Click
         mdbg.doMenu(ag.co(-1827542340))
 
     End Sub
 
-    Private Sub RunToDebugToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles CloseToolStripMenuItem.Click
+    Private Sub CloseToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles CloseToolStripMenuItem.Click
         mdbg.doMenu(ag.co(-1827542779))
     End Sub
 
