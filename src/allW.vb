@@ -262,7 +262,7 @@ Implements ExtData.doer
                 hascurind = False
             End If
         Else
-            mEditor.addIndicator(2, curPC, 0)
+            mEditor.addIndicator(Editor.indicator.current, curPC, 0)
             hascurind = True
         End If
     End Sub
@@ -613,7 +613,7 @@ Implements ExtData.doer
                 ' ByteStart is shifted down by one before use as the marker start; an error with
                 ' no byte range marks its whole line. A failure to place the marker is ignored so
                 ' the message still appears.
-                mEditor.addIndicator(1, If(ce2.ByteLength = 0, ce2.line, ce2.ByteStart - 1), ce2.ByteLength)
+                mEditor.addIndicator(Editor.indicator.compile, If(ce2.ByteLength = 0, ce2.line, ce2.ByteStart - 1), ce2.ByteLength)
             Catch ex As Exception : End Try
         End If
         extd.msg(ce2.[Error], "Message")

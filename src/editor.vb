@@ -313,14 +313,14 @@ Partial Public Class Editor
         ' t follows the indicator enum. 1 is the compile mark in red with the caret moved there, 0
         ' is a breakpoint toggle, and anything else is the current-line mark in yellow.
         Select Case t
-            Case 1
+            Case indicator.compile
                 rmhl(j)
                 Try
                     activeArea.Caret.Position = offtoloc(diroff)
                 Catch ex As Exception
                 End Try
                 hlline(diroff, dirlen, 3, Color.Red)
-            Case 0
+            Case indicator.bkpt
                 ' The breakpoint list toggles the raw i, not the derived line j, so it keeps
                 ' whatever the caller passed.
                 If mdata.bkpt.Contains(i) Then
