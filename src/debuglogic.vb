@@ -493,9 +493,8 @@ Public Class debuglogic
 
     Public Function parseSection(ma As Match, sec As Integer, s As String, ByRef firstinpub As Boolean, colpos As Integer, m As Integer, splt As Integer) As Boolean
         Dim u, v As Match
-        ' sec holds a sect value: 4 is con, 5 is firstvar, 0 is obj, 2 is pub.
         Select Case sec
-            Case 4 'process configs for frequency and crystal frequency
+            Case sect.con 'process configs for frequency and crystal frequency
                 u = Regex.Match(s, "XINFREQ(.+)", RegexOptions.IgnoreCase)
                 If u.Success Then
                     xinFreq = u.Groups(1).Value
@@ -511,7 +510,7 @@ Public Class debuglogic
                     clkFreq = u.Groups(1).Value
                 End If
                 Exit Select
-            Case 5 'process variable definitions
+            Case sect.firstvar 'process variable definitions
                 u = Regex.Match(s, "\s*VAR(.+)", RegexOptions.IgnoreCase)
                 Dim part, t As String
                 Dim len As Integer
@@ -543,13 +542,13 @@ Public Class debuglogic
                     End If
                 End If
                 Exit Select
-            Case 0 'find object name
+            Case sect.obj 'find object name
                 u = Regex.Match(s, "\s*(\S+)\s*:", RegexOptions.IgnoreCase)
                 If u.Success Then
                     objName = u.Groups(1).Value
                 End If
                 Exit Select
-            Case 2 'process object method and labels
+            Case sect.pub 'process object method and labels
                 u = Regex.Match(ma.Groups(2).Value.ToLower, "\s*(\S*)")
                 Dim x, prefix As String
                 Dim cpuip1 As pauseC
