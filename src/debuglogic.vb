@@ -618,7 +618,7 @@ Public Class debuglogic
     ''' so section indices and the publics' amt offsets track the shifted lines. u names the current
     ''' stage for the error message.
     ''' </summary>
-    Private Sub mProcess(debuglogic As Boolean, showpub As Boolean)
+    Private Sub mProcess(adddebug As Boolean, showpub As Boolean)
         Dim p2 As Integer
         Dim p3 As Integer
         Dim sec, lastline As Integer
@@ -690,7 +690,7 @@ Public Class debuglogic
             End If
             If clkFreq = String.Empty Then addpre(conSection, "") : addpre(1, conSection)
             u = "Inserting stack vars and code for debug in var section"
-            If varSection = -1 And (pubPrefix = String.Empty Or debuglogic) Then
+            If varSection = -1 And (pubPrefix = String.Empty Or adddebug) Then
                 addpre(0, "")
                 addpre(1, 0)
 
@@ -703,7 +703,7 @@ Public Class debuglogic
                 varLengths.Insert(0, 4)
                 addpre(1, varSection)
             End If
-            If debuglogic Then
+            If adddebug Then
                 u = "Inserting config section from cfg file in var section"
                 addpre(varSection, "")
                 addpre(1, varSection)
@@ -729,11 +729,11 @@ Public Class debuglogic
                 Dim xpub As pubs
                 xpub = publicList(i)
                 p2 = 0
-                If debuglogic Then
+                If adddebug Then
                     p2 += addcpu(i, xpub.st + xpub.amt, xpub.name)
                 End If
                 If i = 0 Then
-                    If debuglogic Then
+                    If adddebug Then
                         p2 += buf(xpub.st + xpub.amt + p2, objName)
                     End If
                     If showpub Then
@@ -749,7 +749,7 @@ Public Class debuglogic
                     End If
                 End If
                 mainloc = xpub.st + xpub.en
-                If Not debuglogic Then
+                If Not adddebug Then
                     Continue For
                 End If
                 ' n is not reset between publics, so pause points are consumed in order and must
