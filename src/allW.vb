@@ -759,7 +759,7 @@ Implements ExtData.doer
             Dim t As String = fi.LastWriteTime.ToString
             If t = tp.Name Then Return
             tp.Name = t
-            CType(extd.mainform, Form).Activate()
+            extd.mainform.Activate()
             If MessageBox.Show(Me, "Reload Main File from drive?", "External change to " & tp.Text, MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.Yes Then
                 With mEditor
                     .np.Text = gettext(fn).Replace(vbTab, "    ")

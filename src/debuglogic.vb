@@ -631,7 +631,7 @@ Public Class debuglogic
         Dim xpubs As New pubs("Global", 0)
         Dim s As String
         ' With showpub the insertions go into the editor document instead of srcLines.
-        doc = If(showpub, CType(mEditor.np, VPEdit.TextEditor.TextEditorControlBase).Document, Nothing)
+        doc = If(showpub, mEditor.np.Document, Nothing)
         publicList.Clear()
         pausePoints.Clear()
         varNames.Clear()

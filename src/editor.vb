@@ -238,14 +238,14 @@ Partial Public Class Editor
                 If mdata.noname = False Then
                     ' Tabs are replaced and NUL characters are dropped before the text reaches the
                     ' editor.
-                    .Text = a.gettext(mdata.fn).Replace(CType(vbtab, String), ag.co(-1827542152)).Replace(Convert.ToChar(0), String.Empty)
+                    .Text = a.gettext(mdata.fn).Replace(vbTab, ag.co(-1827542152)).Replace(Convert.ToChar(0), String.Empty)
                     Dim fi As New IO.FileInfo(mdata.fn)
                     ' The tab page's Name carries the file's last write time as text. save
                     ' refreshes it through Me.Parent, which init sets to this tab page.
                     tp.Name = fi.LastWriteTime.ToString
                 Else
                     If s IsNot Nothing Then
-                        .Text = s.Replace(CType(vbtab, String), ag.co(-1827542152))
+                        .Text = s.Replace(vbTab, ag.co(-1827542152))
                         tp.Name = String.Empty
                     End If
                 End If
@@ -353,7 +353,7 @@ Partial Public Class Editor
 
     Private Sub np_MouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseClick
         If e.Button = Windows.Forms.MouseButtons.Right Then
-            ContextMenuStrip1.Show(DirectCast(mEditor, Control), e.Location)
+            ContextMenuStrip1.Show(mEditor, e.Location)
         End If
     End Sub
     Public ReadOnly Property code As String
@@ -398,7 +398,7 @@ Partial Public Class Editor
         Using OpenFileDialog1 As New OpenFileDialog
             OpenFileDialog1.Filter = "(*.bas)|*.bas|(*.vbs)|*.vbs"
             OpenFileDialog1.InitialDirectory = extd.appdir
-            If OpenFileDialog1.ShowDialog(DirectCast(Me, IWin32Window)) <> DialogResult.OK Then Return False
+            If OpenFileDialog1.ShowDialog(Me) <> DialogResult.OK Then Return False
             Dim nt As New ExtData.TPage
             extd.addrecent("")
             mdbg.tabc.TabPages.Add(nt)
@@ -421,7 +421,7 @@ Partial Public Class Editor
             Using OpenFileDialog1 As New OpenFileDialog
                 OpenFileDialog1.Filter = "(*.vbs, *.vba, *.xml, *.jsd, *.bat, *.vpy, *.c, *.cs, *.java, *.lua, *.py, *.rb, *.txt, *.log, *.htm, *.html, *.cfg, *.ini)|*.vbs;*.vba;*.xml;*.jsd;*.bat;*.vpy;*.c;*.cs;*.java;*.lua;*.py;*.rb;*.txt;*.log;*.htm;*.html;*.cfg;*.ini"
                 OpenFileDialog1.InitialDirectory = extd.dir
-                If OpenFileDialog1.ShowDialog(DirectCast(Me, IWin32Window)) <> DialogResult.OK Then Return False
+                If OpenFileDialog1.ShowDialog(Me) <> DialogResult.OK Then Return False
                 fn = OpenFileDialog1.FileName
             End Using
         Else
@@ -548,7 +548,7 @@ Partial Public Class Editor
         Dim ofs As FileStream = File.Open(fn, FileMode.Create, FileAccess.Write)
         ' Bare LFs become CRLF, and text that already has CRLF ends up with CR CR LF. The text is
         ' then written as UTF-8 with no byte order mark, and the file name is returned.
-        s = s.Replace(CType(vblf, String), vbCrLf)
+        s = s.Replace(vbLf, vbCrLf)
         Dim utf As New System.Text.UTF8Encoding
         Dim buffer() As Byte = utf.GetBytes(s)
         ofs.Write(buffer, 0, buffer.Length)

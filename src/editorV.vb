@@ -201,7 +201,7 @@ Public Class editorV
 		' With no modes, the first template's mode is used, so templates must not be empty.
 		If chn.mode.GetUpperBound(0) = -1 Then
 			ReDim m(0)
-			m(0) = CType(templates(0), XmlElement).GetAttribute(ag.co(-1827584888))
+			m(0) = templates(0).GetAttribute(ag.co(-1827584888))
 			chn.mode = m
 		End If
 		' Starts at 1 because wcl(0) is the label.
@@ -221,7 +221,7 @@ Public Class editorV
 	Public Sub addctrl(ByVal c As editCh, ByVal m As String)
 		Dim x As xmlelement2 = Nothing
 		For Each x In templates
-			If CType(x, XmlElement).GetAttribute(ag.co(-1827584888)) = m Then
+			If x.GetAttribute(ag.co(-1827584888)) = m Then
 				Dim nc As wc = newvisc(Me, x.Name)
 				nc.fromXML(x, Nothing, Nothing, True)
 				' Without a channel, the control is built but never stored.
