@@ -952,8 +952,7 @@ Implements ExtData.doer
             Dim llab As VerticalLabel = New VerticalLabel
             llab.Text = lab
             llab.BackColor = System.Drawing.Color.Beige
-            Dim l As System.Windows.Forms.Label = llab
-            l.Height -= 8
+            llab.Height -= 8
             llab.Dock = DockStyle.Left
             mdbx.Controls.Add(llab)
             top = llab.Right
