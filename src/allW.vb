@@ -590,8 +590,8 @@ Implements ExtData.doer
     ''' <summary>
     ''' Only errors that carry a file name get an in-editor marker; others just show the message.
     ''' </summary>
-    Public Sub showbug(ByVal ce2 As compilerC.CompileErr)
-        Dim fn As String = ce2.Filename
+    Public Sub showbug(ByVal ce As compilerC.CompileErr)
+        Dim fn As String = ce.Filename
         If fn > String.Empty Then
             ' found unsaved filename
             If fn <> lastunsaved Then
@@ -600,7 +600,7 @@ Implements ExtData.doer
                 If Path.GetFileName(fn) = fn Then
                     ' just a name so many files match this
                     If Not fn = Path.GetFileName(mEditor.mdata.fn) And Not selectname(fn) Then
-                        extd.msg(ce2.[Error] & " unsaved file: " & fn, "Message")
+                        extd.msg(ce.[Error] & " unsaved file: " & fn, "Message")
                         Exit Sub
                     End If
                 Else
@@ -613,10 +613,10 @@ Implements ExtData.doer
                 ' ByteStart is shifted down by one before use as the marker start; an error with
                 ' no byte range marks its whole line. A failure to place the marker is ignored so
                 ' the message still appears.
-                mEditor.addIndicator(Editor.indicator.compile, If(ce2.ByteLength = 0, ce2.line, ce2.ByteStart - 1), ce2.ByteLength)
+                mEditor.addIndicator(Editor.indicator.compile, If(ce.ByteLength = 0, ce.line, ce.ByteStart - 1), ce.ByteLength)
             Catch ex As Exception : End Try
         End If
-        extd.msg(ce2.[Error], "Message")
+        extd.msg(ce.[Error], "Message")
         mEditor.Focus()
     End Sub
 
