@@ -493,9 +493,8 @@ Public Class debuglogic
 
     Public Function parseSection(ma As Match, sec As Integer, s As String, ByRef firstinpub As Boolean, colpos As Integer, m As Integer, splt As Integer) As Boolean
         Dim u, v As Match
-        ' sec holds a sect value: 4 is con, 5 is firstvar, 0 is obj, 2 is pub.
         Select Case sec
-            Case 4 'process configs for frequency and crystal frequency
+            Case sect.con 'process configs for frequency and crystal frequency
                 u = Regex.Match(s, "XINFREQ(.+)", RegexOptions.IgnoreCase)
                 If u.Success Then
                     xinFreq = u.Groups(1).Value
@@ -511,7 +510,7 @@ Public Class debuglogic
                     clkFreq = u.Groups(1).Value
                 End If
                 Exit Select
-            Case 5 'process variable definitions
+            Case sect.firstvar 'process variable definitions
                 u = Regex.Match(s, "\s*VAR(.+)", RegexOptions.IgnoreCase)
                 Dim part, t As String
                 Dim len As Integer
@@ -543,13 +542,13 @@ Public Class debuglogic
                     End If
                 End If
                 Exit Select
-            Case 0 'find object name
+            Case sect.obj 'find object name
                 u = Regex.Match(s, "\s*(\S+)\s*:", RegexOptions.IgnoreCase)
                 If u.Success Then
                     objName = u.Groups(1).Value
                 End If
                 Exit Select
-            Case 2 'process object method and labels
+            Case sect.pub 'process object method and labels
                 u = Regex.Match(ma.Groups(2).Value.ToLower, "\s*(\S*)")
                 Dim x, prefix As String
                 Dim cpuip1 As pauseC
@@ -619,7 +618,7 @@ Public Class debuglogic
     ''' so section indices and the publics' amt offsets track the shifted lines. u names the current
     ''' stage for the error message.
     ''' </summary>
-    Private Sub mProcess(debuglogic As Boolean, showpub As Boolean)
+    Private Sub mProcess(adddebug As Boolean, showpub As Boolean)
         Dim p2 As Integer
         Dim p3 As Integer
         Dim sec, lastline As Integer
@@ -632,7 +631,7 @@ Public Class debuglogic
         Dim xpubs As New pubs("Global", 0)
         Dim s As String
         ' With showpub the insertions go into the editor document instead of srcLines.
-        doc = If(showpub, CType(mEditor.np, VPEdit.TextEditor.TextEditorControlBase).Document, Nothing)
+        doc = If(showpub, mEditor.np.Document, Nothing)
         publicList.Clear()
         pausePoints.Clear()
         varNames.Clear()
@@ -691,7 +690,7 @@ Public Class debuglogic
             End If
             If clkFreq = String.Empty Then addpre(conSection, "") : addpre(1, conSection)
             u = "Inserting stack vars and code for debug in var section"
-            If varSection = -1 And (pubPrefix = String.Empty Or debuglogic) Then
+            If varSection = -1 And (pubPrefix = String.Empty Or adddebug) Then
                 addpre(0, "")
                 addpre(1, 0)
 
@@ -704,7 +703,7 @@ Public Class debuglogic
                 varLengths.Insert(0, 4)
                 addpre(1, varSection)
             End If
-            If debuglogic Then
+            If adddebug Then
                 u = "Inserting config section from cfg file in var section"
                 addpre(varSection, "")
                 addpre(1, varSection)
@@ -730,11 +729,11 @@ Public Class debuglogic
                 Dim xpub As pubs
                 xpub = publicList(i)
                 p2 = 0
-                If debuglogic Then
+                If adddebug Then
                     p2 += addcpu(i, xpub.st + xpub.amt, xpub.name)
                 End If
                 If i = 0 Then
-                    If debuglogic Then
+                    If adddebug Then
                         p2 += buf(xpub.st + xpub.amt + p2, objName)
                     End If
                     If showpub Then
@@ -750,7 +749,7 @@ Public Class debuglogic
                     End If
                 End If
                 mainloc = xpub.st + xpub.en
-                If Not debuglogic Then
+                If Not adddebug Then
                     Continue For
                 End If
                 ' n is not reset between publics, so pause points are consumed in order and must
