@@ -17,8 +17,8 @@ Public Class bs_dllC
 
     'This interfaces with the .so
     Private Declare Function TestRecAlignmentSo Lib "tokenizer.so" Alias "TestRecAlignment" (ByRef p0 As TModuleRec) As Boolean
-    Private Declare Function CompileSo Lib "tokenizer.so" Alias "Compile" (ByRef p0 As TModuleRec, ByVal p1 As IntPtr, ByVal p2 As Boolean, ByVal p3 As Boolean, ByVal p4 As TSrkTokReference) As Boolean
-    Private Declare Function CompileDll Lib "tokenizer.dll" Alias "Compile" (ByRef p0 As TModuleRec, ByVal p1 As IntPtr, ByVal p2 As Boolean, ByVal p3 As Boolean, ByVal p4 As TSrkTokReference) As Boolean
+    Private Declare Function CompileSo Lib "tokenizer.so" Alias "Compile" (ByRef p0 As TModuleRec, ByVal p1 As IntPtr, ByVal p2 As Boolean, ByVal p3 As Boolean, ByVal p4 As TSrcTokReference) As Boolean
+    Private Declare Function CompileDll Lib "tokenizer.dll" Alias "Compile" (ByRef p0 As TModuleRec, ByVal p1 As IntPtr, ByVal p2 As Boolean, ByVal p3 As Boolean, ByVal p4 As TSrcTokReference) As Boolean
     Private Declare Function GetReservedWords Lib "tokenizer.dll" (ByRef p0 As TModuleRec, ByVal p1 As IntPtr) As Boolean
 
     ''' <summary>
@@ -38,7 +38,7 @@ Public Class bs_dllC
     Public errorrow As Integer
     Public errorcol As Integer
 
-    Public Structure TSrkTokReference
+    Public Structure TSrcTokReference
         Public SrcStart As UInt16
         Public TokStart As UInt16
     End Structure
@@ -238,7 +238,7 @@ Public Class bs_dllC
     ''' and the Compile result fields from the error position.
     ''' </summary>
     Function compile(ByVal code As String) As Boolean
-        Dim srcRef As TSrkTokReference
+        Dim srcRef As TSrcTokReference
         Dim a As Integer
         Dim rc As Integer
         Dim ptrChar As IntPtr
