@@ -243,13 +243,13 @@ Public Class bs_dllC
         Dim rc As Integer
         Dim ptrChar As IntPtr
 
-        Dim endPtr As Integer
+        Dim lf As Integer
         Try
             ' Allocate the memory and point to it.  We never really do anything with this buffer other the compile around it
 
             ptrChar = Marshal.StringToHGlobalAnsi(code)
             a = asc(vbCr)
-            endPtr = asc(vblf)
+            lf = asc(vblf)
 
 
             Try
@@ -308,7 +308,7 @@ Public Class bs_dllC
                 For n = 0 To rec.ErrorStart
                     rc = Marshal.ReadByte(ptrChar, n)
                     Select Case rc
-                        Case a, endPtr
+                        Case a, lf
                             errorcol = 0
                             errorrow += 1
                         Case Else
