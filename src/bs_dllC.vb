@@ -368,7 +368,6 @@ Public Class bs_dllC
             Dim sb As New Text.StringBuilder(5000)
             Dim state As Integer
             Dim i As Integer
-            Dim out As String
             Dim a As Byte
             Dim f As String
             Dim ptrString As IntPtr
@@ -406,8 +405,7 @@ Public Class bs_dllC
 
             Next
             Marshal.FreeHGlobal(ptrString)
-            out = sb.ToString
-            Return out
+            Return sb.ToString
         Catch e As Exception
             Return e.Message
         End Try
