@@ -48,7 +48,7 @@ Public Class cPropGCC
 
 
   Public Function parse(ByVal fn As String) As String
-    Dim ln, través, plik, od As String
+    Dim ln, arg, plik, od As String
 
     ' Every source path is resolved against the project file's directory.
     odir = Path.GetDirectoryName(fn)
@@ -61,14 +61,14 @@ Public Class cPropGCC
         monit.Add(plik)
         Dim ms = Text.RegularExpressions.Regex.Match(plik, "")
         If ms.Success Then
-          través = ms.Groups(2).Value
+          arg = ms.Groups(2).Value
           od = ms.Groups(1).Value
           If od = "mount" Then
-            prel = través
+            prel = arg
           ElseIf od = "loadprop" Then
-            loadprop = través
+            loadprop = arg
           ElseIf od = "obj" Then
-            outp = través
+            outp = arg
           Else
             ' Stops at the first unrecognised declaration. An empty return means success, and
             ' sources read so far stay in src.
@@ -77,13 +77,13 @@ Public Class cPropGCC
         Else
           ms = Text.RegularExpressions.Regex.Match(plik, "")
           If ms.Success Then
-            través = ms.Groups(2).Value
+            arg = ms.Groups(2).Value
             od = ms.Groups(1).Value
             ' Only the exact value "yes" enables autoclear.
-            If od = "autoclear" Then monit1act = (través = "yes")
+            If od = "autoclear" Then monit1act = (arg = "yes")
             ' Only the first whitespace-separated token of the spinfile value is kept.
-            If od = "spinfile" Then spinf = través.Split()(0)
-            If od = "libs" Then libs = través
+            If od = "spinfile" Then spinf = arg.Split()(0)
+            If od = "libs" Then libs = arg
           ElseIf Array.IndexOf(cstxd, plik) > -1 Then
             Me.cflags &= plik & " "
           ElseIf Array.IndexOf(cstxl, plik) > -1 Then
