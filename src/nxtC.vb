@@ -87,12 +87,12 @@ Public Class nxtC
         cvar("PATH") = "%PATH%;" & edir
         d.lresult.logm("Start to compile and execute " & bin)
         d.lresult.Compile.Filename = fn
-        ' Cleared before the process starts, because gotError2 fills Error, line and xerror while
+        ' Cleared before the process starts, because gotError fills Error, line and xerror while
         ' it runs.
         d.lresult.Compile.[Error] = String.Empty
         d.lresult.Compile.line = 0
         xerror.Clear()
-        p = extd.callDos(cvar, bin, edir, args, AddressOf gotError2)
+        p = extd.callDos(cvar, bin, edir, args, AddressOf gotError)
         If p IsNot Nothing Then
             Dim cout As StreamReader = p.StandardOutput
             Do
@@ -125,7 +125,7 @@ Public Class nxtC
     ''' Only the first location is kept: once line is nonzero, later stderr lines are just
     ''' collected. A null end-of-stream Data equals String.Empty and exits.
     ''' </summary>
-    Sub gotError2(sender As Object, e As DataReceivedEventArgs)
+    Sub gotError(sender As Object, e As DataReceivedEventArgs)
         If e.Data = String.Empty Then Exit Sub
         xerror.Add("Error from nxjc " & e.Data)
         If d.lresult.Compile.line = 0 Then

@@ -53,8 +53,8 @@ Public Class picaxeC : Inherits compilerC
       .Error = String.Empty
       .line = 0
     End With
-    ' Error-stream lines reach gotError2. Standard output is read line by line below.
-    up = extd.callDos(newenv, exfile, extd.getdir(fn), arglist, AddressOf gotError2)
+    ' Error-stream lines reach gotError. Standard output is read line by line below.
+    up = extd.callDos(newenv, exfile, extd.getdir(fn), arglist, AddressOf gotError)
     If up IsNot Nothing Then
       output = up.StandardOutput
       While Not output.EndOfStream
@@ -96,7 +96,7 @@ Public Class picaxeC : Inherits compilerC
     extd.dbg(d.lresult.getlog)
     Return compiled
   End Function
-  Public Sub gotError2(ByVal sender As Object, ByVal e As DataReceivedEventArgs)
+  Public Sub gotError(ByVal sender As Object, ByVal e As DataReceivedEventArgs)
     ' In Visual Basic, Nothing equals String.Empty, so the end-of-stream call also returns here.
     If e.Data = String.Empty Then Return
     lout.Add(e.Data)
