@@ -131,8 +131,7 @@ Public Class nxtC
         If d.lresult.Compile.line = 0 Then
             Dim m = Regex.Match(e.Data, "error:\s*(.+)$")
             If m.Success Then
-                Dim err = m.Groups(1).Value
-                d.lresult.Compile.[Error] = err
+                d.lresult.Compile.[Error] = m.Groups(1).Value
             Else
                 ' Greedy match takes the last "digits:" pair, e.g. "Prog.java:12:" gives 12.
                 m = Regex.Match(e.Data, "(.+):(\d+)\:")
