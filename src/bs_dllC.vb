@@ -17,8 +17,8 @@ Public Class bs_dllC
 
     'This interfaces with the .so
     Private Declare Function TestRecAlignmentSo Lib "tokenizer.so" Alias "TestRecAlignment" (ByRef p0 As TModuleRec) As Boolean
-    Private Declare Function CompileSo Lib "tokenizer.so" Alias "Compile" (ByRef p0 As TModuleRec, ByVal p1 As IntPtr, ByVal p2 As Boolean, ByVal p3 As Boolean, ByVal p4 As TSrkTokReference) As Boolean
-    Private Declare Function CompileDll Lib "tokenizer.dll" Alias "Compile" (ByRef p0 As TModuleRec, ByVal p1 As IntPtr, ByVal p2 As Boolean, ByVal p3 As Boolean, ByVal p4 As TSrkTokReference) As Boolean
+    Private Declare Function CompileSo Lib "tokenizer.so" Alias "Compile" (ByRef p0 As TModuleRec, ByVal p1 As IntPtr, ByVal p2 As Boolean, ByVal p3 As Boolean, ByVal p4 As TSrcTokReference) As Boolean
+    Private Declare Function CompileDll Lib "tokenizer.dll" Alias "Compile" (ByRef p0 As TModuleRec, ByVal p1 As IntPtr, ByVal p2 As Boolean, ByVal p3 As Boolean, ByVal p4 As TSrcTokReference) As Boolean
     Private Declare Function GetReservedWords Lib "tokenizer.dll" (ByRef p0 As TModuleRec, ByVal p1 As IntPtr) As Boolean
 
     ''' <summary>
@@ -38,7 +38,7 @@ Public Class bs_dllC
     Public errorrow As Integer
     Public errorcol As Integer
 
-    Public Structure TSrkTokReference
+    Public Structure TSrcTokReference
         Public SrcStart As UInt16
         Public TokStart As UInt16
     End Structure
@@ -238,18 +238,18 @@ Public Class bs_dllC
     ''' and the Compile result fields from the error position.
     ''' </summary>
     Function compile(ByVal code As String) As Boolean
-        Dim srcRef As TSrkTokReference
+        Dim srcRef As TSrcTokReference
         Dim a As Integer
         Dim rc As Integer
         Dim ptrChar As IntPtr
 
-        Dim endPtr As Integer
+        Dim lf As Integer
         Try
             ' Allocate the memory and point to it.  We never really do anything with this buffer other the compile around it
 
             ptrChar = Marshal.StringToHGlobalAnsi(code)
             a = asc(vbCr)
-            endPtr = asc(vblf)
+            lf = asc(vblf)
 
 
             Try
@@ -308,7 +308,7 @@ Public Class bs_dllC
                 For n = 0 To rec.ErrorStart
                     rc = Marshal.ReadByte(ptrChar, n)
                     Select Case rc
-                        Case a, endPtr
+                        Case a, lf
                             errorcol = 0
                             errorrow += 1
                         Case Else
@@ -368,7 +368,6 @@ Public Class bs_dllC
             Dim sb As New Text.StringBuilder(5000)
             Dim state As Integer
             Dim i As Integer
-            Dim out As String
             Dim a As Byte
             Dim f As String
             Dim ptrString As IntPtr
@@ -406,8 +405,7 @@ Public Class bs_dllC
 
             Next
             Marshal.FreeHGlobal(ptrString)
-            out = sb.ToString
-            Return out
+            Return sb.ToString
         Catch e As Exception
             Return e.Message
         End Try
