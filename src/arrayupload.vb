@@ -82,19 +82,19 @@ Public Class arrayupload
         If extd.stresult > 0 Then
             Throw New Exception("Cant write to board....")
         End If
-        Dim getpage_to_target_retries As Integer
-        For getpage_to_target_retries = 0 To 100
+        Dim tries As Integer
+        For tries = 0 To 100
             Threading.Thread.Sleep(10)
             If d.dat.ch(d.dat.ch.Count - 2).getint() = extadd Then Exit For
         Next
         ' A loop that finishes without Exit For leaves the counter at 101.
-        If getpage_to_target_retries > 100 Then
+        If tries > 100 Then
             Throw New Exception("cant write block to target.")
         End If
         extd.send(address - 4, chunklen, True)
 
         Dim d1rw As Integer = 1 'target boot loator return codes always to -1 - so start with something else.
-        For getpage_from_target_retries As Integer = 0 To 100
+        For i As Integer = 0 To 100
             Threading.Thread.Sleep(10)
             If d.dat.ch(d.dat.ch.Count - 2).getint() = -1 Then
                 d1rw = d.dat.ch(d.dat.ch.Count - 1).getint()
