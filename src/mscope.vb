@@ -301,7 +301,7 @@ Public Class linkerc
         If d.name = co(-1827562371) Then
             Return d.loadimg(0) And d.com.connect
         End If
-LOCATION1:
+nextpass:
         ' The first pass uses the port list as is, the second refreshes it, and a third arrival
         ' gives up.
         Select Case ii
@@ -362,7 +362,7 @@ LOCATION1:
                 Return False
             End Try
         Next
-        GoTo LOCATION1
+        GoTo nextpass
     End Function
 
     Private Function dolink() As Boolean
