@@ -194,7 +194,7 @@ Public Class MExtData
         ElseIf c.base = -2 Then
             Dim ff As Single = c.mul(clampValue(c, str2val(str)))
             Dim b() As Byte = BitConverter.GetBytes(ff)
-            send(pp, b, 4, False).ToString()
+            send(pp, b, 4, False)
         Else
             ' Clamping happens before mul, so minv and maxv are in unscaled units. Types 2 and
             ' 3 send nothing, and type 1 also keeps the clamped value as editValue.
@@ -294,8 +294,7 @@ Public Class MExtData
     ''' </summary>
     Public Overrides Function fromfloat(ByVal i As Integer) As Double
         Dim b() As Byte = BitConverter.GetBytes(i)
-        Dim f As Single = BitConverter.ToSingle(b, 0)
-        Return f
+        Return BitConverter.ToSingle(b, 0)
     End Function
 
     ''' <summary>
@@ -387,7 +386,6 @@ Public Class MExtData
                 d.com.Send(extd.qsptr, 0, False)
                 d.com.Send(extd.qsptr + 16, 0, False)
             End If
-            Dim pz As Boolean = False
             updateFrameHz(framegraph.timeScreen)
             d.com.Send(extd.qsptr + 20, extd.framects, False)
             d.com.Sendcmd(3, True)
