@@ -48,7 +48,7 @@ Public Class botdata2
         ' "(auto)" marks a concrete device picked while auto mode is on.
         portdrop.Text = "Serial: " + d.portd.name + If(extd.portlist.isautomode And d.portd IsNot extd.autobot, " (auto)", String.Empty)
         portdrop.Invalidate()
-        Globals.setMy("com", CStr(d.portd.cfg))
+        Globals.setMy("com", d.portd.cfg)
     End Function
     Private Sub Getfromcontrol()
         ci.auto = useAuto.Checked
@@ -63,7 +63,6 @@ Public Class botdata2
         ' In VB a Nothing string compares equal to String.Empty, so a null value also means no
         ' Bluetooth.
         If ci.bluetooth > String.Empty Then
-            useBT.Checked = True
             useBT.Checked = True
             Dim f() As String = ci.bluetooth.Split(","c)
             ' With fewer than two fields the text boxes keep whatever they held.
