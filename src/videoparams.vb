@@ -263,7 +263,7 @@ Public Class videoV
             If ov.dp.width = 240 Then
                 Try
                     ov.propF.bm_bytes.LockBitmap()
-                    Marshal.Copy(CType(extd.obj("background"), OpenCVBgnd).dp.imagedata, ov.propF.bm_bytes.ImageBytes, 0, 144000)
+                    Marshal.Copy(ov.dp.imagedata, ov.propF.bm_bytes.ImageBytes, 0, 144000)
                 Catch
                 Finally
                     ' Unlocking in Finally means a failed copy never leaves the bitmap locked.
@@ -273,8 +273,7 @@ Public Class videoV
             ElseIf extd.mono Then
                 Try
                     ov.propF.bm_bytes.LockBitmap()
-                    Dim ia() As Byte = CType(extd.obj("background"), OpenCVBgnd).propF.id
-                    Array.Copy(ia, ov.propF.bm_bytes.ImageBytes, 144000)
+                    Array.Copy(ov.propF.id, ov.propF.bm_bytes.ImageBytes, 144000)
                 Catch
                 Finally
                     ov.propF.bm_bytes.UnlockBitmap()
