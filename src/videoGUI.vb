@@ -43,7 +43,7 @@ Public Class videoGUI
             srcFileR_Click(srcWebR, Nothing)
         Else
             srcFileR.Checked = True
-            srcFT.Text = CType(extd.obj(obg), OpenCVBgnd).source
+            srcFT.Text = v.source
         End If
         '
         '---the controls for this frame 1 only
