@@ -202,10 +202,8 @@ Public Class propImage
     ''' No bounds check is done. Rows 0 to 199 have column data.
     ''' </summary>
     Public Function getval(ByVal X As Integer, ByVal y As Integer) As String
-        Dim ypos As Integer = y
-        Dim xpos As Integer = X
-        If Not hascol Then Return String.Format("Y : {0}", rowd(ypos).cold(xpos).r)
-        Return String.Format("RGB : {0} {1} {2}", rowd(ypos).cold(xpos).r, rowd(ypos).cold(xpos).g, rowd(ypos).cold(xpos).b)
+        If Not hascol Then Return String.Format("Y : {0}", rowd(y).cold(X).r)
+        Return String.Format("RGB : {0} {1} {2}", rowd(y).cold(X).r, rowd(y).cold(X).g, rowd(y).cold(X).b)
     End Function
     Public Function intptr() As IntPtr
         Return ihandle.AddrOfPinnedObject
