@@ -55,13 +55,15 @@ Public Class DeviceTests
         socat(String.Format("pty,raw,echo=0,link={0} pty,raw,echo=0,link={1}", a, b), b)
         Program.waitfor(Function() File.Exists(a), 5000)
         d.portd = New portd("pty", a)
-        Dim s As New FileStream(b, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite, 1, False)
+        ' A stream of its own for reading: a FileStream is not to be read and written from two threads.
+        Dim s As New FileStream(b, FileMode.Open, FileAccess.Write, FileShare.ReadWrite, 1, False)
+        Dim r As New FileStream(b, FileMode.Open, FileAccess.Read, FileShare.ReadWrite, 1, False)
         Dim th As New Threading.Thread(Sub()
                                            Try
-                                               Dim c As Integer = s.ReadByte
+                                               Dim c As Integer = r.ReadByte
                                                While c >= 0
                                                    SyncLock got : got.Add(CByte(c)) : End SyncLock
-                                                   c = s.ReadByte
+                                                   c = r.ReadByte
                                                End While
                                            Catch ex As Exception
                                            End Try
